@@ -1,0 +1,7 @@
+Namespace MiniCAD.Forms
+
+    Partial Class OffertaSourceChoiceDialog
+        Inherits Form
+
+    End Class
+End Namespace
