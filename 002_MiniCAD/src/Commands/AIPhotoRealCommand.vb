@@ -76,8 +76,8 @@ Namespace MiniCAD.Commands
                 Dim popCmd = New Populate3DBlocksCommand(canvas)
                 Dim result = popCmd.PopulateFor(candidates)
                 cvtInserted = result.inserted
-                cvtSuppressed = result.suppressed
-                cvtFailLoad = result.failLoad
+                cvtSuppressed = result.Skipped
+                cvtFailLoad = result.Failed
             End If
 
             ' 3) Collect the block references on the 3D-WIRE layer.

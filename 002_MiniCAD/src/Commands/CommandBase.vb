@@ -57,6 +57,16 @@ Namespace MiniCAD.Commands
             RaiseEvent CommandCancelled(Me, EventArgs.Empty)
         End Sub
 
+        ''' <summary>
+        ''' Takes the pick-first selection (the entities passing <paramref name="filter"/>, all of
+        ''' them when it is Nothing), clears the canvas selection and returns what was taken.
+        ''' </summary>
+        Protected Function TakePreselection(filter As Func(Of EntityBase, Boolean)) As List(Of EntityBase)
+            Dim taken = _canvas.SelectedEntities.Where(Function(ent) filter Is Nothing OrElse filter(ent)).ToList()
+            _canvas.ClearSelection()
+            Return taken
+        End Function
+
         Protected Sub Finish()
             IsActive = False
             RaiseEvent CommandFinished(Me, EventArgs.Empty)

@@ -180,8 +180,8 @@ Namespace MiniCAD.Commands
                                              frameRect As RectangleF,
                                              entitiesInRect As List(Of EntityBase),
                                              useMaterials As Boolean) As Bitmap
-            ' RenderMode: Shaded con i materiali, BWColors senza.
-            vp3D.RenderMode = If(useMaterials, RenderMode3D.Shaded, RenderMode3D.BWColors)
+            ' RenderMode: Rendered con i materiali, HiddenLine (bianco e nero) senza.
+            vp3D.RenderMode = If(useMaterials, RenderMode3D.Rendered, RenderMode3D.HiddenLine)
             ' RenderMode is set before this early return, so both branches render in the mode that
             ' matches useMaterials.
             If Not useMaterials Then

@@ -140,7 +140,7 @@ Public Class SelectCommand
         Dim tolWorld = Viewport.ScreenLenToWorld(7.0)
         Dim bestIdx = -1 : Dim bestDist = Double.MaxValue
         For Each gp In ent.GetGripPoints()
-            If gp.Kind <> GripKind.Endpoint Then Continue For
+            If gp.Kind <> GripKind.Vertex Then Continue For
             Dim d = Math.Sqrt((worldPt.X - gp.Position.X) ^ 2 + (worldPt.Y - gp.Position.Y) ^ 2)
             ' Only endpoint grips count. The strict "<" keeps the first grip when two are equally
             ' close.

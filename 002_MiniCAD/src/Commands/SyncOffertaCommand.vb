@@ -581,11 +581,11 @@ Namespace MiniCAD.Commands
 
         Private Function GetExistingLocaleLocalBoxes(cos As Double, sin As Double) As List(Of RectangleF)
             Dim boxes As New List(Of RectangleF)()
-            For Each loc In CreaOffertaCommand.BuildLocaleList(Document)
-                If loc.WorldVertices.Count = 0 Then Continue For
+            For Each locale In CreaOffertaCommand.BuildLocaleList(Document)
+                If locale.WorldVertices.Count = 0 Then Continue For
                 Dim minX As Double = Double.MaxValue, maxX As Double = Double.MinValue
                 Dim minY As Double = Double.MaxValue, maxY As Double = Double.MinValue
-                For Each pt In loc.WorldVertices
+                For Each pt In locale.WorldVertices
                     Dim localPt = WorldToGroupLocal(pt, cos, sin)
                     If localPt.Item1 < minX Then minX = localPt.Item1
                     If localPt.Item1 > maxX Then maxX = localPt.Item1

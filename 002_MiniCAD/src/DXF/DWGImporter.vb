@@ -9,6 +9,8 @@ Imports System.Threading
 Namespace MiniCAD.DXF
     Public Class DwgImporter
         Public Property Allow3DEntities As Boolean = False
+        ''' <summary>The dynamic blocks of the last DWG converted, by block name (see DynamicBlockReader).</summary>
+        Public Property DynamicBlocks As New Dictionary(Of String, DynamicBlockState)(StringComparer.OrdinalIgnoreCase)
 
         ' -----------------------------------------------------------------------
         ' Win32 native API (declared once at class level for use in delegates)
@@ -161,6 +163,7 @@ Namespace MiniCAD.DXF
 
                 Dim reader As New DxfReader() With {.Allow3DEntities = Me.Allow3DEntities}
                 reader.ReadFile(dxfPath, doc)
+                DynamicBlocks = DynamicBlockReader.Read(dxfPath)
                 doc.FileName = dwgPath
 
                 ' The model-space content may be stored in the *Model_Space BLOCK.

@@ -167,7 +167,7 @@ Namespace MiniCAD.DXF
                     ' The shaded 3D pass runs after the 2D entities, so it paints over them. It
                     ' runs only when a 3D view is active and not in wireframe mode.
                     If viewport3D IsNot Nothing AndAlso viewport3D.Is3DViewActive _
-                       AndAlso viewport3D.RenderMode <> Drawing.Viewport3DRenderMode.Wireframe Then
+                       AndAlso viewport3D.RenderMode <> Drawing.RenderMode3D.Wireframe Then
                         Drawing.Renderer3D.DrawScene(g, bmp, vp, viewport3D, bgColor, document.Entities, document.Layers)
                     End If
                 Finally

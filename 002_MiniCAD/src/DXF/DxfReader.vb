@@ -2158,10 +2158,10 @@ Public Class DxfReader
                 firstOrNone(ri2list(ri, "lump")), "lump")
             For Each lump In lumps
                 Dim shells As List(Of Integer) = followNext(
-                    firstOrNone(ri2list(lump, "shell")), "shell")
-                For Each shell In shells
+                    firstOrNone(ri2list(lump, "shellIdx")), "shell")
+                For Each shellIdx In shells
                     Dim faces As List(Of Integer) = followNext(
-                        firstOrNone(ri2list(shell, "face")), "face")
+                        firstOrNone(ri2list(shellIdx, "face")), "face")
                     For Each face In faces
                         Dim loopsList As List(Of Integer) = followNext(
                             firstOrNone(ri2list(face, "loop")), "loop")

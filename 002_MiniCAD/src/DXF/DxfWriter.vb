@@ -956,7 +956,7 @@ Namespace MiniCAD.DXF
             e.ComputePlanCorners(a, b, c, d)
 
             Dim lyr = e.Layer, col = e.EntityColor, aci = ColorToAci(col)
-            Dim typeStr = If(e.Type = DoorType.PORTA1, "PORTA1", "PORTA2")
+            Dim typeStr = If(e.Type = DoorType.SingleLeaf, "PORTA1", "PORTA2")
             Dim hingestr = If(e.HingeOnLeft, "1", "0")
 
             ' Lato A-B del vano con i dati della porta
@@ -977,7 +977,7 @@ Namespace MiniCAD.DXF
 
             ' Battenti e archi di apertura
             Dim hw As Single = CSng(e.DoorWidth / 2), hd As Single = CSng(e.WallWidth / 2)
-            If e.Type = DoorType.PORTA1 Then
+            If e.Type = DoorType.SingleLeaf Then
                 Dim lx As Single = If(e.HingeOnLeft, -hw, hw)
                 ' The hinge sits on the wall face at local (lx, hd). A left hinge draws the leaf
                 ' at 45 degrees with its arc from 45 to 0; a right hinge uses 135 and 180. The

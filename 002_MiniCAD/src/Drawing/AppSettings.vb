@@ -51,6 +51,7 @@ Namespace MiniCAD.Drawing
         Private _offertaReportFileName As String = String.Empty
         Private _openAiApiKey As String = String.Empty
         Private _suppressNoOpenAiKeyWarning As Boolean = False
+        Private _layerPresetsJson As String = String.Empty
         ''' <summary>
         ''' Replaced entirely by a non-blank admin AIPhotoReal/Prompt element; there is no user
         ''' override.
@@ -432,6 +433,17 @@ Namespace MiniCAD.Drawing
             Set(value As Boolean)
                 _suppressNoOpenAiKeyWarning = value
             End Set
+        End Property
+
+        ''' <summary>
+        ''' The layer presets as JSON (see LayerPresets); empty until saved. Changed only through
+        ''' SaveLayerPresetsJson.
+        ''' </summary>
+        Public ReadOnly Property LayerPresetsJson As String
+            Get
+                EnsureLoaded()
+                Return _layerPresetsJson
+            End Get
         End Property
 
         ''' <summary>
@@ -913,6 +925,11 @@ Namespace MiniCAD.Drawing
         End Sub
 
 
+        Public Sub SaveLayerPresetsJson(value As String)
+            _layerPresetsJson = value
+            SaveUserXml(Sub(xdoc, root) SetXmlChild(xdoc, root, "LayerPresets", value))
+        End Sub
+
         ''' <summary>
         ''' Per-user roaming application data, e.g. %APPDATA%\MiniCAD\appsettings.xml. This is the
         ''' only file this module writes; the admin MiniCAD.settings.xml is only read.
@@ -1215,6 +1232,9 @@ Namespace MiniCAD.Drawing
             If openAiNode IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(openAiNode.InnerText) Then
                 _openAiApiKey = openAiNode.InnerText.Trim()
             End If
+
+            Dim layerPresetsNode = xdoc.SelectSingleNode("/MiniCADUserSettings/LayerPresets")
+            If layerPresetsNode IsNot Nothing Then _layerPresetsJson = layerPresetsNode.InnerText
 
             Dim openAiSuppressNode = xdoc.SelectSingleNode("/MiniCADUserSettings/OpenAI/SuppressNoKeyWarning")
             ' The previous value is kept when the text is not a boolean.

@@ -10,6 +10,7 @@ Public Class DrawingDocument
     Public Property CurrentLayer As String = "Layout"
     Public Property CurrentColor As Color = Color.White
     Public Property CurrentLineType As String = "CONTINUOUS"
+    Public Property CurrentLineWeight As Double = 0.25
     Public Property CurrentElevation As Double = 0.0
     Public Property Units As DrawingUnits = DrawingUnits.Centimeters
     Public Property DrawingScale As Double = 1.0

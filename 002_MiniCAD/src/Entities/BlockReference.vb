@@ -43,6 +43,47 @@ Namespace MiniCAD.Entities
         ''' <summary>Geladene Block-Definition (kann Nothing sein).</summary>
         Public Property Definition As BlockDefinition = Nothing
 
+        ''' <summary>True when the reference is left out of the 3D scene (AI photo-real looks only at the others).</summary>
+        Public Property Is3DSuppressed As Boolean = False
+
+        ''' <summary>The dynamic-block parameters of this reference (see DynamicBlockEditor); Nothing for a plain block.</summary>
+        Public Property DynamicState As DynamicBlockState = Nothing
+
+        ''' <summary>
+        ''' Stretch of a block only partly inside the fence: the fence and the offset are taken into
+        ''' the block's own coordinates and applied to the entities of its definition, one level
+        ''' deeper. True when anything moved.
+        ''' </summary>
+        Public Function StretchWithFence(fence As StretchFence) As Boolean
+            If Definition Is Nothing OrElse ScaleX = 0 OrElse ScaleY = 0 Then Return False
+            Dim rad = RotationDeg * Math.PI / 180.0
+            Dim cos = Math.Cos(rad), sin = Math.Sin(rad)
+            Dim base = Definition.BasePoint
+            ' World = insert + R * (S * (local - base)); the inverse takes a world point to the block.
+            Dim toLocal = Function(x As Double, y As Double) As PointF
+                              Dim wx = x - InsertionPoint.X, wy = y - InsertionPoint.Y
+                              Return New PointF(CSng(base.X + (wx * cos + wy * sin) / ScaleX),
+                                                CSng(base.Y + (-wx * sin + wy * cos) / ScaleY))
+                          End Function
+            Dim toWorld = Function(lx As Double, ly As Double) As PointF
+                              Dim sx = (lx - base.X) * ScaleX, sy = (ly - base.Y) * ScaleY
+                              Return New PointF(CSng(InsertionPoint.X + sx * cos - sy * sin),
+                                                CSng(InsertionPoint.Y + sx * sin + sy * cos))
+                          End Function
+            Dim ldx = (fence.Dx * cos + fence.Dy * sin) / ScaleX
+            Dim ldy = (-fence.Dx * sin + fence.Dy * cos) / ScaleY
+            Dim inner As New StretchFence(Function(x, y)
+                                              Dim w = toWorld(x, y)
+                                              Return fence.IsInside(w.X, w.Y)
+                                          End Function, ldx, ldy, fence.Depth + 1)
+            Dim changed As Boolean = False
+            For Each ent In Definition.Entities
+                If inner.StretchEntity(ent) Then changed = True
+            Next
+            If changed Then Definition.EntityListVersion += 1
+            Return changed
+        End Function
+
         ''' <summary>Bearbeitung von Darstellungsattributen ist für Block-Referenzen nicht möglich.</summary>
         Public Overrides ReadOnly Property SupportsAppearanceEdit As Boolean
             Get

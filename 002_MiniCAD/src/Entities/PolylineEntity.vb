@@ -48,6 +48,12 @@ Namespace MiniCAD.Entities
             _bbCacheValid = False
         End Sub
 
+        ''' <summary>Moves vertex <paramref name="index"/> to <paramref name="pt"/>.</summary>
+        Public Sub SetVertex(index As Integer, pt As PointF)
+            Vertices(index) = pt
+            InvalidateBoundsCache()
+        End Sub
+
         Public Sub New()
         End Sub
 

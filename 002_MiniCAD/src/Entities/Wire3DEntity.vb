@@ -139,6 +139,34 @@ Namespace MiniCAD.Entities
             CenterX += dx : CenterY += dy
         End Sub
 
+        ''' <summary>
+        ''' Stretch: moves by dx/dy (XY only) every edge end and face vertex for which
+        ''' <paramref name="isInside"/> holds, leaving the others. True when any point moved.
+        ''' </summary>
+        Public Function StretchPoints(isInside As Func(Of Double, Double, Boolean), dx As Double, dy As Double) As Boolean
+            Dim changed As Boolean = False
+            For i As Integer = 0 To Edges.Count - 1
+                Dim e = Edges(i)
+                Dim in1 = isInside(e.X1, e.Y1), in2 = isInside(e.X2, e.Y2)
+                If in1 OrElse in2 Then
+                    Edges(i) = New Edge3D(If(in1, e.X1 + dx, e.X1), If(in1, e.Y1 + dy, e.Y1), e.Z1,
+                                          If(in2, e.X2 + dx, e.X2), If(in2, e.Y2 + dy, e.Y2), e.Z2)
+                    changed = True
+                End If
+            Next
+            For i As Integer = 0 To Faces.Count - 1
+                ' New arrays, as in Move: the loop's arrays may be shared with a clone.
+                Dim f = Faces(i)
+                Dim nx = CType(f.Xs.Clone(), Double()), ny = CType(f.Ys.Clone(), Double())
+                Dim moved As Boolean = False
+                For j As Integer = 0 To nx.Length - 1
+                    If isInside(nx(j), ny(j)) Then nx(j) += dx : ny(j) += dy : moved = True
+                Next
+                If moved Then Faces(i) = New FaceLoop(nx, ny, f.Zs) : changed = True
+            Next
+            Return changed
+        End Function
+
         ' -----------------------------------------------------------------
         '  Περιστροφή (μόνο X,Y)
         ' -----------------------------------------------------------------

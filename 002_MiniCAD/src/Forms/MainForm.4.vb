@@ -241,8 +241,8 @@ Namespace MiniCAD.Forms
                                          End Sub
                 ' Moving the pointer from the flyout panel onto a child button raises MouseLeave
                 ' on the panel. Marking hovered again here keeps the flyout open.
-                AddHandler subBtn.MouseEnter, Sub(s, e) hf.MarkHovered()
-                AddHandler subBtn.MouseLeave, Sub(s, e) hf.MarkUnhovered()
+                AddHandler subBtn.MouseEnter, Sub(s, e) hf.CancelHide()
+                AddHandler subBtn.MouseLeave, Sub(s, e) hf.ArmHide()
 
                 hf.Panel.Controls.Add(subBtn)
                 grp.SubButtons.Add(subBtn)
@@ -259,11 +259,11 @@ Namespace MiniCAD.Forms
             AddHandler grp.Header.MouseEnter, Sub(s, e) OpenGroupFlyout(grp)
             ' Leaving the header only marks the flyout unhovered. Entering the flyout panel marks
             ' it hovered again.
-            AddHandler grp.Header.MouseLeave, Sub(s, e) hf.MarkUnhovered()
+            AddHandler grp.Header.MouseLeave, Sub(s, e) hf.ArmHide()
 
             ' ── Hover on flyout panel: keeps it open ────────────────────
-            AddHandler hf.Panel.MouseEnter, Sub(s, e) hf.MarkHovered()
-            AddHandler hf.Panel.MouseLeave, Sub(s, e) hf.MarkUnhovered()
+            AddHandler hf.Panel.MouseEnter, Sub(s, e) hf.CancelHide()
+            AddHandler hf.Panel.MouseLeave, Sub(s, e) hf.ArmHide()
 
             ' The order of calls sets each group's index, which ReflowPanelGroups uses to place
             ' the separators.

@@ -334,12 +334,12 @@ Partial Public Class MainForm
 
         ' --- Step 2: avvia il comando di picking area. Alla conferma,
         '     la callback AreaPicked (qui sotto) apre il SaveFileDialog
-        '     ed esegue il salvataggio con DrawingExporter.ExportImageWindow. ---
+        '     ed esegue il salvataggio con DrawingExporter.ExportImageRegion. ---
         Dim cmd As New PickImageExportAreaCommand(_canvas)
         ' This handler runs later, when the command confirms an area, after OnExportAreaImage has
         ' already returned. It captures targetPx and _canvas, a Return inside it leaves only the
         ' callback, and its own Try/Catch is the only error handling for the save.
-        AddHandler cmd.AreaPicked, Sub(world0, world1)
+        AddHandler cmd.AreaPicked, Sub(s, worldRect)
 
                                        ' --- Step 3: dialog formato file ---
                                        Using saveDlg As New SaveFileDialog()
@@ -355,15 +355,13 @@ Partial Public Class MainForm
                                                Me.Cursor = Cursors.WaitCursor
                                                Dim imagePath As String = saveDlg.FileName
 
-                                               DrawingExporter.ExportImageWindow(
-                                               world0,
-                                               world1,
+                                               DrawingExporter.ExportImageRegion(
                                                _canvas.Document,
-                                               _canvas.Viewport3D.Camera,
-                                               _canvas.Viewport3D.RenderMode,
+                                               _canvas.Viewport3D,
+                                               worldRect,
                                                imagePath,
-                                               targetPx,
-                                               Color.FromArgb(30, 30, 40))
+                                               Color.FromArgb(30, 30, 40),
+                                               targetPx)
 
                                                _lblPrompt.Text = Localization.Loc.T("MainForm_Status_Exported", IO.Path.GetFileName(imagePath))
 
@@ -585,7 +583,7 @@ Partial Public Class MainForm
     Private Sub OnSetRenderMode(mode As RenderMode3D)
         _canvas.Viewport3D.RenderMode = mode
         ' Se siamo in modalità 2D e selezioniamo un renderer 3D, passa automaticamente a Isometric
-        If mode <> RenderMode3D.Render3D Then
+        If mode <> RenderMode3D.Wireframe Then
             If Not _canvas.Viewport3D.Is3DViewActive Then
                 _canvas.Viewport3D.SetMode(View3DMode.Isometric)
             End If

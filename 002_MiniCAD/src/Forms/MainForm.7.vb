@@ -137,8 +137,8 @@ Partial Public Class MainForm
         ' callback comune per stampare l'area calcolata
         Dim doPrint As Action(Of RectangleF) =
             Sub(area As RectangleF)
-                PrintRenderer.Print(printerName, paperWidthMm, paperHeightMm, landscape,
-                                     _canvas.Document.Entities, area, scala, _canvas.Document)
+                PrintRenderer.ExecutePrint(_canvas.Document, area, printerName, paperWidthMm, paperHeightMm,
+                                           landscape, scala, fitToPage, viewport3D:=_canvas.Viewport3D)
             End Sub
 
         Select Case origine
@@ -162,7 +162,7 @@ Partial Public Class MainForm
                 Dim cmd As New PickPrintAreaCommand(_canvas)
                 ' For a selected area, printing happens only when the pick command raises
                 ' AreaPicked. This method returns before that.
-                AddHandler cmd.AreaPicked, Sub(a) doPrint(a)
+                AddHandler cmd.AreaPicked, Sub(s, a) doPrint(a)
                 StartCommand(cmd)
         End Select
     End Sub

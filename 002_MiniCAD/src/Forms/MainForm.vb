@@ -1,4 +1,5 @@
 Imports System.IO
+Imports MiniCAD.Commands
 Imports MiniCAD.Drawing
 Imports MiniCAD.Updates
 Imports MiniCAD.Licensing
@@ -233,39 +234,39 @@ Namespace MiniCAD.Forms
             mnuView.DropDownItems.Add(New ToolStripSeparator())
             ' The lambdas discard sender and event args so parameterless methods fit the click
             ' handler signature.
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_FreeOrbit3D"), Nothing, Sub(s, ev) fq()))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_FreeOrbit3D"), Nothing, Sub(s, ev) StartCommand(New OrbitCommand(_canvas))))
             mnuView.DropDownItems.Add(New ToolStripSeparator())
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_IsoNE"), Nothing, Sub(s, ev) fs()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_IsoNW"), Nothing, Sub(s, ev) fu()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_IsoSW"), Nothing, Sub(s, ev) fw()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_IsoSE"), Nothing, Sub(s, ev) fy()))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_IsoNE"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.Isometric)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_IsoNW"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.IsoNW)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_IsoSW"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.IsoSW)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_IsoSE"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.IsoSE)))
             mnuView.DropDownItems.Add(New ToolStripSeparator())
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewTop"), Nothing, Sub(s, ev) ga()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewBottom"), Nothing, Sub(s, ev) gc()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewFront"), Nothing, Sub(s, ev) ge()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewBack"), Nothing, Sub(s, ev) gg()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewSideRight"), Nothing, Sub(s, ev) gi()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewSideLeft"), Nothing, Sub(s, ev) gk()))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewTop"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.Top)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewBottom"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.Bottom)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewFront"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.Front)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewBack"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.Back)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewSideRight"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.Side)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_ViewSideLeft"), Nothing, Sub(s, ev) OnSet3DMode(View3DMode.Left)))
             mnuView.DropDownItems.Add(New ToolStripSeparator())
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_RenderWireframe"), Nothing, Sub(s, ev) gm()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_RenderHiddenLine"), Nothing, Sub(s, ev) go()))
-            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_RenderRendered"), Nothing, Sub(s, ev) gq()))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_RenderWireframe"), Nothing, Sub(s, ev) OnSetRenderMode(RenderMode3D.Wireframe)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_RenderHiddenLine"), Nothing, Sub(s, ev) OnSetRenderMode(RenderMode3D.HiddenLine)))
+            mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_RenderRendered"), Nothing, Sub(s, ev) OnSetRenderMode(RenderMode3D.Rendered)))
             mnuView.DropDownItems.Add(New ToolStripSeparator())
             ' Unlike the entries above, this passes sender and args through to the handler.
             mnuView.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_AssignMaterial"), Nothing, Sub(s, ev) OnAssignMaterial(s, ev)))
 
             ' --- Draw ---
             Dim mnuDraw As New ToolStripMenuItem(Loc.T("MainForm_Menu_Draw"))
-            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawLine"), Nothing, Sub(s, ev) gt()))
-            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawCircle"), Nothing, Sub(s, ev) gw()))
-            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawArc"), Nothing, Sub(s, ev) gz()))
-            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawPolyline"), Nothing, Sub(s, ev) hc()))
-            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawRectangle"), Nothing, Sub(s, ev) hg()))
-            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawPolygon"), Nothing, Sub(s, ev) hj()))
-            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawText"), Nothing, Sub(s, ev) hm()))
-            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawDimension"), Nothing, Sub(s, ev) hp()))
+            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawLine"), Nothing, Sub(s, ev) StartRepeatable(Function() New DrawLineCommand(_canvas))))
+            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawCircle"), Nothing, Sub(s, ev) StartRepeatable(Function() New DrawCircleCommand(_canvas))))
+            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawArc"), Nothing, Sub(s, ev) StartRepeatable(Function() New DrawArcCommand(_canvas))))
+            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawPolyline"), Nothing, Sub(s, ev) StartRepeatable(Function() New DrawPolylineCommand(_canvas))))
+            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawRectangle"), Nothing, Sub(s, ev) StartRepeatable(Function() New DrawRectangleCommand(_canvas))))
+            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawPolygon"), Nothing, Sub(s, ev) StartRepeatable(Function() New DrawPolygonCommand(_canvas))))
+            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawText"), Nothing, Sub(s, ev) StartRepeatable(Function() New DrawTextCommand(_canvas))))
+            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawDimension"), Nothing, Sub(s, ev) StartRepeatable(Function() New DrawDimensionCommand(_canvas))))
             mnuDraw.DropDownItems.Add(New ToolStripSeparator())
-            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawWall"), Nothing, Sub(s, ev) ht()))
+            mnuDraw.DropDownItems.Add(MakeMenuItem(Loc.T("MainForm_Menu_DrawWall"), Nothing, Sub(s, ev) StartRepeatable(Function() MakeWallCommand())))
 
             ' --- Commands ---
             Dim mnuCommands As New ToolStripMenuItem(Loc.T("MainForm_Menu_Commands"))
