@@ -102,7 +102,7 @@ Namespace MiniCAD.DXF
                     RemoveNonGeometricInserts(doc)
                     Return True
                 Catch ex As Exception
-                    MessageBox.Show(Loc.T("") & Environment.NewLine & ex.Message,
+                    MessageBox.Show(Loc.T("DwgImporter_Msg_DxfReadError") & Environment.NewLine & ex.Message,
                                     Loc.T("DwgImporter_Title_Open"), MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return False
                 End Try
@@ -154,7 +154,7 @@ Namespace MiniCAD.DXF
                     If found.Length = 0 Then
                         Dim odaInfo As String = If(String.IsNullOrWhiteSpace(odaOutput), "",
                                 Environment.NewLine & Environment.NewLine & Loc.T("DwgImporter_Label_OdaOutput") & Environment.NewLine & odaOutput)
-                        MessageBox.Show(Loc.T("") & odaInfo,
+                        MessageBox.Show(Loc.T("DwgImporter_Msg_OdaNoOutput") & odaInfo,
                                         Loc.T("DwgImporter_Title_ImportDwg"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         Return False
                     End If
@@ -393,7 +393,7 @@ Namespace MiniCAD.DXF
 
                 If Not File.Exists(dxfPath) Then
                     MessageBox.Show(
-                        Loc.T(""),
+                        Loc.T("DwgImporter_Msg_AcadNoOutput"),
                         Loc.T("DwgImporter_Title_ImportDwg"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return False
                 End If

@@ -57,7 +57,7 @@ Namespace MiniCAD.Drawing
                     .OthersOff = True
                 },
                 New LayerPreset With {
-                    .Name = Loc.T(""),
+                    .Name = Loc.T("LayerPresets_Name3D"),
                     .LayersOn = New List(Of String) From {"Layout", "3D-Wire", "10", "Quote"},
                     .OthersOff = True
                 },
