@@ -1,0 +1,109 @@
+Imports System.Globalization
+Imports System.Xml.Linq
+Imports MiniCAD.Forms
+Imports MiniCAD.Licensing
+Imports MiniCAD.Localization
+Imports MiniCADLicensing
+
+Public Class LicensingTests
+    Inherits IsolatedUserFolder
+
+    Private Sub WriteDemoStart(day As Date)
+        Directory.CreateDirectory(MiniCADFolder)
+        Call New XElement("Demo", New XElement("FirstStart", day.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture))).Save(Path.Combine(MiniCADFolder, "demo.xml"))
+    End Sub
+
+    <Fact>
+    Public Sub Demo_button_starts_demo_mode_with_the_full_trial()
+        Ui.WhenShown(Of LicenseActivationForm)(Sub(f) Ui.Click(f, Loc.T("LicenseActivationForm_Btn_Demo")))
+
+        Assert.True(LicenseGate.EnsureLicenseValid())
+
+        Assert.True(LicenseGate.IsDemoMode)
+        Assert.Null(LicenseGate.CurrentLicense)
+        Assert.Equal(DemoManager.TrialDays, DemoManager.DaysRemaining())
+        Assert.True(File.Exists(Path.Combine(MiniCADFolder, "demo.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub Licence_strings_are_refused_and_exit_ends_the_program()
+        Dim errors As New List(Of String)
+        Ui.WhenShown(Of LicenseActivationForm)(
+            Sub(f)
+                Dim box = Ui.Find(Of TextBox)(f)
+                Dim errLabel = f.Controls.OfType(Of Label)().First(Function(l) l.ForeColor = Color.Firebrick)
+                Ui.Click(f, Loc.T("LicenseActivationForm_Btn_Attiva"))
+                errors.Add(errLabel.Text)
+                box.Text = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("{""CodiceCliente"":""000001""}"))
+                Ui.Click(f, Loc.T("LicenseActivationForm_Btn_Attiva"))
+                errors.Add(errLabel.Text)
+                box.Text = "not a licence"
+                Ui.Click(f, Loc.T("LicenseActivationForm_Btn_Attiva"))
+                errors.Add(errLabel.Text)
+                Ui.Click(f, Loc.T("LicenseActivationForm_Btn_Esci"))
+            End Sub)
+
+        Assert.False(LicenseGate.EnsureLicenseValid())
+
+        Assert.Equal({Loc.T("LicenseActivationForm_Err_Empty"), Loc.T("LicenseActivationForm_Err_Invalid"), Loc.T("LicenseActivationForm_Err_Invalid")}, errors)
+        Assert.False(File.Exists(Path.Combine(MiniCADFolder, "license.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub A_stored_licence_is_checked_again_and_the_form_is_shown()
+        LicenseStorage.SaveLicense("c3RvcmVk", DateTime.Now, "Cliente", Date.Today.AddYears(1), 5, True, True, True, False)
+        Dim shown = False
+        Ui.WhenShown(Of LicenseActivationForm)(Sub(f)
+                                                   shown = True
+                                                   Ui.Click(f, Loc.T("LicenseActivationForm_Btn_Esci"))
+                                               End Sub)
+
+        Assert.False(LicenseGate.EnsureLicenseValid())
+        Assert.True(shown)
+    End Sub
+
+    <Fact>
+    Public Sub Trial_days_count_down_from_the_first_start_and_expire()
+        WriteDemoStart(Date.Today.AddDays(-10))
+        Assert.Equal(DemoManager.TrialDays - 10, DemoManager.DaysRemaining())
+        Assert.True(DemoManager.IsDemoAvailable())
+
+        ' A later demo start keeps the first date.
+        DemoManager.StartDemo()
+        Assert.Equal(DemoManager.TrialDays - 10, DemoManager.DaysRemaining())
+
+        WriteDemoStart(Date.Today.AddDays(-DemoManager.TrialDays))
+        Assert.Equal(0, DemoManager.DaysRemaining())
+        Assert.False(DemoManager.IsDemoAvailable())
+
+        ' A start date in the future (clock turned back) gives no days either.
+        WriteDemoStart(Date.Today.AddDays(3))
+        Assert.Equal(0, DemoManager.DaysRemaining())
+    End Sub
+
+    <Fact>
+    Public Sub An_expired_trial_disables_the_demo_button()
+        WriteDemoStart(Date.Today.AddDays(-DemoManager.TrialDays - 1))
+        Dim demoEnabled = True
+        Ui.WhenShown(Of LicenseActivationForm)(Sub(f)
+                                                   demoEnabled = Ui.Find(Of Button)(f, Loc.T("LicenseActivationForm_Btn_Demo")).Enabled
+                                                   Ui.Click(f, Loc.T("LicenseActivationForm_Btn_Esci"))
+                                               End Sub)
+
+        Assert.False(LicenseGate.EnsureLicenseValid())
+        Assert.False(demoEnabled)
+    End Sub
+
+    <Fact>
+    Public Sub Releasing_with_no_seat_held_does_nothing()
+        LicenseSessionManager.ReleaseSeat()
+        LicenseSessionManager.ReleaseSeat()
+    End Sub
+
+    <Fact>
+    Public Sub LicenseCrypto_refuses_every_string()
+        Assert.ThrowsAny(Of Exception)(Function() LicenseCrypto.Decrypt("not base64 !"))
+        Assert.ThrowsAny(Of Exception)(Function() LicenseCrypto.Decrypt(Convert.ToBase64String(New Byte() {1, 2, 3, 4})))
+        Assert.ThrowsAny(Of Exception)(Function() LicenseCrypto.Decrypt(""))
+    End Sub
+End Class

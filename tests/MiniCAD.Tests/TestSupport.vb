@@ -1,0 +1,74 @@
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Each test class gets its own per-user folder (%APPDATA% is $XDG_CONFIG_HOME under Mono), so the
+''' settings, licence and demo files the program writes never leak between tests.
+''' </summary>
+Public MustInherit Class IsolatedUserFolder
+    Implements IDisposable
+
+    Protected ReadOnly UserFolder As String = Path.Combine(Path.GetTempPath(), "minicad-tests-" & Guid.NewGuid().ToString("N"))
+
+    Protected Sub New()
+        Directory.CreateDirectory(UserFolder)
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", UserFolder)
+    End Sub
+
+    Protected ReadOnly Property MiniCADFolder As String
+        Get
+            Return Path.Combine(UserFolder, "MiniCAD")
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(UserFolder, True)
+        Catch
+        End Try
+    End Sub
+End Class
+
+''' <summary>Drives the program's modal windows the way a user would.</summary>
+Friend Module Ui
+
+    ''' <summary>Runs <paramref name="action"/> on the first visible form of type T, polling from the UI loop.</summary>
+    Friend Sub WhenShown(Of T As Form)(action As Action(Of T))
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
+                                   If f Is Nothing Then Return
+                                   timer.Stop()
+                                   timer.Dispose()
+                                   action(f)
+                               End Sub
+        timer.Start()
+    End Sub
+
+    Friend Function Find(Of T As Control)(root As Control, Optional text As String = Nothing) As T
+        For Each c As Control In root.Controls
+            Dim hit = TryCast(c, T)
+            If hit IsNot Nothing AndAlso (text Is Nothing OrElse c.Text = text) Then Return hit
+            Dim inner = Find(Of T)(c, text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    Friend Function Click(root As Control, text As String) As Boolean
+        Dim b = Find(Of Button)(root, text)
+        If b Is Nothing Then Return False
+        b.PerformClick()
+        Return True
+    End Function
+
+    ''' <summary>The top folder of the checkout, found from the test assembly's folder.</summary>
+    Friend Function RepoRoot() As String
+        Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While d IsNot Nothing AndAlso Not Directory.Exists(Path.Combine(d.FullName, "002_MiniCAD"))
+            d = d.Parent
+        End While
+        Return d.FullName
+    End Function
+End Module
