@@ -4,7 +4,9 @@ set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 
-dotnet build tests/MiniCAD.Tests/MiniCAD.Tests.vbproj -nologo -v q
+dotnet build MiniCAD.slnx -nologo -v q
+(cd stubs/ODA && npm ci --no-audit --no-fund --silent)
+export ProgramW6432="$PWD/stubs"
 
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 results="$(mktemp -d)/results.xml"

@@ -46,6 +46,31 @@ Friend Module Ui
         timer.Start()
     End Sub
 
+    ''' <summary>Closes the next message box the program shows and hands back its caption (Mono paints the message itself).</summary>
+    Friend Function AnswerMessageBox(answer As DialogResult) As Func(Of String)
+        Dim text As String = Nothing
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.GetType().Name.Contains("MessageBox"))
+                                   If f Is Nothing Then Return
+                                   timer.Stop()
+                                   timer.Dispose()
+                                   text = String.Join(" ", AllTexts(f))
+                                   f.DialogResult = answer
+                               End Sub
+        timer.Start()
+        Return Function() text
+    End Function
+
+    Private Iterator Function AllTexts(c As Control) As IEnumerable(Of String)
+        If Not String.IsNullOrEmpty(c.Text) Then Yield c.Text
+        For Each child As Control In c.Controls
+            For Each t In AllTexts(child)
+                Yield t
+            Next
+        Next
+    End Function
+
     Friend Function Find(Of T As Control)(root As Control, Optional text As String = Nothing) As T
         For Each c As Control In root.Controls
             Dim hit = TryCast(c, T)

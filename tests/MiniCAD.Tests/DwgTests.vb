@@ -1,0 +1,47 @@
+Imports MiniCAD.Drawing
+Imports MiniCAD.DXF
+Imports MiniCAD.Entities
+Imports MiniCAD.Localization
+
+''' <summary>DWG files go through the ODA File Converter stand-in (stubs/ODA, found through ProgramW6432).</summary>
+Public Class DwgTests
+    Implements IDisposable
+
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "minicad-dwg-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(_dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub Export_then_open_a_dwg_keeps_the_entities()
+        Dim source As New DrawingDocument()
+        source.AddEntity(New LineEntity(New PointF(0, 0), New PointF(100, 50)))
+        source.AddEntity(New CircleEntity(New PointF(20, 20), 7.5))
+        Dim dwg = Path.Combine(_dir, "pianta.dwg")
+
+        Assert.True(DrawingExporter.ExportDwg(source.Entities, source, dwg, Nothing))
+        Dim opened As New DrawingDocument()
+        Assert.True(New DwgImporter().Import(dwg, opened, Nothing))
+
+        Assert.Equal(dwg, opened.FileName)
+        Dim circle = opened.Entities.OfType(Of CircleEntity)().Single()
+        Assert.Equal(7.5, circle.Radius, 3)
+        Dim line = opened.Entities.OfType(Of LineEntity)().Single()
+        Assert.Equal(New PointF(100, 50), line.EndPoint)
+    End Sub
+
+    <Fact>
+    Public Sub A_dwg_the_converter_cannot_read_gives_the_importers_message()
+        Dim dwg = Path.Combine(_dir, "rotto.dwg")
+        File.WriteAllText(dwg, "AC1032" & New String("x"c, 200))
+        Dim message = Ui.AnswerMessageBox(DialogResult.OK)
+
+        Assert.False(New DwgImporter().Import(dwg, New DrawingDocument(), Nothing))
+        Assert.StartsWith(Loc.T("DwgImporter_Title_ImportDwg"), message())
+    End Sub
+End Class
