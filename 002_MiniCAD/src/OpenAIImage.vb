@@ -56,7 +56,8 @@ Public Class OpenAIImage
 
                 Dim response As HttpResponseMessage
                 Try
-                    response = Await http.PostAsync("https://api.openai.com/v1/images/edits", form)
+                    Dim baseUrl = If(String.IsNullOrWhiteSpace(Drawing.AppSettings.OpenAiBaseUrl), "https://api.openai.com/v1", Drawing.AppSettings.OpenAiBaseUrl.TrimEnd("/"c))
+                    response = Await http.PostAsync(baseUrl & "/images/edits", form)
                 Catch ex As TaskCanceledException
                     Throw New Exception("La richiesta ha superato il timeout di 5 minuti. Riprova con meno immagini di riferimento o una risoluzione inferiore.", ex)
                 End Try

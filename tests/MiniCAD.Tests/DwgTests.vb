@@ -42,6 +42,6 @@ Public Class DwgTests
         Dim message = Ui.AnswerMessageBox(DialogResult.OK)
 
         Assert.False(New DwgImporter().Import(dwg, New DrawingDocument(), Nothing))
-        Assert.StartsWith(Loc.T("DwgImporter_Title_ImportDwg"), message())
+        Assert.Equal(Loc.T("DwgImporter_Title_ImportDwg"), message())
     End Sub
 End Class

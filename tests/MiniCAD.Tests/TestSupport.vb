@@ -55,20 +55,11 @@ Friend Module Ui
                                    If f Is Nothing Then Return
                                    timer.Stop()
                                    timer.Dispose()
-                                   text = String.Join(" ", AllTexts(f))
+                                   text = f.Text
                                    f.DialogResult = answer
                                End Sub
         timer.Start()
         Return Function() text
-    End Function
-
-    Private Iterator Function AllTexts(c As Control) As IEnumerable(Of String)
-        If Not String.IsNullOrEmpty(c.Text) Then Yield c.Text
-        For Each child As Control In c.Controls
-            For Each t In AllTexts(child)
-                Yield t
-            Next
-        Next
     End Function
 
     Friend Function Find(Of T As Control)(root As Control, Optional text As String = Nothing) As T

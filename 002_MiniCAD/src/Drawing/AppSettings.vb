@@ -52,6 +52,8 @@ Namespace MiniCAD.Drawing
         Private _openAiApiKey As String = String.Empty
         Private _suppressNoOpenAiKeyWarning As Boolean = False
         Private _layerPresetsJson As String = String.Empty
+        Private _updateBaseUrl As String = String.Empty
+        Private _openAiBaseUrl As String = String.Empty
         ''' <summary>
         ''' Replaced entirely by a non-blank admin AIPhotoReal/Prompt element; there is no user
         ''' override.
@@ -422,6 +424,34 @@ Namespace MiniCAD.Drawing
             End Get
             Set(value As String)
                 _openAiApiKey = value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Update server address (Updates/BaseUrl in the user file); empty means the built-in
+        ''' address of UpdateChecker.
+        ''' </summary>
+        Public Property UpdateBaseUrl As String
+            Get
+                EnsureLoaded()
+                Return _updateBaseUrl
+            End Get
+            Set(value As String)
+                _updateBaseUrl = value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' OpenAI API address (OpenAI/BaseUrl in the user file); empty means the built-in address
+        ''' of OpenAIImage.
+        ''' </summary>
+        Public Property OpenAiBaseUrl As String
+            Get
+                EnsureLoaded()
+                Return _openAiBaseUrl
+            End Get
+            Set(value As String)
+                _openAiBaseUrl = value
             End Set
         End Property
 
@@ -1235,6 +1265,11 @@ Namespace MiniCAD.Drawing
 
             Dim layerPresetsNode = xdoc.SelectSingleNode("/MiniCADUserSettings/LayerPresets")
             If layerPresetsNode IsNot Nothing Then _layerPresetsJson = layerPresetsNode.InnerText
+
+            Dim updateUrlNode = xdoc.SelectSingleNode("/MiniCADUserSettings/Updates/BaseUrl")
+            If updateUrlNode IsNot Nothing Then _updateBaseUrl = updateUrlNode.InnerText.Trim()
+            Dim openAiUrlNode = xdoc.SelectSingleNode("/MiniCADUserSettings/OpenAI/BaseUrl")
+            If openAiUrlNode IsNot Nothing Then _openAiBaseUrl = openAiUrlNode.InnerText.Trim()
 
             Dim openAiSuppressNode = xdoc.SelectSingleNode("/MiniCADUserSettings/OpenAI/SuppressNoKeyWarning")
             ' The previous value is kept when the text is not a boolean.

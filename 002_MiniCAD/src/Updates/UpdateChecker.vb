@@ -11,7 +11,15 @@ Namespace MiniCAD.Updates
     ''' </summary>
     Module UpdateChecker
 
-        Friend Const UpdateBaseUrl As String = "https://updates.example/update/"
+        Private Const DefaultUpdateBaseUrl As String = "https://updates.example/update/"
+
+        ''' <summary>The update server: AppSettings.UpdateBaseUrl when set, else the built-in address.</summary>
+        Friend ReadOnly Property UpdateBaseUrl As String
+            Get
+                Dim configured = Drawing.AppSettings.UpdateBaseUrl
+                Return If(String.IsNullOrWhiteSpace(configured), DefaultUpdateBaseUrl, configured.TrimEnd("/"c) & "/")
+            End Get
+        End Property
         Private Const PollIntervalMs As Integer = 86400000
         Private Const InitialDelayMs As Integer = 30000
         Private Const VisibilityCheckIntervalMs As Integer = 2000

@@ -1,0 +1,99 @@
+Imports System.IO.Compression
+Imports MiniCAD.Drawing
+Imports MiniCAD.Forms
+Imports MiniCAD.Localization
+Imports MiniCAD.Updates
+
+Public Class UpdateTests
+    Inherits IsolatedUserFolder
+
+    Private ReadOnly _served As String = Path.Combine(UserFolder, "served")
+
+    Public Sub New()
+        Directory.CreateDirectory(_served)
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(UserFolder, "local"))
+    End Sub
+
+    Private Sub Publish(version As String)
+        File.WriteAllText(Path.Combine(_served, "version.json"), "{""version"":""" & version & """,""fileName"":""MiniCAD-" & version & ".zip"",""releaseNotes"":""Nuove quote""}")
+        Using zip = ZipFile.Open(Path.Combine(_served, "MiniCAD-" & version & ".zip"), ZipArchiveMode.Create)
+            Using w As New StreamWriter(zip.CreateEntry("MiniCAD.exe.config").Open())
+                w.Write("<configuration/>")
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A_newer_version_is_shown_and_its_package_is_downloaded_and_staged()
+        Publish("99.1.0")
+        Using server As New StandInServer("updates", $"""{_served}""")
+            AppSettings.UpdateBaseUrl = server.BaseUrl & "update/"
+            Dim header As String = Nothing
+            Ui.WhenShown(Of UpdateNotifyForm)(Sub(f)
+                                                  header = Ui.Find(Of Label)(f, Loc.T("UpdateNotifyForm_Header", "99.1.0"))?.Text
+                                                  Ui.Click(f, Loc.T("UpdateNotifyForm_Btn_Later"))
+                                              End Sub)
+            Using owner As New Form()
+                UpdateChecker.CheckNow(owner)
+            End Using
+            Assert.Equal(Loc.T("UpdateNotifyForm_Header", "99.1.0"), header)
+
+            ' "Update now" downloads the package and stages its files before handing over to the updater.
+            Dim info As New UpdateInfo With {.Version = "99.1.0", .FileName = "MiniCAD-99.1.0.zip"}
+            Dim staged = UpdateApplier.DownloadAndStage(info, Sub(msg) Return)
+            Assert.Equal("<configuration/>", File.ReadAllText(Path.Combine(staged, "MiniCAD.exe.config")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub No_newer_version_or_no_server_says_up_to_date()
+        Publish("0.0.1")
+        Dim captions As New List(Of String)
+        Using server As New StandInServer("updates", $"""{_served}""")
+            AppSettings.UpdateBaseUrl = server.BaseUrl
+            Dim message = Ui.AnswerMessageBox(DialogResult.OK)
+            UpdateChecker.CheckNow(Nothing)
+            captions.Add(message())
+        End Using
+        ' The server is gone now: the check fails and the program says the same.
+        Dim again = Ui.AnswerMessageBox(DialogResult.OK)
+        UpdateChecker.CheckNow(Nothing)
+        captions.Add(again())
+
+        Assert.Equal({Loc.T("UpdateChecker_Title_CheckUpdates"), Loc.T("UpdateChecker_Title_CheckUpdates")}, captions)
+    End Sub
+End Class
+
+Public Class OpenAIImageTests
+    Implements IDisposable
+
+    Private ReadOnly _server As New StandInServer("openai")
+    Private ReadOnly _image As String = Path.Combine(Path.GetTempPath(), "minicad-ai-" & Guid.NewGuid().ToString("N") & ".png")
+
+    Public Sub New()
+        AppSettings.OpenAiBaseUrl = _server.BaseUrl & "v1"
+        Using bmp As New Bitmap(64, 48)
+            bmp.Save(_image)
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _server.Dispose()
+        File.Delete(_image)
+        AppSettings.OpenAiBaseUrl = ""
+    End Sub
+
+    <Fact>
+    Public Sub The_generated_image_comes_back_in_the_asked_size()
+        Using img = New OpenAIImage("chiave").GenerateRenderingAsync("cucina", {_image}, "1024x1536").GetAwaiter().GetResult()
+            Assert.Equal(New Size(1024, 1536), img.Size)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Server_errors_and_missing_images_reach_the_caller()
+        Dim refused = Assert.ThrowsAny(Of Exception)(Sub() Call New OpenAIImage("").GenerateRenderingAsync("cucina", {_image}).GetAwaiter().GetResult())
+        Assert.Contains("API key", refused.Message)
+        Assert.Throws(Of ArgumentException)(Sub() Call New OpenAIImage("chiave").GenerateRenderingAsync("cucina", New String() {}).GetAwaiter().GetResult())
+    End Sub
+End Class
