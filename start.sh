@@ -1,5 +1,6 @@
 #!/bin/bash
 # Starts MiniCAD under Mono (on Xvfb when no display is set) with the stand-ins from stubs/.
+# Arguments go to the program (/ASOFFERTE turns on the offers database mode).
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
@@ -12,6 +13,8 @@ export ProgramW6432="$PWD/stubs"
 mkdir -p stubs/updates/site
 mono stubs/updates/bin/Debug/net48/UpdateServer.exe 18731 stubs/updates/site & pids=$!
 mono stubs/openai/bin/Debug/net48/ImagesServer.exe 18732 & pids="$pids $!"
+# SQL Server on 127.0.0.1,14330: databases in stubs/sqlserver/data, created from 002_MiniCAD/src/Database.
+mono stubs/sqlserver/bin/Debug/net48/SqlServerStandIn.exe 14330 stubs/sqlserver/data 002_MiniCAD/src/Database & pids="$pids $!"
 trap 'kill $pids 2>/dev/null' EXIT
 # Point the program's settings at them unless the user file already names other addresses.
 python3 - <<'PY'
@@ -30,7 +33,7 @@ PY
 
 exe=002_MiniCAD/src/bin/Debug/net48/MiniCAD.exe
 if [ -z "${DISPLAY:-}" ]; then
-  xvfb-run -a -s "-screen 0 1400x900x24" mono "$exe"
+  xvfb-run -a -s "-screen 0 1400x900x24" mono "$exe" "$@"
 else
-  mono "$exe"
+  mono "$exe" "$@"
 fi

@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 Friend Class StandInServer
     Implements IDisposable
 
-    Private ReadOnly _process As Process
+    Private _process As Process
     Public ReadOnly Port As Integer
 
     Public Sub New(project As String, Optional extraArgs As String = "")
@@ -13,7 +13,7 @@ Friend Class StandInServer
         probe.Start()
         Port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Dim exe = Directory.GetFiles(Path.Combine(Ui.RepoRoot(), "stubs", project, "bin"), "*Server.exe", SearchOption.AllDirectories).First()
+        Dim exe = Directory.GetFiles(Path.Combine(Ui.RepoRoot(), "stubs", project, "bin"), "*.exe", SearchOption.AllDirectories).First()
         _process = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {Port} {extraArgs}") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         ' The server prints one line once it listens.
         _process.StandardOutput.ReadLine()
@@ -26,7 +26,9 @@ Friend Class StandInServer
     End Property
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If _process Is Nothing Then Return
         If Not _process.HasExited Then _process.Kill()
         _process.Dispose()
+        _process = Nothing
     End Sub
 End Class

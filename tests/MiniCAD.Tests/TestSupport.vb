@@ -22,7 +22,11 @@ Public MustInherit Class IsolatedUserFolder
         End Get
     End Property
 
+    Protected Overridable Sub Cleanup()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        Cleanup()
         Try
             Directory.Delete(UserFolder, True)
         Catch

@@ -38,7 +38,7 @@ Namespace MiniCAD.Commands
         End Sub
 
         Public Sub PrintFromDrawing(owner As IWin32Window, canvas As DrawingCanvas)
-            ShowReport(owner, Function() CollectFromDrawing(canvas.Document, canvas))
+            ShowReport(owner, Function() CollectFromDrawing(canvas))
         End Sub
 
         Private Sub ShowReport(owner As IWin32Window, collect As Func(Of DataSet))
@@ -92,7 +92,7 @@ Namespace MiniCAD.Commands
         ''' (CreaOffertaCommand.CollectArticoli), each priced from the catalog; a model missing from
         ''' the catalog is listed with its name only.
         ''' </summary>
-        Friend Function CollectFromDrawing(document As DrawingDocument, canvas As DrawingCanvas) As DataSet
+        Friend Function CollectFromDrawing(canvas As DrawingCanvas) As DataSet
             Dim order As New List(Of String)()
             Dim chapters As New Dictionary(Of String, CreaOffertaCommand.CapitoloAgg)(StringComparer.OrdinalIgnoreCase)
             Call New CreaOffertaCommand(canvas).CollectArticoli(order, chapters)
@@ -121,7 +121,7 @@ Namespace MiniCAD.Commands
                 Next
             End Using
             Dim header As New OfferteRepository.OfferPrintHeader With {
-                .Numero = Path.GetFileNameWithoutExtension(If(document.FileName, "")), .Oggetto = .Numero}
+                .Numero = Path.GetFileNameWithoutExtension(If(canvas.Document.FileName, "")), .Oggetto = .Numero}
             Return BuildData(header, articles)
         End Function
 

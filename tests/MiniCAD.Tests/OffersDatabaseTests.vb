@@ -1,0 +1,127 @@
+Imports System.Data
+Imports System.Data.SqlClient
+Imports MiniCAD.Commands
+Imports MiniCAD.Drawing
+Imports MiniCAD.Entities
+Imports MiniCADLicensing
+
+''' <summary>The offers database on the SQL Server stand-in, created from the schema the program ships.</summary>
+Public Class OffersDatabaseTests
+    Inherits IsolatedUserFolder
+
+    Private ReadOnly _server As New StandInServer("sqlserver", $"""{Path.Combine(Path.GetTempPath(), "minicad-sql-" & Guid.NewGuid().ToString("N"))}"" ""{Path.Combine(Ui.RepoRoot(), "002_MiniCAD", "src", "Database")}""")
+
+    Private ReadOnly Property ConnectionString As String
+        Get
+            Return $"Server=127.0.0.1,{_server.Port};Database=AsOfferte;User Id=minicad;Password=minicad;Pooling=false"
+        End Get
+    End Property
+
+    Protected Overrides Sub Cleanup()
+        _server.Dispose()
+    End Sub
+
+    Private Function Open() As SqlConnection
+        Dim conn As New SqlConnection(ConnectionString)
+        conn.Open()
+        Return conn
+    End Function
+
+    ''' <summary>A catalog article, an offer "Sole" with chapter "Cucina" holding it twice (P1) and an unknown model.</summary>
+    Private Function CreateOffer(conn As SqlConnection) As Integer
+        Using cmd As New SqlCommand("INSERT INTO Articoli (Father, Modello, db_Italiano, Marca, L01_PrezzoUnit, AcadBlk2D) VALUES (0, @m, @d, @b, @p, @blk)", conn)
+            cmd.Parameters.AddWithValue("@m", "FRY-40")
+            cmd.Parameters.AddWithValue("@d", "Friggitrice 40 l")
+            cmd.Parameters.AddWithValue("@b", "Acme")
+            cmd.Parameters.AddWithValue("@p", 1200.5)
+            cmd.Parameters.AddWithValue("@blk", "B2D_FRY.dwg")
+            cmd.ExecuteNonQuery()
+        End Using
+        Using tx = conn.BeginTransaction()
+            Dim offer = OfferteRepository.InsertOffer(conn, tx, 0, "Offerta 7", New OfferteRepository.OfferHeaderInfo With {.RagioneSociale = "Ristorante Sole"})
+            Dim chapter = OfferteRepository.InsertChapter(conn, tx, offer, "Cucina", 1)
+            Dim idx As Integer
+            Assert.True(OfferteRepository.InsertArticolo(conn, tx, chapter, 1, "P1", "FRY-40", "B2D_FRY", 2, idx))
+            Assert.False(OfferteRepository.InsertArticolo(conn, tx, chapter, 2, "", "NOPE", "B2D_NOPE", 1, idx))
+            tx.Commit()
+            Return offer
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Offer_chapters_positions_and_prices_are_kept()
+        Using conn = Open()
+            Dim offer = CreateOffer(conn)
+
+            Assert.Contains(OfferteRepository.GetFolders(conn), Function(f) f.Idx = offer)
+            Assert.Equal("Ristorante Sole", OfferteRepository.GetOfferHeaderForPrint(conn, offer).RagioneSociale)
+            Dim articles = OfferteRepository.GetArticlesForPrintFromOffer(conn, offer)
+            Assert.Equal({"FRY-40", "B2D_NOPE"}, articles.Select(Function(a) a.Modello))
+            Dim fryer = articles(0)
+            Assert.Equal("Cucina", fryer.CapNome)
+            Assert.Equal("Friggitrice 40 l", fryer.DescBreve)
+            Assert.Equal(2.0, fryer.Quantita)
+            Assert.Equal(1200.5, fryer.L01PrezzoUnit)
+            ' The price with processing starts at the list price, and the total is price x quantity.
+            Assert.Equal(2401.0, fryer.PrezzoTotConLavorazioni)
+
+            Dim rows = OfferteRepository.GetArticlesForOffer(conn, offer)
+            Using tx = conn.BeginTransaction()
+                OfferteRepository.AppendPosizione(conn, tx, rows(0).ArticoloIdx, "P2")
+                OfferteRepository.AppendPosizione(conn, tx, rows(1).ArticoloIdx, "P3")
+                tx.Commit()
+            End Using
+            Assert.Equal({"P1, P2", "P3"}, OfferteRepository.GetArticlesForOffer(conn, offer).Select(Function(a) a.Posizione))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Deleting_a_chapter_removes_its_articles_and_a_rollback_keeps_them()
+        Using conn = Open()
+            Dim offer = CreateOffer(conn)
+            Dim chapter = OfferteRepository.GetChaptersForOffer(conn, offer).Single()
+            Using tx = conn.BeginTransaction()
+                OfferteRepository.DeleteChapter(conn, tx, chapter.ChapterIdx)
+                tx.Rollback()
+            End Using
+            Assert.Equal(2, OfferteRepository.GetArticlesForOffer(conn, offer).Count)
+
+            Using tx = conn.BeginTransaction()
+                OfferteRepository.DeleteChapter(conn, tx, chapter.ChapterIdx)
+                tx.Commit()
+            End Using
+            Assert.Empty(OfferteRepository.GetArticlesForOffer(conn, offer))
+            Assert.Empty(OfferteRepository.GetChaptersForOffer(conn, offer))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Print_offer_collects_the_offer_from_the_database_and_the_drawing_from_the_catalog()
+        Dim offer As Integer
+        Using conn = Open()
+            offer = CreateOffer(conn)
+        End Using
+        AppSettings.SaveAsOfferteConnectionProfile("prova", ConnectionString)
+
+        Dim fromDb = OffertaReportPrinter.CollectFromDatabase(offer)
+        Assert.Equal("Ristorante Sole", fromDb.Tables("Offerta").Rows(0)("RagioneSociale"))
+        Assert.Equal({"FRY-40", "B2D_NOPE"}, fromDb.Tables("Articoli").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Modello"))))
+
+        Dim canvas As New DrawingCanvas()
+        For i = 1 To 3
+            canvas.Document.AddEntity(New BlockReference("B2D_FRY", New PointF(i * 100, 0)) With {.Layer = CreaOffertaCommand.ArticleLayer, .Attributes = {"FRY-40", "", "", "P" & i, "Cucina"}})
+        Next
+        Dim fromDrawing = OffertaReportPrinter.CollectFromDrawing(canvas)
+        Dim row = fromDrawing.Tables("Articoli").Rows.Cast(Of DataRow)().Single()
+        Assert.Equal("Friggitrice 40 l", row("DescBreve"))
+        Assert.Equal(3.0, row("Quantita"))
+        Assert.Equal(3601.5, row("L01PrezzoTot"))
+        Assert.Equal("Cucina", row("CapNome"))
+    End Sub
+
+    <Fact>
+    Public Sub A_missing_database_server_gives_an_error()
+        _server.Dispose()
+        Assert.ThrowsAny(Of SqlException)(Sub() Open())
+    End Sub
+End Class
