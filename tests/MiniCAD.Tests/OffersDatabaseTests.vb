@@ -3,6 +3,7 @@ Imports System.Data.SqlClient
 Imports MiniCAD.Commands
 Imports MiniCAD.Drawing
 Imports MiniCAD.Entities
+Imports MiniCAD.Forms
 Imports MiniCADLicensing
 
 ''' <summary>The offers database on the SQL Server stand-in, created from the schema the program ships.</summary>
@@ -123,5 +124,55 @@ Public Class OffersDatabaseTests
     Public Sub A_missing_database_server_gives_an_error()
         _server.Dispose()
         Assert.ThrowsAny(Of SqlException)(Sub() Open())
+    End Sub
+End Class
+
+''' <summary>The offers manager's grid (DevExpress stand-in) on an offer of the SQL Server stand-in.</summary>
+Public Class OffersManagerTests
+    Inherits IsolatedUserFolder
+
+    Private ReadOnly _server As New StandInServer("sqlserver", $"""{Path.Combine(Path.GetTempPath(), "minicad-sql-" & Guid.NewGuid().ToString("N"))}"" ""{Path.Combine(Ui.RepoRoot(), "002_MiniCAD", "src", "Database")}""")
+
+    Protected Overrides Sub Cleanup()
+        _server.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub An_open_offer_shows_chapter_header_and_article_rows_with_their_rules()
+        Dim cs = $"Server=127.0.0.1,{_server.Port};Database=AsOfferte;User Id=minicad;Password=minicad;Pooling=false"
+        Dim offer As Integer
+        Using conn As New SqlConnection(cs)
+            conn.Open()
+            Using tx = conn.BeginTransaction()
+                offer = OfferteRepository.InsertOffer(conn, tx, 0, "Offerta Sole")
+                Dim chapter = OfferteRepository.InsertChapter(conn, tx, offer, "Cucina", 1)
+                Dim idx As Integer
+                OfferteRepository.InsertArticolo(conn, tx, chapter, 1, "P1", "FRY-40", "B2D_FRY", 2, idx)
+                tx.Commit()
+            End Using
+        End Using
+        AppSettings.SaveAsOfferteConnectionProfile("prova", cs)
+
+        Using manager As New OfferteManagerForm()
+            manager.Show()
+            GetType(OfferteManagerForm).GetMethod("LoadOfferIntoTab", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(manager, {offer, "Offerta Sole"})
+            Dim grid = Ui.Find(Of DevExpress.XtraGrid.GridControl)(manager)
+            Assert.NotNull(grid)
+            Dim texts = grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) Convert.ToString(c.FormattedValue)))).ToList()
+            ' Chapter row (no price shown), the header row with the column captions, then the article.
+            Assert.Equal(3, texts.Count)
+            Assert.StartsWith("Cucina|", texts(0))
+            Assert.EndsWith("||", texts(0))
+            Assert.Contains(Localization.Loc.T("OfferteManagerForm_Col_PrezzoUnitario"), texts(1))
+            Assert.StartsWith("P1|B2D_FRY|", texts(2))
+            Assert.EndsWith("|2.00", texts(2).Replace(",", "."))
+
+            ' On an article only the position and the quantity can be edited.
+            grid.CurrentCell = grid.Rows(2).Cells(1)
+            Assert.False(grid.BeginEdit(False))
+            grid.CurrentCell = grid.Rows(2).Cells(4)
+            Assert.True(grid.BeginEdit(False))
+            grid.CancelEdit()
+        End Using
     End Sub
 End Class
