@@ -100,7 +100,8 @@ Namespace DevExpress.XtraReports.UI
         End Sub
 
         Public Sub ShowPreviewDialog()
-            Using f As New ReportWindow(_report, False)
+            Using f As New Form()
+                ReportView.Fill(f, _report, False)
                 f.ShowDialog()
             End Using
         End Sub
@@ -110,19 +111,15 @@ Namespace DevExpress.XtraReports.UI
     End Class
 
     ''' <summary>The plain window of the stand-in: the report's name, its paper and the bound data.</summary>
-    Friend Class ReportWindow
-        Inherits Form
+    Friend Module ReportView
 
-        Friend ReadOnly Report As XtraReport
-
-        Friend Sub New(report As XtraReport, designer As Boolean)
-            Me.Report = report
-            Text = If(designer, ReportLocalizer.GetString(ReportStringId.Designer_Caption) & " - ", "") & report.DisplayName
-            Size = New Size(900, 650)
-            StartPosition = FormStartPosition.CenterParent
+        Friend Sub Fill(host As Form, report As XtraReport, designer As Boolean)
+            host.Text = If(designer, ReportLocalizer.GetString(ReportStringId.Designer_Caption) & " - ", "") & report.DisplayName
+            host.Size = New Size(900, 650)
+            host.StartPosition = FormStartPosition.CenterParent
             Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False,
                                                .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.AllCells}
-            Dim header As New Label With {.Dock = DockStyle.Top, .Height = 48, .Font = New Font(Font.FontFamily, 12, FontStyle.Bold),
+            Dim header As New Label With {.Dock = DockStyle.Top, .Height = 48, .Font = New Font(host.Font.FontFamily, 12, FontStyle.Bold),
                                           .Text = report.DisplayName & "  (" & report.PaperKind.ToString() & ")"}
             Dim sql = TryCast(report.DataSource, DevExpress.DataAccess.Sql.SqlDataSource)
             If sql IsNot Nothing Then
@@ -131,24 +128,23 @@ Namespace DevExpress.XtraReports.UI
                 grid.DataSource = report.DataSource
                 grid.DataMember = report.DataMember
             End If
-            Controls.Add(grid)
-            Controls.Add(header)
+            host.Controls.Add(grid)
+            host.Controls.Add(header)
             If designer Then
                 Dim tools As New ToolStrip With {.Dock = DockStyle.Top}
                 Dim save As New ToolStripButton(ReportLocalizer.GetString(ReportStringId.Toolbar_SaveFile))
-                AddHandler save.Click, Sub() SaveReport()
+                AddHandler save.Click, Sub()
+                                           Using dlg As New SaveFileDialog With {.Filter = "Report (*.repx)|*.repx", .InitialDirectory = Environment.CurrentDirectory,
+                                                                                 .FileName = report.DisplayName & ".repx"}
+                                               If dlg.ShowDialog(host) = DialogResult.OK Then report.SaveLayoutToXml(dlg.FileName)
+                                           End Using
+                                       End Sub
                 tools.Items.Add(save)
-                Controls.Add(tools)
+                host.Controls.Add(tools)
             End If
         End Sub
 
-        Private Sub SaveReport()
-            Using dlg As New SaveFileDialog With {.Filter = "Report (*.repx)|*.repx", .InitialDirectory = Environment.CurrentDirectory,
-                                                  .FileName = Report.DisplayName & ".repx"}
-                If dlg.ShowDialog(Me) = DialogResult.OK Then Report.SaveLayoutToXml(dlg.FileName)
-            End Using
-        End Sub
-    End Class
+    End Module
 End Namespace
 
 Namespace DevExpress.XtraReports.UserDesigner
@@ -158,11 +154,7 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Property SaveState As Boolean = True
 
         Public Sub OpenReport(report As XtraReport, lookAndFeel As DevExpress.LookAndFeel.UserLookAndFeel)
-            Dim window As New ReportWindow(report, True) With {.TopLevel = False, .FormBorderStyle = FormBorderStyle.None, .Dock = DockStyle.Fill}
-            Text = window.Text
-            Size = window.Size
-            Controls.Add(window)
-            window.Show()
+            ReportView.Fill(Me, report, True)
         End Sub
     End Class
 End Namespace
