@@ -36,6 +36,34 @@ Public Class DwgTests
     End Sub
 
     <Fact>
+    Public Sub A_title_block_picked_from_its_folder_is_placed_in_the_drawing()
+        Dim folder = Path.Combine(_dir, "cartigli")
+        Directory.CreateDirectory(folder)
+        Dim source As New DrawingDocument()
+        source.AddEntity(New LineEntity(New PointF(0, 0), New PointF(420, 0)))
+        source.AddEntity(New LineEntity(New PointF(420, 0), New PointF(420, 297)))
+        Assert.True(DrawingExporter.ExportDwg(source.Entities, source, Path.Combine(folder, "A3.dwg"), Nothing))
+        AppSettings.CartigliBasePath = folder
+
+        Dim canvas As New DrawingCanvas()
+        Dim cmd As New MiniCAD.Commands.InsertCartiglioCommand(canvas)
+        Ui.WhenShown(Of MiniCAD.Forms.CartiglioSelectorForm)(
+            Sub(f)
+                Dim list = Ui.Find(Of ListView)(f)
+                list.Items(0).Selected = True
+                Ui.Click(f, Loc.T("DwgFileBrowserForm_Btn_Select"))
+            End Sub)
+        canvas.ActivateCommand(cmd)
+        Dim click As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
+        cmd.OnMouseDown(click, New PointF(1000, 500))
+        cmd.OnMouseDown(click, New PointF(1000, 500))
+
+        Dim placed = canvas.Document.Entities.OfType(Of BlockReference)().Single()
+        Assert.Equal(New PointF(1000, 500), placed.InsertionPoint)
+        Assert.Equal(2, placed.Definition.Entities.Count)
+    End Sub
+
+    <Fact>
     Public Sub A_dwg_the_converter_cannot_read_gives_the_importers_message()
         Dim dwg = Path.Combine(_dir, "rotto.dwg")
         File.WriteAllText(dwg, "AC1032" & New String("x"c, 200))
