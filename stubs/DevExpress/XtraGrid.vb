@@ -213,6 +213,8 @@ Namespace DevExpress.XtraGrid.Views.Grid
                 _grid.DefaultCellStyle.WrapMode = DataGridViewTriState.True
                 _grid.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.AllCells
             End If
+            ' Room for the larger fonts the row style event may set.
+            _grid.RowTemplate.Height = _grid.Font.Height * 2
         End Sub
 
         Private Function ColumnAt(index As Integer) As GridColumn

@@ -19,11 +19,13 @@ Friend Class OffertaLinkPickerDialog
         Public Property Nome As String = ""
     End Class
 
+    Private _selectedTag As LinkNodeTag
+
     ''' <summary>Idx of the selected offer folder (Father=0). Returns 0 if nothing is selected.</summary>
     Public ReadOnly Property SelectedOfferIdx() As Integer
         Get
             ' A missing selection, a root node or a part node all yield 0.
-            Dim tag = TryCast(_tree.SelectedNode?.Tag, LinkNodeTag)
+            Dim tag = _selectedTag
             Return If(tag IsNot Nothing AndAlso tag.IsOffer, tag.Idx, 0)
         End Get
     End Property
@@ -31,7 +33,7 @@ Friend Class OffertaLinkPickerDialog
     ''' <summary>Name of the selected offer folder. Empty string if nothing is selected.</summary>
     Public ReadOnly Property SelectedOfferName() As String
         Get
-            Dim tag = TryCast(_tree.SelectedNode?.Tag, LinkNodeTag)
+            Dim tag = _selectedTag
             Return If(tag IsNot Nothing AndAlso tag.IsOffer, tag.Nome, "")
         End Get
     End Property
@@ -64,6 +66,9 @@ Friend Class OffertaLinkPickerDialog
         AddHandler _tree.AfterSelect,
             Sub(s, e)
                 Dim tag = TryCast(_tree.SelectedNode?.Tag, LinkNodeTag)
+                ' Kept apart from the tree: under Mono the tree loses its selection when the
+                ' dialog closes, before the caller reads the choice.
+                _selectedTag = tag
                 ' The connect button tracks the selection. It starts disabled, so OK can only
                 ' return an offer folder.
                 _btnOk.Enabled = tag IsNot Nothing AndAlso tag.IsOffer
