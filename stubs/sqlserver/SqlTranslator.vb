@@ -1,6 +1,6 @@
 ' Part of the SQL Server stand-in: turns the T-SQL that MiniCAD's own SQL uses into SQLite SQL
 ' (TOP n, OUTPUT INSERTED/DELETED, ISNULL, LEN, GETDATE, NEWID, SCOPE_IDENTITY, N'' literals,
-' string concatenation with +, table hints, SET NOCOUNT, INFORMATION_SCHEMA.COLUMNS, sys.tables,
+' string concatenation with +, table hints, the SET options the client sends, INFORMATION_SCHEMA.COLUMNS, sys.tables,
 ' multi-column ALTER TABLE ADD, IDENTITY columns, case-insensitive text columns, IF EXISTS ... ELSE).
 ' Bracketed names such as [Offerte\Articoli] are valid SQLite as they are.
 Imports System.Globalization
@@ -19,7 +19,7 @@ Friend Module SqlTranslator
 
     Public Function Translate(sql As String) As String
         Dim s = sql
-        s = Regex.Replace(s, "\bSET\s+NOCOUNT\s+(ON|OFF)\s*;?", "", Opts)
+        s = Regex.Replace(s, "\bSET\s+(NOCOUNT|FMTONLY|NO_BROWSETABLE)\s+(ON|OFF)\s*;?", "", Opts)
         s = Regex.Replace(s, "\bWITH\s*\(\s*(NOLOCK|UPDLOCK|HOLDLOCK|ROWLOCK|READPAST|TABLOCK)(\s*,\s*(NOLOCK|UPDLOCK|HOLDLOCK|ROWLOCK|READPAST|TABLOCK))*\s*\)", "", Opts)
         s = Regex.Replace(s, "(?<![\w'])N'", "'")
         s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", Opts)

@@ -330,7 +330,7 @@ Friend Class TdsSession
         End While
         Dim columns As New List(Of TdsColumn)
         For i = 0 To reader.FieldCount - 1
-            columns.Add(TdsColumn.For(reader.GetName(i), declaredTypes(i), rows.Select(Function(r) r(i)), identity(i)))
+            columns.Add(TdsColumn.For(reader.GetName(i), declaredTypes(i), rows.Select(Function(r) r(i)), identity(i), declaredTypes(i).Length > 0))
         Next
         Dim meta As New List(Of Byte)(BitConverter.GetBytes(CUShort(columns.Count)))
         For Each c In columns

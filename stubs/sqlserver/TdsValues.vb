@@ -87,6 +87,15 @@ Friend Module TdsValues
                 If data Is Nothing Then Return DBNull.Value
                 If Not isText Then Return data
                 Return If(type = &HE7 OrElse type = &HEF, Encoding.Unicode.GetString(data), Encoding.GetEncoding(1252).GetString(data))
+            Case &H63, &H23, &H22
+                ' ntext, text, image: the client sends a long statement text as ntext.
+                pos += 4 ' maximum length
+                If type <> &H22 Then pos += 5 ' collation
+                Dim len = BitConverter.ToInt32(b, pos) : pos += 4
+                If len = -1 Then Return DBNull.Value
+                pos += len
+                If type = &H22 Then Return b.Skip(pos - len).Take(len).ToArray()
+                Return If(type = &H63, Encoding.Unicode, Encoding.GetEncoding(1252)).GetString(b, pos - len, len)
         End Select
         Throw New NotSupportedException("Parameter type 0x" & type.ToString("X2") & " is not supported by this stand-in.")
     End Function
@@ -159,8 +168,10 @@ Friend Class TdsColumn
 
     Private _identity As Boolean
 
-    Public Shared Function [For](name As String, declared As String, values As IEnumerable(Of Object), identity As Boolean) As TdsColumn
-        Dim c As New TdsColumn With {._name = name, ._identity = identity}
+    Private _writable As Boolean
+
+    Public Shared Function [For](name As String, declared As String, values As IEnumerable(Of Object), identity As Boolean, isTableColumn As Boolean) As TdsColumn
+        Dim c As New TdsColumn With {._name = name, ._identity = identity, ._writable = isTableColumn AndAlso Not identity}
         Dim t = If(declared, "").ToUpperInvariant()
         If t.Contains("(") Then
             Dim args = t.Substring(t.IndexOf("("c) + 1).TrimEnd(")"c).Split(","c)
@@ -198,8 +209,9 @@ Friend Class TdsColumn
     End Function
 
     Public Function Metadata() As Byte()
-        ' User type, then flags: nullable, plus identity for an identity column.
-        Dim b As New List(Of Byte) From {0, 0, 0, 0, CByte(If(_identity, &H11, 1)), 0}
+        ' User type, then flags: nullable, plus identity for an identity column, and updatability
+        ' "unknown" (bit 3) for the other table columns so they are not read-only; expressions stay read-only.
+        Dim b As New List(Of Byte) From {0, 0, 0, 0, CByte(If(_identity, &H11, If(_writable, &H9, 1))), 0}
         Select Case _kind
             Case Kind.Int : b.AddRange({&H26, 4})
             Case Kind.BigInt : b.AddRange({&H26, 8})

@@ -121,6 +121,26 @@ Public Class OffersDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub A_catalog_article_is_copied_into_another_family_with_a_new_model()
+        Using conn = Open()
+            Dim family = AsOfferteRepository.InsertFamiglia(conn, 0, "Forni")
+            Dim source = AsOfferteRepository.InsertArticolo(conn, family, "OVEN-1", 0, "B2D_OVEN.dwg")
+            Dim extras = AsOfferteRepository.InsertFamiglia(conn, family, "Extra")
+            Dim copy = AsOfferteRepository.InsertArticolo(conn, extras, "OVEN-1X", source)
+
+            Assert.NotEqual(source, copy)
+            Using cmd As New SqlCommand("SELECT Father, Modello, AcadBlk2D FROM Articoli WHERE Idx = @i", conn)
+                cmd.Parameters.AddWithValue("@i", copy)
+                Using r = cmd.ExecuteReader()
+                    Assert.True(r.Read())
+                    Assert.Equal({CObj(extras), "OVEN-1X", "B2D_OVEN.dwg"}, {r(0), r(1), r(2)})
+                End Using
+            End Using
+            Assert.Equal("Forni\Extra", AsOfferteRepository.GetExtraFolderPath(conn, extras))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub A_missing_database_server_gives_an_error()
         _server.Dispose()
         Assert.ThrowsAny(Of SqlException)(Sub() Open())
