@@ -2158,7 +2158,7 @@ Public Class DxfReader
                 firstOrNone(ri2list(ri, "lump")), "lump")
             For Each lump In lumps
                 Dim shells As List(Of Integer) = followNext(
-                    firstOrNone(ri2list(lump, "shellIdx")), "shell")
+                    firstOrNone(ri2list(lump, "shell")), "shell")
                 For Each shellIdx In shells
                     Dim faces As List(Of Integer) = followNext(
                         firstOrNone(ri2list(shellIdx, "face")), "face")
