@@ -36,6 +36,22 @@ Public Class DwgTests
     End Sub
 
     <Fact>
+    Public Sub A_real_dwg_opens_with_its_layers_on_and_its_entities_in_place()
+        Dim dwg = Path.Combine(_dir, "entities-2d.dwg")
+        File.Copy(Path.Combine(Ui.RepoRoot(), "tests", "MiniCAD.Tests", "Data", "entities-2d.dwg"), dwg)
+        Dim opened As New DrawingDocument()
+
+        Assert.True(New DwgImporter().Import(dwg, opened, Nothing))
+
+        Dim line = opened.Entities.OfType(Of LineEntity)().Single()
+        Assert.Equal({New PointF(2, 3), New PointF(3, 4)}, {line.StartPoint, line.EndPoint})
+        Assert.Equal(New PointF(3, 1), opened.Entities.OfType(Of CircleEntity)().Single().Center)
+        Assert.True(opened.Layers("0").IsVisible)
+        Assert.True(opened.Layers("Defpoints").IsVisible)
+        Assert.All(opened.Entities, Sub(e) Assert.True(opened.Layers(e.Layer).IsVisible))
+    End Sub
+
+    <Fact>
     Public Sub A_title_block_picked_from_its_folder_is_placed_in_the_drawing()
         Dim folder = Path.Combine(_dir, "cartigli")
         Directory.CreateDirectory(folder)
