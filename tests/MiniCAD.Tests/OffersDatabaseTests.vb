@@ -157,25 +157,53 @@ Public Class OffersManagerTests
         _server.Dispose()
     End Sub
 
-    <Fact>
-    Public Sub An_open_offer_shows_chapter_header_and_article_rows_with_their_rules()
-        Dim cs = $"Server=127.0.0.1,{_server.Port};Database=AsOfferte;User Id=minicad;Password=minicad;Pooling=false"
+    Private ReadOnly Property ConnectionString As String
+        Get
+            Return $"Server=127.0.0.1,{_server.Port};Database=AsOfferte;User Id=minicad;Password=minicad;Pooling=false"
+        End Get
+    End Property
+
+    ''' <summary>Offer "Offerta Sole" (chapter "Cucina", article P1 FRY-40 x2) under <paramref name="father"/>; the offers profile points at it.</summary>
+    Private Function CreateOffer(Optional father As Integer = 0) As Integer
         Dim offer As Integer
-        Using conn As New SqlConnection(cs)
+        Using conn As New SqlConnection(ConnectionString)
             conn.Open()
             Using tx = conn.BeginTransaction()
-                offer = OfferteRepository.InsertOffer(conn, tx, 0, "Offerta Sole")
+                offer = OfferteRepository.InsertOffer(conn, tx, father, "Offerta Sole")
                 Dim chapter = OfferteRepository.InsertChapter(conn, tx, offer, "Cucina", 1)
                 Dim idx As Integer
                 OfferteRepository.InsertArticolo(conn, tx, chapter, 1, "P1", "FRY-40", "B2D_FRY", 2, idx)
                 tx.Commit()
             End Using
         End Using
-        AppSettings.SaveAsOfferteConnectionProfile("prova", cs)
+        AppSettings.SaveAsOfferteConnectionProfile("prova", ConnectionString)
+        Return offer
+    End Function
+
+    ''' <summary>A part (folder of offers) of the offers tree.</summary>
+    Private Function CreatePart(name As String) As Integer
+        Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand("INSERT INTO [Offerte] (Father, Type, Nome) OUTPUT INSERTED.Idx VALUES (0, @t, @n)", conn)
+            conn.Open()
+            cmd.Parameters.AddWithValue("@t", OfferteRepository.PartType)
+            cmd.Parameters.AddWithValue("@n", name)
+            Return CInt(cmd.ExecuteScalar())
+        End Using
+    End Function
+
+    Private Function Offers() As List(Of OfferteRepository.OffertaFolder)
+        Using conn As New SqlConnection(ConnectionString)
+            conn.Open()
+            Return OfferteRepository.GetFolders(conn)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub An_open_offer_shows_chapter_header_and_article_rows_with_their_rules()
+        Dim offer = CreateOffer()
 
         Using manager As New OfferteManagerForm()
             manager.Show()
-            GetType(OfferteManagerForm).GetMethod("LoadOfferIntoTab", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(manager, {offer, "Offerta Sole"})
+            Ui.CallPrivate(manager, "LoadOfferIntoTab", offer, "Offerta Sole")
             Dim grid = Ui.Find(Of DevExpress.XtraGrid.GridControl)(manager)
             Assert.NotNull(grid)
             Dim texts = grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) Convert.ToString(c.FormattedValue)))).ToList()
@@ -194,5 +222,73 @@ Public Class OffersManagerTests
             Assert.True(grid.BeginEdit(False))
             grid.CancelEdit()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Save_as_copies_header_chapters_and_articles_under_the_same_father()
+        Dim folder = CreatePart("Ristoranti")
+        Dim offer = CreateOffer(folder)
+        Ui.UseAsOfferte()
+
+        Using manager As New OfferteManagerForm()
+            manager.Show()
+            Ui.CallPrivate(manager, "LoadOfferIntoTab", offer, "Offerta Sole")
+            Ui.WhenShown(Of Form)(Sub(f) Ui.Click(f, "OK"), Localization.Loc.T("OfferteManagerForm_Input_SaveAsTitle"))
+            Dim message = Ui.AnswerMessageBox(DialogResult.OK)
+            Ui.CallPrivate(manager, "OnSaveAs", Nothing, EventArgs.Empty)
+            Assert.Equal(Localization.Loc.T("OfferteManagerForm_Title"), message())
+        End Using
+
+        Dim copy = Offers().Single(Function(o) o.Nome = "Offerta Sole - copia")
+        Assert.Equal(folder, copy.Father)
+        Using conn As New SqlConnection(ConnectionString)
+            conn.Open()
+            Assert.Equal("Cucina", OfferteRepository.GetChaptersForOffer(conn, copy.Idx).Single().Nome)
+            Dim article = OfferteRepository.GetArticlesForOffer(conn, copy.Idx).Single()
+            Assert.Equal({"P1", "B2D_FRY", "2"}, {article.Posizione, article.Modello, CStr(article.Quantita)})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A_new_offer_is_stored_under_the_folder_picked_in_the_dialog()
+        Dim folder = CreatePart("Ristoranti")
+        AppSettings.SaveAsOfferteConnectionProfile("prova", ConnectionString)
+        Ui.UseAsOfferte()
+
+        Using manager As New OfferteManagerForm()
+            manager.Show()
+            Ui.WhenShown(Of CreaOffertaDialog)(
+                Sub(f)
+                    Dim tree = Ui.Find(Of TreeView)(f)
+                    tree.SelectedNode = tree.Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Ristoranti")
+                    Ui.Click(f, Localization.Loc.T("CreaOffertaDialog_Button_Create"))
+                End Sub)
+            Ui.CallPrivate(manager, "OnNewOffer", Nothing, EventArgs.Empty)
+        End Using
+
+        Assert.Equal(folder, Offers().Single().Father)
+    End Sub
+
+    <Fact>
+    Public Sub Print_offer_uses_the_report_saved_by_the_designer()
+        Dim offer = CreateOffer()
+        Directory.CreateDirectory(ReportDesigner.CustomReportsFolder)
+        Dim designed As New DevExpress.XtraReports.UI.XtraReport With {.DisplayName = "Offerta", .PaperKind = DevExpress.Drawing.Printing.DXPaperKind.A4}
+        designed.SaveLayoutToXml(Path.Combine(ReportDesigner.CustomReportsFolder, "Offerta.repx"))
+        Dim header As String = Nothing, rows As Integer
+        Ui.WhenShown(Of Form)(
+            Sub(f)
+                header = Ui.Find(Of Label)(f).Text
+                rows = Ui.Find(Of DataGridView)(f).Rows.Count
+                f.Close()
+            End Sub)
+        Dim canvas As New DrawingCanvas()
+        canvas.Document.FileName = Path.Combine(UserFolder, "sole.mcd")
+        OffertaLink.Save(canvas.Document.FileName, offer, "Offerta Sole")
+
+        OffertaReportPrinter.PrintFromDatabase(Nothing, canvas)
+
+        Assert.Contains("(A4)", header)
+        Assert.Equal(1, rows)
     End Sub
 End Class

@@ -37,11 +37,11 @@ End Class
 ''' <summary>Drives the program's modal windows the way a user would.</summary>
 Friend Module Ui
 
-    ''' <summary>Runs <paramref name="action"/> on the first visible form of type T, polling from the UI loop.</summary>
-    Friend Sub WhenShown(Of T As Form)(action As Action(Of T))
+    ''' <summary>Runs <paramref name="action"/> on the first visible form of type T (with that caption, if given), polling from the UI loop.</summary>
+    Friend Sub WhenShown(Of T As Form)(action As Action(Of T), Optional caption As String = Nothing)
         Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
-                                   Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
+                                   Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible AndAlso (caption Is Nothing OrElse x.Text = caption))
                                    If f Is Nothing Then Return
                                    timer.Stop()
                                    timer.Dispose()
@@ -81,6 +81,16 @@ Friend Module Ui
         If b Is Nothing Then Return False
         b.PerformClick()
         Return True
+    End Function
+
+    ''' <summary>Turns on the offers mode, as /ASOFFERTE on the program's command line does.</summary>
+    Friend Sub UseAsOfferte()
+        GetType(MiniCAD.Drawing.AppSettings).GetField("_useAsOfferte", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, CType(True, Boolean?))
+    End Sub
+
+    ''' <summary>Calls a private member of the program, e.g. the handler behind a button.</summary>
+    Friend Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
+        Return target.GetType().GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(target, args)
     End Function
 
     ''' <summary>The top folder of the checkout, found from the test assembly's folder.</summary>

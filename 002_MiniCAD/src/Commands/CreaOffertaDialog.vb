@@ -14,6 +14,9 @@ Namespace MiniCAD.Commands
         ''' </summary>
         Private _headerInfo As OfferteRepository.OfferHeaderInfo = Nothing
 
+        ''' <summary>Kept apart from the tree: under Mono the tree loses its selection when the dialog closes.</summary>
+        Private _selectedNode As TreeNode
+
         Public ReadOnly Property OfferName As String
             Get
                 ' Trimmed, so leading or trailing spaces never reach the offer name.
@@ -34,7 +37,7 @@ Namespace MiniCAD.Commands
         ''' </summary>
         Public ReadOnly Property SelectedParentFather As Integer
             Get
-                Dim node = _tree.SelectedNode
+                Dim node = _selectedNode
                 If node Is Nothing OrElse node.Tag Is Nothing Then Return -1
                 ' Tag always holds the part's Integer Idx, set in AddChildParts.
                 Return CInt(node.Tag)
@@ -66,6 +69,7 @@ Namespace MiniCAD.Commands
                 .BorderStyle = BorderStyle.FixedSingle,
                 .HideSelection = False
             }
+            AddHandler _tree.AfterSelect, Sub(s, e) _selectedNode = e.Node
 
             Dim lblName As New Label With {
                 .Text = Loc.T("CreaOffertaDialog_Label_OfferName"),

@@ -17,11 +17,11 @@ Namespace MiniCAD.Commands
 
         Private Const DefaultReportFileName As String = "Offerta.repx"
 
-        ''' <summary>The offer report: AppSettings.OffertaReportFileName, relative to the Reports folder beside the program.</summary>
+        ''' <summary>The offer report: AppSettings.OffertaReportFileName, in the folder where the report designer saves reports.</summary>
         Public ReadOnly Property ReportPath As String
             Get
                 Dim name = If(String.IsNullOrWhiteSpace(AppSettings.OffertaReportFileName), DefaultReportFileName, AppSettings.OffertaReportFileName)
-                Return Path.Combine(Application.StartupPath, "Reports", name)
+                Return Path.Combine(ReportDesigner.CustomReportsFolder, name)
             End Get
         End Property
 

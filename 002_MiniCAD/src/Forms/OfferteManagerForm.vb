@@ -1446,10 +1446,10 @@ Namespace MiniCAD.Forms
                 Else
                     Using dbConn As New SqlConnection(AppSettings.AsOfferteConnectionString)
                         dbConn.Open()
+                        ' Leggi il Capitolo Padre originale per crearla sullo stesso sottosistema.
+                        Dim originalFather = OfferteRepository.GetOfferFather(dbConn, state.OfferIdx)
                         Using tx = dbConn.BeginTransaction()
                             Try
-                                ' Leggi il Capitolo Padre originale per crearla sullo stesso sottosistema.
-                                Dim originalFather = OfferteRepository.GetOfferFather(dbConn, state.OfferIdx)
                                 ' The copy is created under the same father as the source offer,
                                 ' with no header info.
                                 newOfferIdx = OfferteRepository.InsertOffer(dbConn, tx, originalFather, newName, CType(Nothing, OfferteRepository.OfferHeaderInfo))
