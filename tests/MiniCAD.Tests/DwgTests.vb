@@ -19,7 +19,7 @@ Public Class DwgTests
 
     <Fact>
     Public Sub Export_then_open_a_dwg_keeps_the_entities()
-        Dim source As New DrawingDocument()
+        Dim source As New DrawingDocument() With {.Units = DrawingUnits.Millimeters, .DrawingScale = 50}
         source.AddEntity(New LineEntity(New PointF(0, 0), New PointF(100, 50)))
         source.AddEntity(New CircleEntity(New PointF(20, 20), 7.5))
         Dim dwg = Path.Combine(_dir, "pianta.dwg")
@@ -29,6 +29,8 @@ Public Class DwgTests
         Assert.True(New DwgImporter().Import(dwg, opened, Nothing))
 
         Assert.Equal(dwg, opened.FileName)
+        Assert.Equal(DrawingUnits.Millimeters, opened.Units)
+        Assert.Equal(50.0, opened.DrawingScale)
         Dim circle = opened.Entities.OfType(Of CircleEntity)().Single()
         Assert.Equal(7.5, circle.Radius, 3)
         Dim line = opened.Entities.OfType(Of LineEntity)().Single()

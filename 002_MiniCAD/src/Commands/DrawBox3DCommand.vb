@@ -85,7 +85,8 @@ Namespace MiniCAD.Commands
                 Dim cx As Double = (_corner1.X + _corner2.X) / 2.0
                 Dim cy As Double = (_corner1.Y + _corner2.Y) / 2.0
 
-                Dim box As New BoxEntity3D(cx, cy, 0, sW, sL, hgt)
+                ' BoxEntity3D takes Z at the box's centre: half the height puts the base on Z = 0.
+                Dim box As New BoxEntity3D(cx, cy, hgt / 2.0, sW, sL, hgt)
                 box.EntityColor = Document.CurrentColor
                 box.Layer = Document.CurrentLayer
                 Document.AddEntity(box)

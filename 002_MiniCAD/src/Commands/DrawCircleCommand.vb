@@ -35,9 +35,9 @@ Public Class DrawCircleCommand
                 _state = 1
                 SetPrompt("CERCHIO: Specificare il raggio")
             ElseIf _state = 1 Then
-                ' The radius comes from the last mouse-move position, not the click point. Centre
-                ' (0,0) and cursor (3,4) give r = 5.
-                Dim r As Double = Math.Sqrt(Math.Pow(_currentPt.X - _center.X, 2) + Math.Pow(_currentPt.Y - _center.Y, 2))
+                ' The radius comes from the point given (clicked or typed). Centre (0,0) and
+                ' point (3,4) give r = 5.
+                Dim r As Double = Math.Sqrt(Math.Pow(worldPt.X - _center.X, 2) + Math.Pow(worldPt.Y - _center.Y, 2))
                 ' Radii of 0.001 world units or less, such as clicking twice in one spot, are
                 ' discarded. The command still returns to state 0.
                 If r > 0.001 Then

@@ -421,10 +421,10 @@ Namespace MiniCAD.Commands
                 If linearIsH Then
                     ' Horizontal: the offset is the lower Y of the two points minus the cursor Y.
                     ' With Y values 10 and 30 and the cursor at Y=2, the offset is 8. Vertical:
-                    ' the offset is the cursor X minus the smaller X.
+                    ' the offset is the smaller X minus the cursor X.
                     Return CDbl(Math.Min(_p1.Y, _p2.Y)) - CDbl(mousePt.Y)
                 Else
-                    Return CDbl(mousePt.X) - CDbl(Math.Min(_p1.X, _p2.X))
+                    Return CDbl(Math.Min(_p1.X, _p2.X)) - CDbl(mousePt.X)
                 End If
             Else
                 ' Aligned: the offset is the signed distance of the cursor from the line P1→P2,

@@ -66,8 +66,8 @@ Namespace MiniCAD.Commands
                         SetPrompt("RETTANGOLO: Muovere il mouse per ruotare (SHIFT=blocca a 45°), clic per confermare")
 
                     Case 2
-                        ' The angle comes from the last mouse-move position, because this click
-                        ' does not update _currentPt.
+                        ' The angle comes from the point given (clicked or typed).
+                        _currentPt = worldPt
                         CreateRect(CurrentAngleDeg())
                         _state = 0
                         SetPrompt("RETTANGOLO: Specificare l'angolo superiore sinistro")

@@ -210,7 +210,8 @@ Namespace MiniCAD.Commands
                 ae.StartAngleDeg = ns : ae.EndAngleDeg = ne
             End If
             ' The entity stays selected after the edit, and the document is flagged as changed.
-            _entity.IsSelected = True : Document.IsModified = True
+            ' The version bump keeps this step's undo snapshot, since the entity changed in place.
+            _entity.IsSelected = True : Document.IsModified = True : Document.EntityListVersion += 1
             _Canvas.InvalidateScene() : Finish()
         End Sub
 

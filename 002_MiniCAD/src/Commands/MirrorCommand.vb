@@ -286,6 +286,8 @@ Namespace MiniCAD.Commands
             Next
 
             Document.IsModified = True
+            ' Mirrored in place: the version bump keeps this step's undo snapshot.
+            Document.EntityListVersion += 1
             _canvas.InvalidateScene()
         End Sub
 

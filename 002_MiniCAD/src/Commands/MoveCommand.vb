@@ -183,7 +183,8 @@ Namespace MiniCAD.Commands
                 ' Counterparts are moved too, although the ghost draws only the picked entities.
                 ent.Move(dx, dy) : ent.IsSelected = False
             Next
-            Document.IsModified = True : _canvas.InvalidateScene()
+            ' The entities changed in place: the version bump keeps this step's undo snapshot.
+            Document.IsModified = True : Document.EntityListVersion += 1 : _canvas.InvalidateScene()
         End Sub
 
         Public Overrides Sub Cancel()

@@ -75,6 +75,8 @@ Namespace MiniCAD.Commands
                     If e.Button = MouseButtons.Left Then
                         _entity.ApplyGripEdit(_activeGrip, worldPt)
                         Document.IsModified = True
+                        ' Changed in place: the version bump keeps this step's undo snapshot.
+                        Document.EntityListVersion += 1
                         ' Re-read the grips after the edit, because the old list still holds the
                         ' positions from before the stretch.
                         _grips = _entity.GetGripPoints()   ' refresh grip list
@@ -531,6 +533,8 @@ Namespace MiniCAD.Commands
                 ent.IsSelected = False
             Next
             Document.IsModified = True
+            ' The entities changed in place: the version bump keeps this step's undo snapshot.
+            Document.EntityListVersion += 1
             _canvas.InvalidateScene()
         End Sub
 

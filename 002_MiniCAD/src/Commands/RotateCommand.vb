@@ -258,6 +258,8 @@ Namespace MiniCAD.Commands
                 ent.IsSelected = False
             Next
             Document.IsModified = True
+            ' The entities changed in place: the version bump keeps this step's undo snapshot.
+            Document.EntityListVersion += 1
             _canvas.InvalidateScene()
         End Sub
 

@@ -430,13 +430,14 @@ Namespace MiniCAD.DXF
 
         Private Sub ParsePolyPolyPts32(bytes() As Byte, dataSize As Integer, closed As Boolean)
             If dataSize < 24 Then Exit Sub
-            ' Each polygon's point count is read as an Int32 from offset 20 on, and the points
-            ' follow the counts. With 2 polygons the points start at 28.
+            ' The polygon count (offset 16) and the total point count (20) come first; each
+            ' polygon's point count is read as an Int32 from offset 24 on, and the points follow
+            ' the counts. With 2 polygons the points start at 32.
             Dim count = BitConverter.ToInt32(bytes, 16)
-            If count < 1 OrElse dataSize < 20 + count * 4 Then Exit Sub
-            Dim ptsBase = 20 + count * 4, totalSoFar = 0
+            If count < 1 OrElse dataSize < 24 + count * 4 Then Exit Sub
+            Dim ptsBase = 24 + count * 4, totalSoFar = 0
             For i = 0 To count - 1
-                Dim ptsInPoly = BitConverter.ToInt32(bytes, 20 + i * 4)
+                Dim ptsInPoly = BitConverter.ToInt32(bytes, 24 + i * 4)
                 ' The loop stops at the first empty or short polygon, and the polygons before it
                 ' are already added. These records never change the current position.
                 If ptsInPoly < 1 OrElse dataSize < ptsBase + (totalSoFar + ptsInPoly) * 8 Then Exit For
@@ -475,10 +476,10 @@ Namespace MiniCAD.DXF
         Private Sub ParsePolyPolyPts16(bytes() As Byte, dataSize As Integer, closed As Boolean)
             If dataSize < 24 Then Exit Sub
             Dim count = BitConverter.ToInt32(bytes, 16)
-            If count < 1 OrElse dataSize < 20 + count * 4 Then Exit Sub
-            Dim ptsBase = 20 + count * 4, totalSoFar = 0
+            If count < 1 OrElse dataSize < 24 + count * 4 Then Exit Sub
+            Dim ptsBase = 24 + count * 4, totalSoFar = 0
             For i = 0 To count - 1
-                Dim ptsInPoly = BitConverter.ToInt32(bytes, 20 + i * 4)
+                Dim ptsInPoly = BitConverter.ToInt32(bytes, 24 + i * 4)
                 If ptsInPoly < 1 OrElse dataSize < ptsBase + (totalSoFar + ptsInPoly) * 4 Then Exit For
                 Dim poly As New List(Of PointF)
                 For j = 0 To ptsInPoly - 1

@@ -355,7 +355,7 @@ Namespace MiniCAD.DXF
             System.IO.Directory.CreateDirectory(outDir)
             Try
                 ' Write temp DXF
-                Dim tmpDoc As New DrawingDocument()
+                Dim tmpDoc As New DrawingDocument() With {.Units = srcDoc.Units, .DrawingScale = srcDoc.DrawingScale}
                 For Each kvp In srcDoc.Layers
                     ' Layer objects are shared with srcDoc, not copied, so nothing here may modify
                     ' them.

@@ -192,6 +192,10 @@ Public Class DrawingCanvas
         ' A running command is cancelled before the document state is replaced. Selection is
         ' cleared only when Undo or Redo succeeds.
         If Not IsIdle Then _currentCommand.Cancel()
+        ' The snapshot taken when the select command came back holds the current state: while
+        ' nothing has changed since, it is dropped, so this undo reaches the last command.
+        If _pendingUndoVersion.HasValue AndAlso Document.EntityListVersion = _pendingUndoVersion.Value Then Document.DiscardLastUndoState()
+        _pendingUndoVersion = Nothing
         If Not Document.Undo() Then Return False
         _selectCmd.ClearSelection()
         InvalidateScene()
