@@ -46,6 +46,37 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub The_updater_waits_for_the_program_copies_the_staged_files_and_starts_it_again()
+        Dim staged = Path.Combine(UserFolder, "staged")
+        Directory.CreateDirectory(Path.Combine(staged, "de"))
+        File.WriteAllText(Path.Combine(staged, "MiniCAD.exe.config"), "<configuration/>")
+        File.WriteAllText(Path.Combine(staged, "de", "Leggimi.txt"), "Neu")
+        Dim program = Path.Combine(UserFolder, "program")
+        Directory.CreateDirectory(program)
+        File.WriteAllText(Path.Combine(program, "MiniCAD.exe.config"), "<old/>")
+        ' The "program" started again leaves a mark; the pid is one of a process that has ended.
+        Dim restart = Path.Combine(program, "restart.sh")
+        File.WriteAllText(restart, "#!/bin/sh" & vbLf & "touch """ & Path.Combine(program, "restarted") & """" & vbLf)
+        Process.Start("chmod", "+x """ & restart & """").WaitForExit()
+        Dim ended = Process.Start("true")
+        ended.WaitForExit()
+        Dim updater = Path.Combine(Ui.RepoRoot(), "002_MiniCAD", "src", "bin", "Debug", "net48", "MiniCAD.Updater.exe")
+
+        Using p = Process.Start("mono", $"""{updater}"" ""{staged}"" ""{program}"" ""{restart}"" {ended.Id}")
+            Assert.True(p.WaitForExit(20000))
+            Assert.Equal(0, p.ExitCode)
+        End Using
+
+        Assert.Equal("<configuration/>", File.ReadAllText(Path.Combine(program, "MiniCAD.exe.config")))
+        Assert.Equal("Neu", File.ReadAllText(Path.Combine(program, "de", "Leggimi.txt")))
+        Dim deadline = DateTime.Now.AddSeconds(10)
+        While Not File.Exists(Path.Combine(program, "restarted")) AndAlso DateTime.Now < deadline
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.True(File.Exists(Path.Combine(program, "restarted")))
+    End Sub
+
+    <Fact>
     Public Sub No_newer_version_or_no_server_says_up_to_date()
         Publish("0.0.1")
         Dim captions As New List(Of String)
