@@ -11,7 +11,11 @@ Friend Module Updater
         End If
         Dim staged = Path.GetFullPath(args(0))
         Try
-            Process.GetProcessById(CInt(args(3))).WaitForExit()
+            ' Polled: under Mono, WaitForExit does not wait for a process that is not a child.
+            Dim running = Process.GetProcessById(CInt(args(3)))
+            While Not running.HasExited
+                Threading.Thread.Sleep(200)
+            End While
         Catch ex As ArgumentException
             ' The process has already ended.
         End Try

@@ -71,6 +71,9 @@ Namespace MiniCAD.Updates
 
             ' Chiude MiniCAD.
             Application.Exit()
+            ' Under Mono the quit message ends only the update dialog's own loop: once every window
+            ' has closed, the process ends here so that the updater can go on.
+            If Application.OpenForms.Count = 0 Then Environment.Exit(0)
         End Sub
     End Module
 End Namespace
