@@ -1,7 +1,8 @@
 ' Part of the SQL Server stand-in: turns the T-SQL that MiniCAD's own SQL uses into SQLite SQL
 ' (TOP n, OUTPUT INSERTED/DELETED, ISNULL, LEN, GETDATE, NEWID, SCOPE_IDENTITY, N'' literals,
 ' string concatenation with +, table hints, the SET options the client sends, INFORMATION_SCHEMA.COLUMNS, sys.tables,
-' multi-column ALTER TABLE ADD, IDENTITY columns, case-insensitive text columns, IF EXISTS ... ELSE).
+' multi-column ALTER TABLE ADD, IDENTITY columns, case-insensitive text columns, IF EXISTS ... ELSE,
+' the seat batch's DECLARE/SELECT @v =/IF ... BEGIN ... END, index names per table).
 ' Bracketed names such as [Offerte\Articoli] are valid SQLite as they are.
 Imports System.Globalization
 Imports System.Text.RegularExpressions
@@ -18,7 +19,9 @@ Friend Module SqlTranslator
     End Sub
 
     Public Function Translate(sql As String) As String
-        Dim s = sql
+        Dim s = TranslateVariables(sql)
+        ' Index names are per table in SQL Server and per database in SQLite.
+        s = Regex.Replace(s, "\bCREATE\s+(UNIQUE\s+)?INDEX\s+(\w+)\s+ON\s+\[((?:[^\]]|\]\])+)\]", "CREATE $1INDEX [$3_$2] ON [$3]", Opts)
         s = Regex.Replace(s, "\bSET\s+(NOCOUNT|FMTONLY|NO_BROWSETABLE)\s+(ON|OFF)\s*;?", "", Opts)
         s = Regex.Replace(s, "\bWITH\s*\(\s*(NOLOCK|UPDLOCK|HOLDLOCK|ROWLOCK|READPAST|TABLOCK)(\s*,\s*(NOLOCK|UPDLOCK|HOLDLOCK|ROWLOCK|READPAST|TABLOCK))*\s*\)", "", Opts)
         s = Regex.Replace(s, "(?<![\w'])N'", "'")
@@ -39,6 +42,24 @@ Friend Module SqlTranslator
                       Function(m) " RETURNING " & Regex.Replace(m.Groups(1).Value, "(INSERTED|DELETED)\.", "", Opts))
         s = MoveToEnd(s, "(?<=\bSELECT\s+(DISTINCT\s+)?)TOP\s*\(?\s*(\d+|@\w+)\s*\)?\s*",
                       Function(m) " LIMIT " & m.Groups(2).Value)
+        Return s
+    End Function
+
+    ''' <summary>
+    ''' A batch with DECLARE @v keeps its variables in a temporary table: "SELECT @v = expr ..."
+    ''' stores a value, @v reads it, and "IF cond BEGIN INSERT ... VALUES (...); END" becomes
+    ''' "INSERT ... SELECT ... WHERE cond". BEGIN/COMMIT TRANSACTION are SQLite as they are.
+    ''' </summary>
+    Private Function TranslateVariables(s As String) As String
+        Const DeclarePattern = "\bDECLARE\s+@(\w+)\s+\w+(\s*\([^)]*\))?\s*;"
+        Dim names = Regex.Matches(s, DeclarePattern, Opts).Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+        If names.Count = 0 Then Return s
+        s = Regex.Replace(s, "\bIF\s+(.+?)\s+BEGIN\s+(INSERT\s+INTO\s+.+?\))\s*VALUES\s*\((.*?)\)\s*;\s*END\b", "$2 SELECT $3 WHERE $1;", Opts)
+        s = Regex.Replace(s, DeclarePattern, "CREATE TEMP TABLE IF NOT EXISTS __vars (name TEXT PRIMARY KEY, value);", Opts)
+        s = Regex.Replace(s, "\bSELECT\s+@(\w+)\s*=\s*", "INSERT OR REPLACE INTO __vars SELECT '$1', ", Opts)
+        For Each name In names
+            s = Regex.Replace(s, "@" & name & "\b", "(SELECT value FROM __vars WHERE name = '" & name & "')", Opts)
+        Next
         Return s
     End Function
 

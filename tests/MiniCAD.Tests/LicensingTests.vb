@@ -107,3 +107,41 @@ Public Class LicensingTests
         Assert.ThrowsAny(Of Exception)(Function() LicenseCrypto.Decrypt(""))
     End Sub
 End Class
+
+''' <summary>Seats of a licence database ("[TableName]_Sessioni") on the SQL Server stand-in, behind the gate.</summary>
+Public Class LicenceSeatTests
+    Inherits IsolatedUserFolder
+
+    Private ReadOnly _server As New StandInServer("sqlserver", $"""{Path.Combine(Path.GetTempPath(), "minicad-sql-" & Guid.NewGuid().ToString("N"))}""")
+
+    Protected Overrides Sub Cleanup()
+        LicenseSessionManager.ReleaseSeat()
+        _server.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub One_licence_gives_one_seat_until_it_is_released_and_stale_seats_are_purged()
+        Dim cs = $"Server=127.0.0.1,{_server.Port};Database=Licenze;User Id=minicad;Password=minicad;Pooling=false"
+        Dim payload As New LicensePayload With {.ConnectionString = cs, .TableName = "Licenze", .CodiceCliente = "000042", .NumeroLicenze = 1}
+
+        ' The first start shows no message; the box answered here is the second start's.
+        Dim message = Ui.AnswerMessageBox(DialogResult.OK)
+        Assert.True(LicenseSessionManager.TryAcquireSeat(payload))
+        Assert.False(LicenseSessionManager.TryAcquireSeat(payload))
+        Assert.Equal(Loc.T("LicenseSession_Title"), message())
+
+        LicenseSessionManager.ReleaseSeat()
+        Assert.True(LicenseSessionManager.TryAcquireSeat(payload))
+
+        ' A seat whose heartbeat is older than the stale limit is purged by the next start.
+        Using conn As New SqlClient.SqlConnection(cs), cmd As New SqlClient.SqlCommand("UPDATE [Licenze_Sessioni] SET LastHeartbeat = @old", conn)
+            conn.Open()
+            cmd.Parameters.AddWithValue("@old", DateTime.Now.AddHours(-1))
+            cmd.ExecuteNonQuery()
+        End Using
+        Assert.True(LicenseSessionManager.TryAcquireSeat(payload))
+        ' A second licence's table in the same database gets its own index.
+        Assert.True(LicenseSessionManager.TryAcquireSeat(New LicensePayload With {.ConnectionString = cs, .TableName = "Altre", .CodiceCliente = "000043", .NumeroLicenze = 1}))
+    End Sub
+End Class
+
