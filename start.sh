@@ -15,6 +15,10 @@ mono stubs/updates/bin/Debug/net48/UpdateServer.exe 18731 stubs/updates/site & p
 mono stubs/openai/bin/Debug/net48/ImagesServer.exe 18732 & pids="$pids $!"
 # SQL Server on 127.0.0.1,14330: databases in stubs/sqlserver/data, created from 002_MiniCAD/src/Database.
 mono stubs/sqlserver/bin/Debug/net48/SqlServerStandIn.exe 14330 stubs/sqlserver/data 002_MiniCAD/src/Database & pids="$pids $!"
+# Offers web API on 127.0.0.1:18733, on the AS Offerte database of the SQL Server stand-in; it takes
+# the X-Api-Key given here (OFFERS_API_KEY), which the licence in use must carry as its ApiKey.
+mono stubs/offersapi/bin/Debug/net48/OffersApiServer.exe 18733 "${OFFERS_API_KEY:-minicad-offers}" \
+  "Server=127.0.0.1,14330;Database=AsOfferte;User Id=minicad;Password=minicad" & pids="$pids $!"
 trap 'kill $pids 2>/dev/null' EXIT
 # Point the program's settings at them unless the user file already names other addresses.
 python3 - <<'PY'

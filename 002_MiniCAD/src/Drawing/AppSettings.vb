@@ -437,6 +437,7 @@ Namespace MiniCAD.Drawing
                 Return _updateBaseUrl
             End Get
             Set(value As String)
+                EnsureLoaded()
                 _updateBaseUrl = value
             End Set
         End Property
@@ -451,6 +452,7 @@ Namespace MiniCAD.Drawing
                 Return _openAiBaseUrl
             End Get
             Set(value As String)
+                EnsureLoaded()
                 _openAiBaseUrl = value
             End Set
         End Property
