@@ -15,6 +15,22 @@ Public Class DrawingTests
         _canvas.InjectPoint(_canvas.ResolveTypedPoint(x, y))
     End Sub
 
+    ''' <summary>Presses OK (or the named button) on the next dialog the command opens.</summary>
+    Private Shared Sub Confirm(Optional button As String = "Common_OK", Optional fill As Action(Of Form) = Nothing)
+        Ui.WhenShown(Of Form)(Sub(f)
+                                  fill?.Invoke(f)
+                                  Ui.Click(f, Loc.T(button))
+                              End Sub)
+    End Sub
+
+    Private Sub Key(k As Keys)
+        _canvas.CurrentCommand.OnKeyDown(New KeyEventArgs(k))
+    End Sub
+
+    Private Function Drawn(Of T As EntityBase)() As T
+        Return _canvas.Document.Entities.OfType(Of T)().Single()
+    End Function
+
     ''' <summary>A left click (press and release) at a drawing point.</summary>
     Private Sub Click(x As Single, y As Single)
         Dim cmd = _canvas.CurrentCommand
@@ -117,5 +133,110 @@ Public Class DrawingTests
         Assert.Equal(2, entities.Count)
         Assert.IsType(Of LineEntity)(entities(0))
         Assert.Equal(3, DirectCast(entities(1), PolylineEntity).Vertices.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Line_arc_and_polyline_take_their_points()
+        _canvas.ActivateCommand(New DrawLineCommand(_canvas))
+        _canvas.InjectPoint(New PointF(0, 0))
+        _canvas.InjectPoint(New PointF(300, 400))
+        Dim line = Drawn(Of LineEntity)()
+        Assert.Equal({New PointF(0, 0), New PointF(300, 400)}, {line.StartPoint, line.EndPoint})
+
+        _canvas.ActivateCommand(New DrawArcCommand(_canvas))
+        _canvas.InjectPoint(New PointF(0, 0))
+        _canvas.InjectPoint(New PointF(100, 0))
+        _canvas.InjectPoint(New PointF(0, 100))
+        Dim arc = Drawn(Of ArcEntity)()
+        Assert.Equal({100.0, 0.0, 90.0}, {arc.Radius, arc.StartAngleDeg, Math.Round(arc.EndAngleDeg, 3)})
+
+        _canvas.ActivateCommand(New DrawPolylineCommand(_canvas))
+        For Each p In {New PointF(0, 0), New PointF(100, 0), New PointF(100, 100)}
+            _canvas.InjectPoint(p)
+        Next
+        Key(Keys.Return)
+        Assert.Equal(3, Drawn(Of PolylineEntity)().Vertices.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Polygon_takes_the_typed_number_as_its_side_and_text_its_dialog()
+        Confirm("Common_OK", Sub(f) Ui.Find(Of TextBox)(f).Text = "4")
+        _canvas.ActivateCommand(New DrawPolygonCommand(_canvas))
+        _canvas.InjectPoint(New PointF(0, 0))
+        For Each c In "100"
+            _canvas.CurrentCommand.OnKeyPress(New KeyPressEventArgs(c))
+        Next
+        Key(Keys.Return)
+        Dim square = Drawn(Of PolylineEntity)()
+        Assert.Equal(4, square.Vertices.Count)
+        Dim side = Math.Sqrt((square.Vertices(1).X - square.Vertices(0).X) ^ 2 + (square.Vertices(1).Y - square.Vertices(0).Y) ^ 2)
+        Assert.Equal(UnitsSystem.ToInternalMm(100, _canvas.Document.Units), side, 1)
+
+        Confirm("Common_OK", Sub(f) Ui.Find(Of TextBox)(f).Text = "Cucina")
+        _canvas.ActivateCommand(New DrawTextCommand(_canvas))
+        _canvas.InjectPoint(New PointF(50, 60))
+        Dim text = Drawn(Of TextEntity)()
+        Assert.Equal("Cucina", text.TextContent)
+        Assert.Equal(New PointF(50, 60), text.InsertionPoint)
+    End Sub
+
+    <Fact>
+    Public Sub A_wall_takes_doors_and_a_window()
+        Confirm()
+        _canvas.ActivateCommand(New DrawWallCommand(_canvas))
+        _canvas.InjectPoint(New PointF(0, 0))
+        _canvas.InjectPoint(New PointF(6000, 0))
+        Confirm()
+        Key(Keys.Enter)
+        Dim wall = Drawn(Of WallEntity)()
+        Assert.Equal({New PointF(0, 0), New PointF(6000, 0)}, wall.Centerline)
+
+        For Each kind In {DoorType.SingleLeaf, DoorType.DoubleLeaf}
+            _canvas.ActivateCommand(New DrawDoorCommand(_canvas, kind))
+            _canvas.InjectPoint(New PointF(If(kind = DoorType.SingleLeaf, 1500, 3000), 0))
+            Confirm()
+            _canvas.InjectPoint(New PointF(If(kind = DoorType.SingleLeaf, 1500, 3000), 0))
+        Next
+        Dim doors = _canvas.Document.Entities.OfType(Of DoorEntity)().ToList()
+        Assert.Equal({New PointF(1500, 0), New PointF(3000, 0)}, doors.Select(Function(d) d.InsertionPoint))
+
+        _canvas.ActivateCommand(New DrawWindowCommand(_canvas))
+        _canvas.InjectPoint(New PointF(4500, 0))
+        Confirm()
+        _canvas.InjectPoint(New PointF(4500, 0))
+        Assert.Single(_canvas.Document.Entities.OfType(Of WindowEntity)())
+    End Sub
+
+    <Fact>
+    Public Sub Sphere_cylinder_and_cone_take_centre_radius_and_height()
+        _canvas.ActivateCommand(New DrawSphere3DCommand(_canvas))
+        _canvas.InjectPoint(New PointF(0, 0))
+        _canvas.InjectPoint(New PointF(50, 0))
+        Assert.Equal(50.0, Drawn(Of SphereEntity3D)().Radius, 3)
+
+        For Each cmd As CommandBase In {New DrawCylinder3DCommand(_canvas), New DrawCone3DCommand(_canvas)}
+            _canvas.ActivateCommand(cmd)
+            _canvas.InjectPoint(New PointF(500, 0))
+            Confirm("Common_OK", Sub(f) Ui.Find(Of NumericUpDown)(f).Value = 30)
+            _canvas.InjectPoint(New PointF(520, 0))
+        Next
+        Dim height = UnitsSystem.ToInternalMm(30, _canvas.Document.Units)
+        Assert.Equal({20.0, height}, {Drawn(Of CylinderEntity3D)().Radius, Drawn(Of CylinderEntity3D)().Height})
+        Assert.Equal({20.0, height}, {Drawn(Of ConeEntity3D)().Radius, Drawn(Of ConeEntity3D)().Height})
+    End Sub
+
+    <Fact>
+    Public Sub A_room_becomes_a_block_with_its_outline_and_name()
+        Confirm("DrawLocaleCommand_Button_Insert", Sub(f) Ui.Find(Of TextBox)(f).Text = "Cucina")
+        _canvas.ActivateCommand(New DrawLocaleCommand(_canvas))
+        For Each p In {New PointF(0, 0), New PointF(4000, 0), New PointF(4000, 3000), New PointF(0, 3000)}
+            _canvas.InjectPoint(p)
+        Next
+        Key(Keys.Enter)
+        _canvas.InjectPoint(New PointF(2000, 1500))
+
+        Dim room = Drawn(Of BlockReference)()
+        Assert.Equal(4, room.Definition.Entities.OfType(Of PolylineEntity)().Single().Vertices.Count)
+        Assert.Equal("Cucina", room.Definition.Entities.OfType(Of TextEntity)().Single().TextContent)
     End Sub
 End Class
