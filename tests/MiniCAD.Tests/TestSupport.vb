@@ -83,6 +83,27 @@ Friend Module Ui
         Return True
     End Function
 
+    ''' <summary>Answers the next file dialog with that title (Mono draws it as a form) with a path, typed in its file name box.</summary>
+    Friend Sub AnswerFileDialog(path As String, title As String)
+        WhenShown(Of Form)(Sub(f) TypeFileName(f, path), title)
+    End Sub
+
+    Private Sub TypeFileName(dialog As Form, path As String)
+        Dim box = Descendants(Of ComboBox)(dialog).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+        box.Text = path
+        Dim accept = Descendants(Of Button)(dialog).First(Function(b) b.Text = "Open" OrElse b.Text = "Save")
+        accept.PerformClick()
+    End Sub
+
+    Friend Iterator Function Descendants(Of T As Control)(root As Control) As IEnumerable(Of T)
+        For Each c As Control In root.Controls
+            If TypeOf c Is T Then Yield DirectCast(c, T)
+            For Each inner In Descendants(Of T)(c)
+                Yield inner
+            Next
+        Next
+    End Function
+
     ''' <summary>Turns on the offers mode, as /ASOFFERTE on the program's command line does.</summary>
     Friend Sub UseAsOfferte()
         GetType(MiniCAD.Drawing.AppSettings).GetField("_useAsOfferte", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, CType(True, Boolean?))
