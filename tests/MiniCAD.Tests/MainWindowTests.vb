@@ -111,4 +111,91 @@ Public Class MainWindowTests
         Assert.Equal(500.0, _canvas.Document.Entities.OfType(Of CircleEntity)().Single().Radius, 3)
         Assert.Single(_canvas.Document.Entities.OfType(Of LineEntity)())
     End Sub
+
+    <Fact>
+    Public Sub New_asks_about_unsaved_changes_and_starts_an_empty_drawing()
+        _canvas.Document.IsModified = True
+        Dim asked = Ui.AnswerMessageBox(DialogResult.No)
+        Handler("OnNew")
+        Assert.Equal(Loc.T("MainForm_Title_NewDrawing"), asked())
+        Assert.Empty(_canvas.Document.Entities)
+
+        ' Cancel keeps the drawing.
+        _canvas.Document.AddEntity(New LineEntity(New PointF(0, 0), New PointF(1, 1)))
+        Ui.AnswerMessageBox(DialogResult.Cancel)
+        Handler("OnNew")
+        Assert.Single(_canvas.Document.Entities)
+    End Sub
+
+    <Fact>
+    Public Sub Save_project_writes_a_dwg_and_export_writes_png_and_pdf()
+        LicenseGate.IsDemoMode = False
+        Dim dwg = Path.Combine(UserFolder, "pianta.dwg")
+        Ui.AnswerFileDialog(dwg, Loc.T("MainForm_Dialog_SaveDwgTitle"))
+        Handler("OnSave")
+        Assert.Equal(dwg, _canvas.Document.FileName)
+        Dim reopened As New DrawingDocument()
+        Assert.True(New DwgImporter().Import(dwg, reopened, Nothing))
+        Assert.Equal(2, reopened.Entities.Count)
+
+        For Each name In {"pianta.png", "pianta.pdf"}
+            Ui.AnswerFileDialog(Path.Combine(UserFolder, name), Loc.T("MainForm_Dialog_ExportAllTitle"))
+            Handler("OnExport")
+        Next
+        Using png = Image.FromFile(Path.Combine(UserFolder, "pianta.png"))
+            Assert.True(png.Width > 0)
+        End Using
+        Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(UserFolder, "pianta.pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub Export_area_image_saves_the_picked_area_at_the_asked_size()
+        Ui.WhenShown(Of ExportResolutionDialog)(Sub(d) Ui.Click(d, Loc.T("Common_OK")))
+        Handler("OnExportAreaImage")
+        Dim png = Path.Combine(UserFolder, "area.png")
+        Ui.AnswerFileDialog(png, Loc.T("MainForm_Dialog_ExportImageTitle"))
+        _canvas.InjectPoint(New PointF(0, 0))
+        _canvas.InjectPoint(New PointF(4000, 2000))
+
+        Using img = Image.FromFile(png)
+            Assert.Equal(4000, img.Width)
+            Assert.Equal(2000, img.Height)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Import_dwg_as_block_places_the_file_as_one_block()
+        Dim source As New DrawingDocument()
+        source.AddEntity(New LineEntity(New PointF(0, 0), New PointF(600, 0)))
+        source.AddEntity(New LineEntity(New PointF(600, 0), New PointF(600, 600)))
+        Dim dwg = Path.Combine(UserFolder, "tavolo.dwg")
+        Assert.True(DrawingExporter.ExportDwg(source.Entities, source, dwg, Nothing))
+
+        Ui.AnswerFileDialog(dwg, Loc.T("InsertDwgAsBlockCommand_FileDialog_Title"))
+        Handler("OnImportDwgAsBlock")
+        _canvas.InjectPoint(New PointF(8000, 8000))
+
+        Dim block = _canvas.Document.Entities.OfType(Of BlockReference)().Single()
+        Assert.Equal(New PointF(8000, 8000), block.InsertionPoint)
+        Assert.Equal(2, block.Definition.Entities.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Print_draws_the_drawing_on_the_page()
+        Dim area As New RectangleF(0, 0, 4000, 3000)
+        Dim scale = PrintRenderer.ComputeFitScale(area, 277, 190)
+        Using page As New Bitmap(1169, 827)
+            Using g = Graphics.FromImage(page)
+                g.Clear(Color.White)
+                PrintRenderer.DrawEntities(g, PrintRenderer.BuildPrintViewport(area, scale * 4, page.Width, page.Height, 40), _canvas.Document)
+            End Using
+            Dim inked = 0
+            For x = 0 To page.Width - 1 Step 4
+                For y = 0 To page.Height - 1 Step 4
+                    If page.GetPixel(x, y).ToArgb() <> Color.White.ToArgb() Then inked += 1
+                Next
+            Next
+            Assert.True(inked > 50)
+        End Using
+    End Sub
 End Class
