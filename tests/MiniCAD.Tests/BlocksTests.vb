@@ -1,0 +1,113 @@
+Imports MiniCAD.Commands
+Imports MiniCAD.Drawing
+Imports MiniCAD.DXF
+Imports MiniCAD.Entities
+Imports MiniCAD.Localization
+
+''' <summary>Blocks and article blocks on the canvas, with their dialogs answered as a user would.</summary>
+Public Class BlocksTests
+    Inherits IsolatedUserFolder
+
+    Private ReadOnly _canvas As New DrawingCanvas()
+
+    Private Shared Sub Confirm(Of T As Form)(button As String, Optional fill As Action(Of Form) = Nothing)
+        Ui.WhenShown(Of T)(Sub(f)
+                                  fill?.Invoke(f)
+                                  Ui.Click(f, Loc.T(button))
+                              End Sub)
+    End Sub
+
+    Private Function Blocks() As List(Of BlockReference)
+        Return _canvas.Document.Entities.OfType(Of BlockReference)().ToList()
+    End Function
+
+    ''' <summary>A drawing file of one 600 x 600 square, as a block library holds.</summary>
+    Private Function BlockFile(folder As String, name As String) As String
+        Directory.CreateDirectory(folder)
+        Dim doc As New DrawingDocument()
+        doc.AddEntity(New PolylineEntity({New PointF(0, 0), New PointF(600, 0), New PointF(600, 600), New PointF(0, 600)}, True))
+        Dim file = Path.Combine(folder, name)
+        Assert.True(DrawingExporter.ExportDwg(doc.Entities, doc, file, Nothing))
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub Create_a_block_from_the_selection_and_insert_it_again()
+        Dim lines = New List(Of EntityBase) From {
+            New LineEntity(New PointF(0, 0), New PointF(100, 0)) With {.Layer = "Layout"},
+            New LineEntity(New PointF(0, 0), New PointF(0, 100)) With {.Layer = "Layout"}}
+        For Each l In lines
+            _canvas.Document.AddEntity(l)
+        Next
+        Confirm(Of BlockNameDialog)("Common_OK", Sub(f) Ui.Find(Of TextBox)(f).Text = "ANGOLO")
+        _canvas.ActivateCommand(New CreateBlockCommand(_canvas, lines))
+        Dim created_ = Ui.AnswerMessageBox(DialogResult.OK)
+        _canvas.InjectPoint(New PointF(0, 0))
+        Assert.Equal(Loc.T("CreateBlockCommand_Caption_CreateBlock"), created_())
+
+        Dim created = Blocks().Single()
+        Assert.Equal("ANGOLO", created.BlockName)
+        Assert.Equal(2, created.Definition.Entities.Count)
+        Assert.Empty(_canvas.Document.Entities.OfType(Of LineEntity)())
+
+        Confirm(Of InsertBlockDialog)("Common_OK", Sub(f) Ui.Find(Of ListBox)(f).SelectedItem = "ANGOLO")
+        _canvas.ActivateCommand(New InsertBlockCommand(_canvas))
+        _canvas.InjectPoint(New PointF(500, 500))
+        Assert.Equal({New PointF(0, 0), New PointF(500, 500)}, Blocks().Select(Function(b) b.InsertionPoint))
+        Assert.Same(created.Definition, Blocks()(1).Definition)
+    End Sub
+
+    <Fact>
+    Public Sub Number_blocks_labels_each_clicked_block_in_turn()
+        Dim def As New BlockDefinition("SEDIA")
+        def.AddEntity(New LineEntity(New PointF(0, 0), New PointF(100, 0)))
+        For Each x In {0, 1000}
+            _canvas.Document.AddEntity(New BlockReference("SEDIA", New PointF(x, 0)) With {.Definition = def, .Layer = "Layout"})
+        Next
+        Confirm(Of NumberBlockOptionsDialog)("NumberBlockOptionsDialog_Button_Start")
+        _canvas.ActivateCommand(New NumberBlockCommand(_canvas))
+        For Each x In {50, 1050}
+            _canvas.InjectPoint(New PointF(x, 0))
+            _canvas.InjectPoint(New PointF(x, 200))
+        Next
+
+        Dim labels = Blocks().Select(Function(b) b.Attributes(3)).ToList()
+        Assert.NotEqual(labels(0), labels(1))
+        Assert.All(Blocks(), Sub(b) Assert.Equal(b.Attributes(3), b.AttachedLabels.Single().TextContent))
+    End Sub
+
+    <Fact>
+    Public Sub Populate_3D_blocks_places_each_articles_3D_file_once()
+        Dim file3D = BlockFile(Path.Combine(UserFolder, "3d"), "B3D_FRY.dwg")
+        Dim def As New BlockDefinition("B2D_FRY")
+        def.AddEntity(New LineEntity(New PointF(0, 0), New PointF(600, 0)))
+        _canvas.Document.AddEntity(New BlockReference("B2D_FRY", New PointF(2000, 1000)) With {.Definition = def, .Layer = "2D-WIRE", .Attributes = {"FRY-40", file3D, "", "", ""}})
+
+        For Each round In {1, 2}
+            Ui.AnswerMessageBox(DialogResult.OK)
+            _canvas.ActivateCommand(New Populate3DBlocksCommand(_canvas))
+        Next
+
+        Dim placed = Blocks().Where(Function(b) b.Layer = "3D-WIRE").Single()
+        Assert.Equal(New PointF(2000, 1000), placed.InsertionPoint)
+    End Sub
+
+    <Fact>
+    Public Sub An_executive_symbol_picked_from_its_folder_is_placed()
+        Dim folder = Path.Combine(UserFolder, "simboli")
+        BlockFile(folder, "PRESA.dwg")
+        AppSettings.SimboliEsecutiviBasePath = folder
+        Ui.WhenShown(Of MiniCAD.Forms.SimboliEsecutiviSelectorForm)(
+            Sub(f)
+                Ui.Find(Of ListView)(f).Items(0).Selected = True
+                Ui.Click(f, Loc.T("DwgFileBrowserForm_Btn_Select"))
+            End Sub)
+        _canvas.ActivateCommand(New InsertSimboloEsecutivoCommand(_canvas))
+        _canvas.InjectPoint(New PointF(300, 300))
+        _canvas.InjectPoint(New PointF(300, 300))
+
+        Dim symbol = Blocks().Single()
+        Assert.Equal(New PointF(300, 300), symbol.InsertionPoint)
+        Assert.Single(symbol.Definition.Entities)
+    End Sub
+End Class
