@@ -291,4 +291,94 @@ Public Class OffersManagerTests
         Assert.Contains("(A4)", header)
         Assert.Equal(1, rows)
     End Sub
+
+    <Fact>
+    Public Sub Create_offer_from_the_drawing_writes_chapters_and_articles()
+        AppSettings.SaveAsOfferteConnectionProfile("prova", ConnectionString)
+        Ui.UseAsOfferte()
+        Dim canvas As New DrawingCanvas()
+        For Each label In {"P1", "P2"}
+            canvas.Document.AddEntity(New BlockReference("B2D_FRY", New PointF(0, 0)) With {.Layer = CreaOffertaCommand.ArticleLayer, .Attributes = {"FRY-40", "", "", label, "Cucina"}})
+        Next
+        Ui.WhenShown(Of CreaOffertaDialog)(Sub(f) Ui.Click(f, Localization.Loc.T("CreaOffertaDialog_Button_Create")))
+        Ui.AnswerMessageBox(DialogResult.OK)
+
+        canvas.ActivateCommand(New CreaOffertaCommand(canvas))
+
+        Dim offer = Offers().Single()
+        Using conn As New SqlConnection(ConnectionString)
+            conn.Open()
+            Dim article = OfferteRepository.GetArticlesForOffer(conn, offer.Idx).Single()
+            Assert.Equal({"P1, P2", "2"}, {article.Posizione, CStr(article.Quantita)})
+            Assert.Equal("Cucina", OfferteRepository.GetChaptersForOffer(conn, offer.Idx).Single().Nome)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Sync_offer_removes_blocks_the_offer_lacks_and_places_its_missing_positions()
+        Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand("INSERT INTO Articoli (Father, Modello, AcadBlk2D) VALUES (0, 'FRY-40', 'B2D_FRY.dwg')", conn)
+            conn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim offer = CreateOffer()
+        Ui.UseAsOfferte()
+        Dim blocks = Path.Combine(UserFolder, "blocchi")
+        Directory.CreateDirectory(blocks)
+        Dim square As New DrawingDocument()
+        square.AddEntity(New LineEntity(New PointF(0, 0), New PointF(600, 0)))
+        Assert.True(DXF.DrawingExporter.ExportDwg(square.Entities, square, Path.Combine(blocks, "B2D_FRY.dwg"), Nothing))
+        AppSettings.BlocksBasePath = blocks
+        Dim canvas As New DrawingCanvas()
+        canvas.Document.FileName = Path.Combine(UserFolder, "sole.dwg")
+        OffertaLink.Save(canvas.Document.FileName, offer, "Offerta Sole")
+        canvas.Document.AddEntity(New BlockReference("B2D_OLD", New PointF(0, 0)) With {.Layer = "2D-WIRE", .Attributes = {"OLD", "", "", "P9", ""}})
+
+        Ui.WhenShown(Of SyncConfirmDialog)(Sub(f) Ui.Click(f, Localization.Loc.T("SyncOffertaCommand_ConfirmDialog_Apply")))
+        ' The offer's room is not drawn: no room is created for it.
+        Ui.AnswerMessageBox(DialogResult.No)
+        canvas.ActivateCommand(New SyncOffertaCommand(canvas))
+        ' The group is placed by its point and its direction; then the summary is shown.
+        Dim summary = Ui.AnswerMessageBox(DialogResult.OK)
+        canvas.InjectPoint(New PointF(5000, 5000))
+        canvas.InjectPoint(New PointF(6000, 5000))
+        Assert.Equal(Localization.Loc.T("SyncOffertaCommand_Title"), summary())
+
+        ' P9 is not in the offer; FRY-40 x2 is: P1 and one more fryer without a position yet.
+        Dim placed = canvas.Document.Entities.OfType(Of BlockReference)().ToList()
+        Assert.Equal(2, placed.Count)
+        Assert.DoesNotContain(placed, Function(b) b.Attributes(3) = "P9")
+        Assert.Contains(placed, Function(b) b.Attributes(3) = "P1")
+    End Sub
+
+    <Fact>
+    Public Sub The_report_designer_saves_a_new_report_and_opens_it_again()
+        AppSettings.SaveAsOfferteConnectionProfile("prova", ConnectionString)
+        Ui.UseAsOfferte()
+        Dim saved = Path.Combine(ReportDesigner.CustomReportsFolder, "Offerta.repx")
+        Ui.WhenShown(Of ReportDesignerChoiceDialog)(Sub(f) Ui.Click(f, Localization.Loc.T("ReportDesignerChoiceDialog_Btn_New")))
+        Ui.WhenShown(Of DevExpress.XtraReports.UserDesigner.XRDesignFormEx)(
+            Sub(f)
+                Ui.AnswerFileDialog(saved)
+                Ui.Find(Of ToolStrip)(f).Items(0).PerformClick()
+                f.Close()
+            End Sub)
+        Using owner As New Form()
+            ReportDesigner.ShowDesigner(owner)
+            Assert.True(File.Exists(saved))
+
+            Dim reopened As String = Nothing
+            Ui.WhenShown(Of ReportDesignerChoiceDialog)(
+                Sub(f)
+                    Ui.Find(Of ListBox)(f).SelectedIndex = 0
+                    Ui.Click(f, Localization.Loc.T("ReportDesignerChoiceDialog_Btn_EditSelected"))
+                End Sub)
+            Ui.WhenShown(Of DevExpress.XtraReports.UserDesigner.XRDesignFormEx)(
+                Sub(f)
+                    reopened = f.Text
+                    f.Close()
+                End Sub)
+            ReportDesigner.ShowDesigner(owner)
+            Assert.Contains(Localization.Loc.T("ReportDesigner_NewReportName"), reopened)
+        End Using
+    End Sub
 End Class

@@ -88,7 +88,24 @@ Friend Module Ui
         WhenShown(Of Form)(Sub(f) TypeFileName(f, path), title)
     End Sub
 
+    ''' <summary>Answers the next file dialog whatever its title.</summary>
+    Friend Sub AnswerFileDialog(path As String)
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub() AnswerIfShown(timer, path)
+        timer.Start()
+    End Sub
+
+    Private Sub AnswerIfShown(timer As System.Windows.Forms.Timer, path As String)
+        Dim dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.GetType().Name = "DialogForm")
+        If dialog Is Nothing Then Return
+        timer.Stop()
+        timer.Dispose()
+        TypeFileName(dialog, path)
+    End Sub
+
     Private Sub TypeFileName(dialog As Form, path As String)
+        ' Mono's dialog refuses any name while the folder it starts in (the desktop) is missing.
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.Desktop))
         Dim box = Descendants(Of ComboBox)(dialog).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
         box.Text = path
         Dim accept = Descendants(Of Button)(dialog).First(Function(b) b.Text = "Open" OrElse b.Text = "Save")

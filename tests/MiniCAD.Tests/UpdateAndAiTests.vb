@@ -14,6 +14,11 @@ Public Class UpdateTests
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(UserFolder, "local"))
     End Sub
 
+    Protected Overrides Sub Cleanup()
+        ' The folder is deleted with the test's; later file dialogs keep their recent files in the default one.
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Nothing)
+    End Sub
+
     Private Sub Publish(version As String)
         File.WriteAllText(Path.Combine(_served, "version.json"), "{""version"":""" & version & """,""fileName"":""MiniCAD-" & version & ".zip"",""releaseNotes"":""Nuove quote""}")
         Using zip = ZipFile.Open(Path.Combine(_served, "MiniCAD-" & version & ".zip"), ZipArchiveMode.Create)
