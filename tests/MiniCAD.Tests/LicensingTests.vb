@@ -145,3 +145,59 @@ Public Class LicenceSeatTests
     End Sub
 End Class
 
+
+''' <summary>What the main window and the notices do with a verified licence's own data, behind the gate.</summary>
+Public Class LicenceDataTests
+    Inherits IsolatedUserFolder
+
+    Private ReadOnly _server As New StandInServer("sqlserver", $"""{Path.Combine(Path.GetTempPath(), "minicad-sql-" & Guid.NewGuid().ToString("N"))}""")
+
+    Protected Overrides Sub Cleanup()
+        LicenseGate.CurrentLicense = Nothing
+        _server.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub Module_flags_hide_the_offers_parts_and_the_toolbar_shows_company_and_expiry()
+        LicenseGate.IsDemoMode = False
+        LicenseGate.CurrentLicense = New LicensePayload With {.RagioneSociale = "Ristorante Sole", .DataFineLicenza = New Date(2027, 6, 30),
+            .ModuloOfferteMenu = False, .ModuloStampaOfferta = False, .ModuloGraficoASOfferte = False}
+        MiniCAD.Drawing.AppSettings.SuppressNoOpenAiKeyWarning = True
+        Using main = MainForm.Instance
+            main.Show()
+            Dim field = Function(name As String) GetType(MainForm).GetField(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(main)
+
+            Assert.False(DirectCast(field("_mnuOfferte"), ToolStripMenuItem).Available)
+            Assert.False(DirectCast(field("_leftPanel"), Control).Visible)
+            Dim label = DirectCast(field("_lblLicense"), Control).Text
+            Assert.Contains("Ristorante Sole", label)
+            Assert.Contains("30/06/2027", label)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Notices_from_the_licence_database_are_fetched_and_marked_read()
+        Dim cs = $"Server=127.0.0.1,{_server.Port};Database=Licenze;User Id=minicad;Password=minicad;Pooling=false"
+        Using conn As New SqlClient.SqlConnection(cs)
+            conn.Open()
+            For Each ddl In {"CREATE TABLE [Licenze_Avvisi] (AvvisoId UNIQUEIDENTIFIER PRIMARY KEY, Messaggio NVARCHAR(MAX), DataCreazione DATETIME, TuttiIClienti BIT)",
+                             "CREATE TABLE [Licenze_AvvisiDestinatari] (AvvisoId UNIQUEIDENTIFIER, CodiceCliente NCHAR(6))",
+                             "CREATE TABLE [Licenze_AvvisiLetture] (AvvisoId UNIQUEIDENTIFIER, CodiceCliente NCHAR(6), MachineName NVARCHAR(100), UserName NVARCHAR(100), DataLettura DATETIME)"}
+                Using cmd As New SqlClient.SqlCommand(ddl, conn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+            Using cmd As New SqlClient.SqlCommand("INSERT INTO [Licenze_Avvisi] VALUES (@id, 'Nuovo listino', @d, 1)", conn)
+                cmd.Parameters.AddWithValue("@id", Guid.NewGuid())
+                cmd.Parameters.AddWithValue("@d", DateTime.Now)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Dim payload As New LicensePayload With {.ConnectionString = cs, .TableName = "Licenze", .CodiceCliente = "000042"}
+
+        Dim pending = AvvisoClient.FetchPendingForClient(cs, "Licenze", "000042", Environment.MachineName, Environment.UserName)
+        Assert.Equal("Nuovo listino", pending.Single().Messaggio)
+        AvvisoClient.MarkAsRead(cs, "Licenze", pending.Single().AvvisoId, "000042", Environment.MachineName, Environment.UserName)
+        Assert.Empty(AvvisoClient.FetchPendingForClient(cs, "Licenze", "000042", Environment.MachineName, Environment.UserName))
+    End Sub
+End Class
