@@ -239,4 +239,21 @@ Public Class DrawingTests
         Assert.Equal(4, room.Definition.Entities.OfType(Of PolylineEntity)().Single().Vertices.Count)
         Assert.Equal("Cucina", room.Definition.Entities.OfType(Of TextEntity)().Single().TextContent)
     End Sub
+
+    <Fact>
+    Public Sub An_angular_dimension_takes_its_style_from_the_dimension_styles_dialog()
+        Ui.WhenShown(Of MiniCAD.Forms.DimensionStyleDialog)(
+            Sub(d)
+                Ui.Find(Of ComboBox)(d).Parent.Controls.OfType(Of ComboBox)().First(Function(c) c.Items.Contains(Loc.T("DimensionStyleDialog_Type_Angular"))).SelectedItem = Loc.T("DimensionStyleDialog_Type_Angular")
+                Ui.Click(d, Loc.T("Common_OK"))
+            End Sub)
+        _canvas.ActivateCommand(New DrawDimensionCommand(_canvas))
+        For Each p In {New PointF(0, 0), New PointF(100, 0), New PointF(0, 100), New PointF(40, 40)}
+            _canvas.InjectPoint(p)
+        Next
+
+        Dim angle = _canvas.Document.Entities.OfType(Of DimensionEntity)().Single()
+        Assert.Equal(DimensionType.Angolare, angle.DimType)
+        Assert.Equal({New PointF(0, 0), New PointF(100, 0), New PointF(0, 100)}, {angle.Point1, angle.Point2, angle.Point3})
+    End Sub
 End Class

@@ -198,4 +198,15 @@ Public Class MainWindowTests
             Assert.True(inked > 50)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub About_shows_the_program_and_a_missing_manual_is_reported()
+        Dim about = Ui.AnswerMessageBox(DialogResult.OK)
+        Handler("OnAbout")
+        Assert.Equal(Loc.T("MainForm_Dialog_AboutTitle"), about())
+
+        Dim manual = Ui.AnswerMessageBox(DialogResult.OK)
+        Handler("OnOpenManual")
+        Assert.Equal(Loc.T("MainForm_Title_Manual"), manual())
+    End Sub
 End Class
