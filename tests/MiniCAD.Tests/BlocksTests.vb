@@ -110,4 +110,22 @@ Public Class BlocksTests
         Assert.Equal(New PointF(300, 300), symbol.InsertionPoint)
         Assert.Single(symbol.Definition.Entities)
     End Sub
+
+    <Fact>
+    Public Sub Generate_table_lists_the_article_blocks_in_the_window()
+        Dim def As New BlockDefinition("B2D_FRY-40")
+        def.AddEntity(New LineEntity(New PointF(0, 0), New PointF(600, 0)))
+        For Each x In {100, 900}
+            _canvas.Document.AddEntity(New BlockReference("B2D_FRY-40", New PointF(x, 100)) With {.Definition = def, .Layer = "2D-WIRE", .Attributes = {"FRY-40", "", "", "P" & x, "Cucina"}})
+        Next
+        _canvas.ActivateCommand(New GenerateTabellaCommand(_canvas))
+        _canvas.InjectPoint(New PointF(0, 0))
+        Ui.WhenShown(Of MiniCAD.Forms.TabellaGeneratorForm)(Sub(f) Ui.Click(f, Loc.T("TabellaGeneratorForm_Btn_InsertTable")))
+        _canvas.InjectPoint(New PointF(2000, 2000))
+        _canvas.InjectPoint(New PointF(5000, 0))
+
+        Dim table = Blocks().Single(Function(b) b.InsertionPoint = New PointF(5000, 0))
+        Dim texts = table.Definition.Entities.OfType(Of TextEntity)().Select(Function(t) t.TextContent).ToList()
+        Assert.Contains(texts, Function(t) t.Contains("FRY-40"))
+    End Sub
 End Class

@@ -209,4 +209,18 @@ Public Class MainWindowTests
         Handler("OnOpenManual")
         Assert.Equal(Loc.T("MainForm_Title_Manual"), manual())
     End Sub
+
+    <Fact>
+    Public Sub Assign_material_gives_the_selected_entities_the_picked_preset()
+        Handler("OnSelectAll")
+        Dim preset = MaterialPresets.All.Last()
+        Ui.WhenShown(Of MaterialPickerDialog)(
+            Sub(d)
+                Ui.Find(Of ListBox)(d).SelectedIndex = MaterialPresets.All.Length - 1
+                Ui.Click(d, Loc.T("Common_OK"))
+            End Sub)
+        Handler("OnAssignMaterial")
+
+        Assert.All(_canvas.Document.Entities, Sub(ent) Assert.Equal(preset.Col.ToArgb(), ent.MaterialColor.ToArgb()))
+    End Sub
 End Class
