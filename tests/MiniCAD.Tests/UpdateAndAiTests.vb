@@ -133,3 +133,39 @@ Public Class OpenAIImageTests
         Assert.Throws(Of ArgumentException)(Sub() Call New OpenAIImage("chiave").GenerateRenderingAsync("cucina", New String() {}).GetAwaiter().GetResult())
     End Sub
 End Class
+
+''' <summary>AI rendering through its own form, on the images stand-in.</summary>
+Public Class AIRenderingTests
+    Inherits IsolatedUserFolder
+
+    Private ReadOnly _server As New StandInServer("openai")
+
+    Protected Overrides Sub Cleanup()
+        AppSettings.SaveOpenAiApiKey("")
+        AppSettings.OpenAiBaseUrl = ""
+        _server.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub The_rendering_form_shows_the_generated_image()
+        AppSettings.OpenAiBaseUrl = _server.BaseUrl & "v1"
+        AppSettings.SaveOpenAiApiKey("chiave")
+        Dim photo = Path.Combine(UserFolder, "cucina.png")
+        Using bmp As New Bitmap(64, 48)
+            bmp.Save(photo)
+        End Using
+
+        Using form As New AIRenderingForm({photo}, "cucina moderna")
+            form.Show()
+            Ui.Click(form, Loc.T("AIRenderingForm_Btn_Genera"))
+            Dim result = Ui.Find(Of PictureBox)(form)
+            Dim deadline = DateTime.Now.AddSeconds(20)
+            While result.Image Is Nothing AndAlso DateTime.Now < deadline
+                Application.DoEvents()
+                Threading.Thread.Sleep(50)
+            End While
+            Assert.NotNull(result.Image)
+            Assert.True(result.Image.Width >= 1024)
+        End Using
+    End Sub
+End Class
