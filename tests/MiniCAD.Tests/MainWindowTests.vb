@@ -223,4 +223,24 @@ Public Class MainWindowTests
 
         Assert.All(_canvas.Document.Entities, Sub(ent) Assert.Equal(preset.Col.ToArgb(), ent.MaterialColor.ToArgb()))
     End Sub
+
+    <Fact>
+    Public Sub Perspective_view_renders_the_area_and_saves_the_image()
+        _canvas.Document.AddEntity(New BoxEntity3D(2000, 1500, 500, 1000, 1000, 1000) With {.Layer = "Layout"})
+        Dim png = Path.Combine(UserFolder, "prospettiva.png")
+        Ui.WhenShown(Of PerspectiveParamsDialog)(Sub(d) Ui.Click(d, Loc.T("PerspectiveParamsDialog_Btn_Genera")))
+        Ui.WhenShown(Of PerspectiveResultForm)(
+            Sub(f)
+                Ui.AnswerFileDialog(png, Loc.T("PerspectiveResultForm_SaveDlg_Title"))
+                Ui.Click(f, Loc.T("PerspectiveResultForm_Btn_SaveImage"))
+                f.Close()
+            End Sub)
+        Handler("OnPerspectiveView")
+        _canvas.InjectPoint(New PointF(-500, -500))
+        _canvas.InjectPoint(New PointF(4500, 3500))
+
+        Using img = Image.FromFile(png)
+            Assert.True(img.Width > 100)
+        End Using
+    End Sub
 End Class

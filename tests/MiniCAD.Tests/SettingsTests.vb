@@ -59,4 +59,22 @@ Public Class SettingsTests
         Ui.CallPrivate(_dialog, "OnEditApiKey", _dialog, EventArgs.Empty)
         Assert.Equal("sk-prova", AppSettings.OpenAiApiKey)
     End Sub
+
+    <Fact>
+    Public Sub Offer_report_banners_are_listed_from_their_folder_and_saved()
+        Dim folder = Path.Combine(UserFolder, "banner")
+        Directory.CreateDirectory(folder)
+        For Each name In {"testata.png", "piede.jpg", "note.txt"}
+            IO.File.WriteAllBytes(Path.Combine(folder, name), {0})
+        Next
+        Field(Of TextBox)("_txtReportBanners").Text = folder
+        Dim top = Field(Of ComboBox)("_cboTopBanner")
+        Assert.Equal(3, top.Items.Count)
+        top.SelectedItem = "testata.png"
+        Field(Of ComboBox)("_cboBottomBanner").SelectedItem = "piede.jpg"
+        Ui.CallPrivate(_dialog, "OnSaveBanners", _dialog, EventArgs.Empty)
+
+        Assert.Equal(folder, AppSettings.ReportBannersBasePath)
+        Assert.Equal({"testata.png", "piede.jpg"}, {AppSettings.ReportBannerTopBanner, AppSettings.ReportBannerBottomBanner})
+    End Sub
 End Class
