@@ -33,7 +33,7 @@ Public Class MainWindowTests
     End Sub
 
     Private Function Field(Of T)(name As String) As T
-        Return DirectCast(GetType(MainForm).GetField(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(_main), T)
+        Return Ui.PrivateField(Of T)(_main, name)
     End Function
 
     <Fact>

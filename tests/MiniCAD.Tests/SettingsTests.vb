@@ -18,7 +18,7 @@ Public Class SettingsTests
     End Sub
 
     Private Function Field(Of T)(name As String) As T
-        Return DirectCast(GetType(ApplicationSettingsDialog).GetField(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(_dialog), T)
+        Return Ui.PrivateField(Of T)(_dialog, name)
     End Function
 
     <Fact>

@@ -126,6 +126,11 @@ Friend Module Ui
         GetType(MiniCAD.Drawing.AppSettings).GetField("_useAsOfferte", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, CType(True, Boolean?))
     End Sub
 
+    ''' <summary>Reads a private field of the program, e.g. a control a window keeps.</summary>
+    Friend Function PrivateField(Of T)(target As Object, name As String) As T
+        Return DirectCast(target.GetType().GetField(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(target), T)
+    End Function
+
     ''' <summary>Calls a private member of the program, e.g. the handler behind a button.</summary>
     Friend Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
         Return target.GetType().GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(target, args)
