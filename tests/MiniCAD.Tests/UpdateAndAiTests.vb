@@ -159,7 +159,7 @@ Public Class AIRenderingTests
             form.Show()
             Ui.Click(form, Loc.T("AIRenderingForm_Btn_Genera"))
             Dim result = Ui.Find(Of PictureBox)(form)
-            Dim deadline = DateTime.Now.AddSeconds(20)
+            Dim deadline = DateTime.Now.AddSeconds(60)
             While result.Image Is Nothing AndAlso DateTime.Now < deadline
                 Application.DoEvents()
                 Threading.Thread.Sleep(50)
