@@ -381,4 +381,36 @@ Public Class OffersManagerTests
             Assert.Contains(Localization.Loc.T("ReportDesigner_NewReportName"), reopened)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Assign_article_attributes_makes_the_block_a_new_catalog_article()
+        AppSettings.SaveAsOfferteConnectionProfile("prova", ConnectionString)
+        Ui.UseAsOfferte()
+        Dim blocks = Path.Combine(UserFolder, "blocchi")
+        Directory.CreateDirectory(blocks)
+        AppSettings.BlocksBasePath = blocks
+        Dim canvas As New DrawingCanvas()
+        Dim def As New BlockDefinition("SEDIA")
+        def.AddEntity(New LineEntity(New PointF(0, 0), New PointF(500, 0)) With {.Layer = "Layout"})
+        Dim chair As New BlockReference("SEDIA", New PointF(0, 0)) With {.Definition = def, .Layer = "Layout"}
+        canvas.Document.AddEntity(chair)
+
+        Ui.WhenShown(Of AssignArticleAttributesDialog)(
+            Sub(d)
+                Ui.PrivateField(Of TextBox)(d, "_txtModel").Text = "SEDIA-1"
+                Ui.Click(d, Localization.Loc.T("Common_OK"))
+                Ui.PrivateField(Of TextBox)(d, "_txtDescr").Text = "Sedia rossa"
+                Ui.Click(d, Localization.Loc.T("AssignArticleAttributesCommand_Button_CreateArticle"))
+            End Sub)
+        Ui.AnswerFileDialog(Path.Combine(blocks, "B2D_SEDIA-1.dwg"), Localization.Loc.T("AssignArticleAttributesCommand_Dlg_SaveDwgTitle"))
+        canvas.ActivateCommand(New AssignArticleAttributesCommand(canvas))
+        canvas.InjectPoint(New PointF(0, 0))
+
+        Assert.Equal("SEDIA-1", chair.Attributes(0))
+        Assert.True(File.Exists(Path.Combine(blocks, "B2D_SEDIA-1.dwg")))
+        Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand("SELECT db_Italiano FROM Articoli WHERE Modello = 'SEDIA-1'", conn)
+            conn.Open()
+            Assert.Equal("Sedia rossa", cmd.ExecuteScalar())
+        End Using
+    End Sub
 End Class
