@@ -128,4 +128,26 @@ Public Class BlocksTests
         Dim texts = table.Definition.Entities.OfType(Of TextEntity)().Select(Function(t) t.TextContent).ToList()
         Assert.Contains(texts, Function(t) t.Contains("FRY-40"))
     End Sub
+
+    <Fact>
+    Public Sub Edit_block_draws_in_the_block_and_saves_it_in_the_blocks_own_coordinates()
+        Dim def As New BlockDefinition("TAVOLO")
+        def.AddEntity(New LineEntity(New PointF(0, 0), New PointF(100, 0)))
+        Dim table As New BlockReference("TAVOLO", New PointF(1000, 1000)) With {.Definition = def, .Layer = "Layout"}
+        _canvas.Document.AddEntity(table)
+
+        Using editor As New MiniCAD.Forms.EditBloccoForm(table, _canvas)
+            editor.Show()
+            Dim inner = Ui.PrivateField(Of DrawingCanvas)(editor, "_editCanvas")
+            inner.ActivateCommand(New DrawLineCommand(inner))
+            inner.InjectPoint(New PointF(1000, 1000))
+            inner.InjectPoint(New PointF(1000, 1050))
+            Assert.Equal(2, inner.Document.Entities.Count)
+            Ui.Descendants(Of ToolStrip)(editor).SelectMany(Function(t) t.Items.Cast(Of ToolStripItem)()).First(Function(i) i.Text = Loc.T("EditBloccoForm_Btn_SaveClose")).PerformClick()
+        End Using
+
+        Assert.Equal(2, def.Entities.Count)
+        Dim added = DirectCast(def.Entities(1), LineEntity)
+        Assert.Equal({New PointF(0, 0), New PointF(0, 50)}, {added.StartPoint, added.EndPoint})
+    End Sub
 End Class
