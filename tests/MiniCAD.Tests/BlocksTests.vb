@@ -150,4 +150,25 @@ Public Class BlocksTests
         Dim added = DirectCast(def.Entities(1), LineEntity)
         Assert.Equal({New PointF(0, 0), New PointF(0, 50)}, {added.StartPoint, added.EndPoint})
     End Sub
+
+    <Fact>
+    Public Sub Move_sub_block_moves_a_socket_inside_its_parent_block()
+        Dim socketDef As New BlockDefinition("PRESA")
+        socketDef.AddEntity(New LineEntity(New PointF(0, 0), New PointF(10, 0)))
+        Dim socket As New BlockReference("PRESA", New PointF(10, 0)) With {.Definition = socketDef, .Layer = "Elettrico"}
+        Dim kitchen As New BlockDefinition("CUCINA")
+        kitchen.AddEntity(socket)
+        _canvas.Document.AddEntity(New BlockReference("CUCINA", New PointF(1000, 1000)) With {.Definition = kitchen, .Layer = "Layout"})
+
+        Ui.WhenShown(Of Form)(Sub(f)
+                                  Ui.Find(Of ListBox)(f).SelectedIndex = 0
+                                  Ui.Click(f, Loc.T("MoveSubBlockCommand_Button_Move"))
+                              End Sub)
+        _canvas.ActivateCommand(New MoveSubBlockCommand(_canvas))
+        _canvas.InjectPoint(New PointF(1000, 1000))
+        Ui.WhenShown(Of Form)(Sub(f) Ui.Click(f, Loc.T("Common_Close")))
+        _canvas.InjectPoint(New PointF(1100, 1200))
+
+        Assert.Equal(New PointF(100, 200), socket.InsertionPoint)
+    End Sub
 End Class
