@@ -243,4 +243,20 @@ Public Class MainWindowTests
             Assert.True(img.Width > 100)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Hover_colour_is_picked_in_the_colour_dialog()
+        Dim before = EntityBase.HoverColor
+        Ui.WhenShown(Of Form)(
+            Sub(d)
+                ' A base colour swatch of Mono's colour dialog, clicked as a user would.
+                Dim swatch = Ui.Descendants(Of Control)(d).Where(Function(c) c.GetType().Name = "SmallColorControl").Skip(9).First()
+                swatch.GetType().GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(swatch, {EventArgs.Empty})
+                Ui.Click(d, "OK")
+            End Sub, "Color")
+        Handler("OnPickHoverColor")
+
+        Assert.NotEqual(before.ToArgb(), EntityBase.HoverColor.ToArgb())
+        EntityBase.HoverColor = before
+    End Sub
 End Class
