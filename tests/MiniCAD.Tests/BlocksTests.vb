@@ -171,4 +171,25 @@ Public Class BlocksTests
 
         Assert.Equal(New PointF(100, 200), socket.InsertionPoint)
     End Sub
+
+    <Fact>
+    Public Sub Insert_new_article_places_the_drawing_file_and_names_its_model()
+        Ui.UseAsOfferte(False)
+        Dim file = BlockFile(Path.Combine(UserFolder, "nuovi"), "FORNO.dwg")
+        ' The browser's tree starts at a fixed C:\ root, which Linux lacks: the file is listed and picked.
+        Ui.WhenShown(Of MiniCAD.Forms.DwgFileBrowserForm)(Sub(f)
+                                                              Dim list = Ui.Find(Of ListView)(f)
+                                                              list.Items.Add(New ListViewItem("FORNO.dwg") With {.Tag = file}).Selected = True
+                                                              Ui.Click(f, Loc.T("DwgFileBrowserForm_Btn_Select"))
+                                                          End Sub)
+        _canvas.ActivateCommand(New InsertNewArticoloCommand(_canvas))
+        _canvas.InjectPoint(New PointF(3000, 3000))
+        Confirm(Of NewArticoloFieldsDialog)("Common_OK", Sub(f) Ui.PrivateField(Of TextBox)(f, "_txtModel").Text = "FORNO-10")
+        _canvas.InjectPoint(New PointF(4000, 3000))
+
+        Dim article = Blocks().Single()
+        Assert.Equal(New PointF(3000, 3000), article.InsertionPoint)
+        Assert.Equal("FORNO-10", article.Attributes(0))
+        Assert.Equal("2D-WIRE", article.Layer)
+    End Sub
 End Class

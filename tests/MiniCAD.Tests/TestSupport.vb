@@ -121,9 +121,9 @@ Friend Module Ui
         Next
     End Function
 
-    ''' <summary>Turns on the offers mode, as /ASOFFERTE on the program's command line does.</summary>
-    Friend Sub UseAsOfferte()
-        GetType(MiniCAD.Drawing.AppSettings).GetField("_useAsOfferte", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, CType(True, Boolean?))
+    ''' <summary>Turns the offers mode on (or off), as /ASOFFERTE on the program's command line does.</summary>
+    Friend Sub UseAsOfferte(Optional enabled As Boolean = True)
+        GetType(MiniCAD.Drawing.AppSettings).GetField("_useAsOfferte", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, CType(enabled, Boolean?))
     End Sub
 
     ''' <summary>Reads a private field of the program, e.g. a control a window keeps.</summary>
