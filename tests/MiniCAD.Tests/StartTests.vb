@@ -50,4 +50,31 @@ Public Class StartTests
             main.Dispose()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub A_standalone_offers_licence_starts_the_offers_manager_in_place_of_the_main_window()
+        Dim managerShown = False
+        ' The demo passes the gate; behind it, the test sets the verified licence a standalone customer has.
+        Ui.WhenShown(Of LicenseActivationForm)(Sub(f) Ui.Click(f, Loc.T("LicenseActivationForm_Btn_Demo")))
+        Ui.WhenShown(Of SplashForm)(Sub(f)
+                                        MiniCAD.Licensing.LicenseGate.IsDemoMode = False
+                                        MiniCAD.Licensing.LicenseGate.CurrentLicense = New MiniCADLicensing.LicensePayload With {.ModuloASofferteStandalone = True}
+                                        Ui.WhenShown(Of ApplicationSettingsDialog)(Sub(d) d.Close())
+                                        Ui.WhenShown(Of OfferteManagerForm)(Sub(m)
+                                                                                managerShown = True
+                                                                                m.Close()
+                                                                            End Sub)
+                                    End Sub)
+        Try
+            ' The program's own startup (its My.MyApplication), not the test assembly's.
+            Dim appType = GetType(MainForm).Assembly.GetType("My.MyApplication")
+            Dim app = Activator.CreateInstance(appType, nonPublic:=True)
+            Dim go = CBool(appType.GetMethod("OnInitialize", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(app, {New ObjectModel.ReadOnlyCollection(Of String)(New List(Of String))}))
+
+            Assert.True(managerShown)
+            Assert.False(go)
+        Finally
+            MiniCAD.Licensing.LicenseGate.CurrentLicense = Nothing
+        End Try
+    End Sub
 End Class

@@ -169,3 +169,32 @@ Public Class AIRenderingTests
         End Using
     End Sub
 End Class
+
+''' <summary>AI photo-real: the picked articles are rendered in 3D and handed to the rendering form.</summary>
+Public Class AIPhotoRealTests
+    Inherits IsolatedUserFolder
+
+    <Fact>
+    Public Sub The_picked_articles_are_rendered_and_handed_to_the_rendering_form()
+        ' The article's 3D file: one vertical face, written as the DXF text the converter stand-in keeps under a .dwg name.
+        Dim file3D = Path.Combine(UserFolder, "B3D_FRY.dwg")
+        File.WriteAllText(file3D, String.Join(vbLf, {"0", "SECTION", "2", "ENTITIES", "0", "3DFACE", "8", "0",
+            "10", "0", "20", "0", "30", "0", "11", "600", "21", "0", "31", "0", "12", "600", "22", "0", "32", "900", "13", "0", "23", "0", "33", "900",
+            "0", "ENDSEC", "0", "EOF"}))
+        Dim canvas As New MiniCAD.Drawing.DrawingCanvas()
+        Dim def As New MiniCAD.Entities.BlockDefinition("B2D_FRY")
+        def.AddEntity(New MiniCAD.Entities.LineEntity(New PointF(0, 0), New PointF(600, 0)))
+        canvas.Document.AddEntity(New MiniCAD.Entities.BlockReference("B2D_FRY", New PointF(1000, 1000)) With {.Definition = def, .Layer = "2D-WIRE", .Attributes = {"FRY-40", file3D, "", "", ""}})
+
+        Dim images As New List(Of String)
+        Ui.WhenShown(Of AIRenderingForm)(Sub(f)
+                                              images.AddRange(Ui.Find(Of ListBox)(f).Items.Cast(Of Object)().Select(Function(i) i.ToString()))
+                                              f.Close()
+                                          End Sub)
+        MiniCAD.Commands.AIPhotoRealCommand.Run(canvas, New RectangleF(0, 0, 3000, 3000), Nothing)
+
+        Using png = Image.FromFile(images.Single())
+            Assert.True(png.Width > 100)
+        End Using
+    End Sub
+End Class
