@@ -10,24 +10,14 @@ Public Class BlocksTests
 
     Private ReadOnly _canvas As New DrawingCanvas()
 
-    Private Shared Sub Confirm(Of T As Form)(button As String, Optional fill As Action(Of Form) = Nothing)
-        Ui.WhenShown(Of T)(Sub(f)
-                                  fill?.Invoke(f)
-                                  Ui.Click(f, Loc.T(button))
-                              End Sub)
-    End Sub
-
     Private Function Blocks() As List(Of BlockReference)
         Return _canvas.Document.Entities.OfType(Of BlockReference)().ToList()
     End Function
 
     ''' <summary>A drawing file of one 600 x 600 square, as a block library holds.</summary>
     Private Function BlockFile(folder As String, name As String) As String
-        Directory.CreateDirectory(folder)
-        Dim doc As New DrawingDocument()
-        doc.AddEntity(New PolylineEntity({New PointF(0, 0), New PointF(600, 0), New PointF(600, 600), New PointF(0, 600)}, True))
         Dim file = Path.Combine(folder, name)
-        Assert.True(DrawingExporter.ExportDwg(doc.Entities, doc, file, Nothing))
+        Ui.WriteDwg(file, New PolylineEntity({New PointF(0, 0), New PointF(600, 0), New PointF(600, 600), New PointF(0, 600)}, True))
         Return file
     End Function
 
@@ -39,7 +29,7 @@ Public Class BlocksTests
         For Each l In lines
             _canvas.Document.AddEntity(l)
         Next
-        Confirm(Of BlockNameDialog)("Common_OK", Sub(f) Ui.Find(Of TextBox)(f).Text = "ANGOLO")
+        Ui.Confirm(Of BlockNameDialog)("Common_OK", Sub(f) Ui.Find(Of TextBox)(f).Text = "ANGOLO")
         _canvas.ActivateCommand(New CreateBlockCommand(_canvas, lines))
         Dim created_ = Ui.AnswerMessageBox(DialogResult.OK)
         _canvas.InjectPoint(New PointF(0, 0))
@@ -50,7 +40,7 @@ Public Class BlocksTests
         Assert.Equal(2, created.Definition.Entities.Count)
         Assert.Empty(_canvas.Document.Entities.OfType(Of LineEntity)())
 
-        Confirm(Of InsertBlockDialog)("Common_OK", Sub(f) Ui.Find(Of ListBox)(f).SelectedItem = "ANGOLO")
+        Ui.Confirm(Of InsertBlockDialog)("Common_OK", Sub(f) Ui.Find(Of ListBox)(f).SelectedItem = "ANGOLO")
         _canvas.ActivateCommand(New InsertBlockCommand(_canvas))
         _canvas.InjectPoint(New PointF(500, 500))
         Assert.Equal({New PointF(0, 0), New PointF(500, 500)}, Blocks().Select(Function(b) b.InsertionPoint))
@@ -64,7 +54,7 @@ Public Class BlocksTests
         For Each x In {0, 1000}
             _canvas.Document.AddEntity(New BlockReference("SEDIA", New PointF(x, 0)) With {.Definition = def, .Layer = "Layout"})
         Next
-        Confirm(Of NumberBlockOptionsDialog)("NumberBlockOptionsDialog_Button_Start")
+        Ui.Confirm(Of NumberBlockOptionsDialog)("NumberBlockOptionsDialog_Button_Start")
         _canvas.ActivateCommand(New NumberBlockCommand(_canvas))
         For Each x In {50, 1050}
             _canvas.InjectPoint(New PointF(x, 0))
@@ -184,7 +174,7 @@ Public Class BlocksTests
                                                           End Sub)
         _canvas.ActivateCommand(New InsertNewArticoloCommand(_canvas))
         _canvas.InjectPoint(New PointF(3000, 3000))
-        Confirm(Of NewArticoloFieldsDialog)("Common_OK", Sub(f) Ui.PrivateField(Of TextBox)(f, "_txtModel").Text = "FORNO-10")
+        Ui.Confirm(Of NewArticoloFieldsDialog)("Common_OK", Sub(f) Ui.PrivateField(Of TextBox)(f, "_txtModel").Text = "FORNO-10")
         _canvas.InjectPoint(New PointF(4000, 3000))
 
         Dim article = Blocks().Single()

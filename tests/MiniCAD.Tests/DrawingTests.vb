@@ -17,10 +17,7 @@ Public Class DrawingTests
 
     ''' <summary>Presses OK (or the named button) on the next dialog the command opens.</summary>
     Private Shared Sub Confirm(Optional button As String = "Common_OK", Optional fill As Action(Of Form) = Nothing)
-        Ui.WhenShown(Of Form)(Sub(f)
-                                  fill?.Invoke(f)
-                                  Ui.Click(f, Loc.T(button))
-                              End Sub)
+        Ui.Confirm(Of Form)(button, fill)
     End Sub
 
     Private Sub Key(k As Keys)

@@ -56,11 +56,7 @@ Public Class DwgTests
     <Fact>
     Public Sub A_title_block_picked_from_its_folder_is_placed_in_the_drawing()
         Dim folder = Path.Combine(_dir, "cartigli")
-        Directory.CreateDirectory(folder)
-        Dim source As New DrawingDocument()
-        source.AddEntity(New LineEntity(New PointF(0, 0), New PointF(420, 0)))
-        source.AddEntity(New LineEntity(New PointF(420, 0), New PointF(420, 297)))
-        Assert.True(DrawingExporter.ExportDwg(source.Entities, source, Path.Combine(folder, "A3.dwg"), Nothing))
+        Ui.WriteDwg(Path.Combine(folder, "A3.dwg"), New LineEntity(New PointF(0, 0), New PointF(420, 0)), New LineEntity(New PointF(420, 0), New PointF(420, 297)))
         AppSettings.CartigliBasePath = folder
 
         Dim canvas As New DrawingCanvas()

@@ -165,11 +165,8 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub Import_dwg_as_block_places_the_file_as_one_block()
-        Dim source As New DrawingDocument()
-        source.AddEntity(New LineEntity(New PointF(0, 0), New PointF(600, 0)))
-        source.AddEntity(New LineEntity(New PointF(600, 0), New PointF(600, 600)))
         Dim dwg = Path.Combine(UserFolder, "tavolo.dwg")
-        Assert.True(DrawingExporter.ExportDwg(source.Entities, source, dwg, Nothing))
+        Ui.WriteDwg(dwg, New LineEntity(New PointF(0, 0), New PointF(600, 0)), New LineEntity(New PointF(600, 0), New PointF(600, 600)))
 
         Ui.AnswerFileDialog(dwg, Loc.T("InsertDwgAsBlockCommand_FileDialog_Title"))
         Handler("OnImportDwgAsBlock")

@@ -78,10 +78,7 @@ Public Class OffersApiTests
     <Fact>
     Public Sub Insert_catalog_block_lists_the_catalog_from_the_api()
         Dim blocks = Path.Combine(UserFolder, "blocchi")
-        Directory.CreateDirectory(blocks)
-        Dim block As New DrawingDocument()
-        block.AddEntity(New LineEntity(New PointF(0, 0), New PointF(400, 0)))
-        Assert.True(DrawingExporter.ExportDwg(block.Entities, block, Path.Combine(blocks, "B2D_FRY.dwg"), Nothing))
+        Ui.WriteDwg(Path.Combine(blocks, "B2D_FRY.dwg"), New LineEntity(New PointF(0, 0), New PointF(400, 0)))
         AppSettings.BlocksBasePath = blocks
         AddCatalogArticle()
 

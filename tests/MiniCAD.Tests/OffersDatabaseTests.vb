@@ -323,10 +323,7 @@ Public Class OffersManagerTests
         Dim offer = CreateOffer()
         Ui.UseAsOfferte()
         Dim blocks = Path.Combine(UserFolder, "blocchi")
-        Directory.CreateDirectory(blocks)
-        Dim square As New DrawingDocument()
-        square.AddEntity(New LineEntity(New PointF(0, 0), New PointF(600, 0)))
-        Assert.True(DXF.DrawingExporter.ExportDwg(square.Entities, square, Path.Combine(blocks, "B2D_FRY.dwg"), Nothing))
+        Ui.WriteDwg(Path.Combine(blocks, "B2D_FRY.dwg"), New LineEntity(New PointF(0, 0), New PointF(600, 0)))
         AppSettings.BlocksBasePath = blocks
         Dim canvas As New DrawingCanvas()
         canvas.Document.FileName = Path.Combine(UserFolder, "sole.dwg")

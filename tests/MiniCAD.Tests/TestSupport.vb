@@ -126,6 +126,24 @@ Friend Module Ui
         GetType(MiniCAD.Drawing.AppSettings).GetField("_useAsOfferte", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, CType(enabled, Boolean?))
     End Sub
 
+    ''' <summary>Presses the named button on the next form of type T, after <paramref name="fill"/> has filled it in.</summary>
+    Friend Sub Confirm(Of T As Form)(button As String, Optional fill As Action(Of Form) = Nothing)
+        WhenShown(Of T)(Sub(f)
+                            fill?.Invoke(f)
+                            Click(f, MiniCAD.Localization.Loc.T(button))
+                        End Sub)
+    End Sub
+
+    ''' <summary>Writes a drawing file of these entities through the program's own DWG export (its folder is created).</summary>
+    Friend Sub WriteDwg(file As String, ParamArray entities As MiniCAD.Entities.EntityBase())
+        Dim doc As New MiniCAD.Drawing.DrawingDocument()
+        For Each ent In entities
+            doc.AddEntity(ent)
+        Next
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Assert.True(MiniCAD.DXF.DrawingExporter.ExportDwg(doc.Entities, doc, file, Nothing))
+    End Sub
+
     ''' <summary>Reads a private field of the program, e.g. a control a window keeps.</summary>
     Friend Function PrivateField(Of T)(target As Object, name As String) As T
         Return DirectCast(target.GetType().GetField(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(target), T)
