@@ -68,6 +68,15 @@ Public Class DrawingTests
         Dim a As PointF, b As PointF
         dimension.GetOffsetDimLine(a, b)
         Assert.Equal({8000.0F, 8000.0F}, {a.X, b.X})
+
+        ' Written to DXF and opened again, both extension lines run from the measured points
+        ' (plus the gap) to just past the dimension line (the overshoot).
+        Dim dxf = Path.Combine(UserFolder, "quota.dxf")
+        Call New DxfWriter().WriteFile(dxf, _canvas.Document)
+        Dim reopened As New DrawingDocument()
+        Call New DxfReader().ReadFile(dxf, reopened)
+        Dim extensions = reopened.Entities.OfType(Of LineEntity)().Where(Function(l) l.StartPoint.Y = l.EndPoint.Y)
+        Assert.Equal({7001.0F, 8001.5F, 7001.0F, 8001.5F}, extensions.SelectMany(Function(l) {l.StartPoint.X, l.EndPoint.X}))
     End Sub
 
     <Fact>

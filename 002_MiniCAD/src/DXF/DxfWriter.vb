@@ -642,7 +642,7 @@ Namespace MiniCAD.DXF
                     ' along (0,-1).
                     d1 = New PointF(1, 0) : d2 = New PointF(0, -1)
                 Else
-                    d1 = New PointF(0, 1) : d2 = New PointF(1, 0)
+                    d1 = New PointF(0, 1) : d2 = New PointF(-1, 0)
                 End If
             Else
                 e.GetDirectionsP1P2(d1, d2)

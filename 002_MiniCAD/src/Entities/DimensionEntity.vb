@@ -127,7 +127,7 @@ Namespace MiniCAD.Entities
                 unitPerp = New PointF(0.0!, -1.0!)
             Else
                 unitDir = New PointF(0.0!, 1.0!)
-                unitPerp = New PointF(1.0!, 0.0!)
+                unitPerp = New PointF(-1.0!, 0.0!)
             End If
             Dim off As Single = CSng(Offset)
             Dim dimStart, dimEnd As PointF
