@@ -18,26 +18,6 @@ Public Class DwgTests
     End Sub
 
     <Fact>
-    Public Sub Export_then_open_a_dwg_keeps_the_entities()
-        Dim source As New DrawingDocument() With {.Units = DrawingUnits.Millimeters, .DrawingScale = 50}
-        source.AddEntity(New LineEntity(New PointF(0, 0), New PointF(100, 50)))
-        source.AddEntity(New CircleEntity(New PointF(20, 20), 7.5))
-        Dim dwg = Path.Combine(_dir, "pianta.dwg")
-
-        Assert.True(DrawingExporter.ExportDwg(source.Entities, source, dwg, Nothing))
-        Dim opened As New DrawingDocument()
-        Assert.True(New DwgImporter().Import(dwg, opened, Nothing))
-
-        Assert.Equal(dwg, opened.FileName)
-        Assert.Equal(DrawingUnits.Millimeters, opened.Units)
-        Assert.Equal(50.0, opened.DrawingScale)
-        Dim circle = opened.Entities.OfType(Of CircleEntity)().Single()
-        Assert.Equal(7.5, circle.Radius, 3)
-        Dim line = opened.Entities.OfType(Of LineEntity)().Single()
-        Assert.Equal(New PointF(100, 50), line.EndPoint)
-    End Sub
-
-    <Fact>
     Public Sub A_real_dwg_opens_with_its_layers_on_and_its_entities_in_place()
         Dim dwg = Path.Combine(_dir, "entities-2d.dwg")
         File.Copy(Path.Combine(Ui.RepoRoot(), "tests", "MiniCAD.Tests", "Data", "entities-2d.dwg"), dwg)

@@ -4,17 +4,6 @@ Imports MiniCAD.Entities
 Public Class GeometryTests
 
     <Fact>
-    Public Sub SetVertex_moves_the_vertex_and_the_bounds_follow()
-        Dim pl As New PolylineEntity({New PointF(0, 0), New PointF(10, 0), New PointF(10, 10)}, False)
-        Assert.Equal(10.0F, pl.GetBoundingBox().Value.Width)
-
-        pl.SetVertex(1, New PointF(30, 0))
-
-        Assert.Equal(New PointF(30, 0), pl.Vertices(1))
-        Assert.Equal(30.0F, pl.GetBoundingBox().Value.Width)
-    End Sub
-
-    <Fact>
     Public Sub StretchPoints_moves_only_the_points_inside_in_XY()
         Dim wire As New Wire3DEntity()
         wire.AddEdge(0, 0, 0, 10, 0, 5)

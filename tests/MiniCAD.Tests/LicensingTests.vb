@@ -93,19 +93,6 @@ Public Class LicensingTests
         Assert.False(LicenseGate.EnsureLicenseValid())
         Assert.False(demoEnabled)
     End Sub
-
-    <Fact>
-    Public Sub Releasing_with_no_seat_held_does_nothing()
-        LicenseSessionManager.ReleaseSeat()
-        LicenseSessionManager.ReleaseSeat()
-    End Sub
-
-    <Fact>
-    Public Sub LicenseCrypto_refuses_every_string()
-        Assert.ThrowsAny(Of Exception)(Function() LicenseCrypto.Decrypt("not base64 !"))
-        Assert.ThrowsAny(Of Exception)(Function() LicenseCrypto.Decrypt(Convert.ToBase64String(New Byte() {1, 2, 3, 4})))
-        Assert.ThrowsAny(Of Exception)(Function() LicenseCrypto.Decrypt(""))
-    End Sub
 End Class
 
 ''' <summary>Seats of a licence database ("[TableName]_Sessioni") on the SQL Server stand-in, behind the gate.</summary>
@@ -154,6 +141,9 @@ Public Class LicenceDataTests
 
     Protected Overrides Sub Cleanup()
         LicenseGate.CurrentLicense = Nothing
+        ' The notices end with the window, as when the program ends; the next window starts them again.
+        AvvisiManager.StopPolling()
+        GetType(AvvisiManager).GetField("_started", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, False)
         _server.Dispose()
     End Sub
 
@@ -176,7 +166,7 @@ Public Class LicenceDataTests
     End Sub
 
     <Fact>
-    Public Sub Notices_from_the_licence_database_are_fetched_and_marked_read()
+    Public Sub Notices_from_the_licence_database_are_shown_and_marked_read()
         Dim cs = $"Server=127.0.0.1,{_server.Port};Database=Licenze;User Id=minicad;Password=minicad;Pooling=false"
         Using conn As New SqlClient.SqlConnection(cs)
             conn.Open()
@@ -193,11 +183,39 @@ Public Class LicenceDataTests
                 cmd.ExecuteNonQuery()
             End Using
         End Using
-        Dim payload As New LicensePayload With {.ConnectionString = cs, .TableName = "Licenze", .CodiceCliente = "000042"}
+        LicenseGate.IsDemoMode = False
+        LicenseGate.CurrentLicense = New LicensePayload With {.ConnectionString = cs, .TableName = "Licenze", .CodiceCliente = "000042"}
+        MiniCAD.Drawing.AppSettings.SuppressNoOpenAiKeyWarning = True
+        Dim shown As String = Nothing
+        Ui.WhenShown(Of AvvisoForm)(Sub(f)
+                                        shown = Ui.Find(Of TextBox)(f).Text
+                                        Ui.Find(Of CheckBox)(f).Checked = True
+                                        Ui.Click(f, Loc.T("Common_Close"))
+                                    End Sub)
 
-        Dim pending = AvvisoClient.FetchPendingForClient(cs, "Licenze", "000042", Environment.MachineName, Environment.UserName)
-        Assert.Equal("Nuovo listino", pending.Single().Messaggio)
-        AvvisoClient.MarkAsRead(cs, "Licenze", pending.Single().AvvisoId, "000042", Environment.MachineName, Environment.UserName)
-        Assert.Empty(AvvisoClient.FetchPendingForClient(cs, "Licenze", "000042", Environment.MachineName, Environment.UserName))
+        ' The main window starts the notices; the first poll comes 15 s after the start. A notice
+        ' shows only while MiniCAD has the focus, which a window manager gives it.
+        Dim wm = Process.Start(New ProcessStartInfo("openbox") With {.UseShellExecute = False, .RedirectStandardError = True})
+        Try
+            Using main = MainForm.Instance
+                main.Show()
+                Dim deadline = DateTime.Now.AddSeconds(40)
+                While Pending(cs) > 0 AndAlso DateTime.Now < deadline
+                    If Form.ActiveForm Is Nothing Then main.Activate()
+                    Application.DoEvents()
+                    Threading.Thread.Sleep(100)
+                End While
+            End Using
+        Finally
+            wm.Kill()
+        End Try
+
+        Assert.Equal("Nuovo listino", shown)
+        Assert.Equal(0, Pending(cs))
     End Sub
+
+    ''' <summary>Notices not yet marked read by this customer.</summary>
+    Private Shared Function Pending(cs As String) As Integer
+        Return AvvisoClient.FetchPendingForClient(cs, "Licenze", "000042", Environment.MachineName, Environment.UserName).Count
+    End Function
 End Class

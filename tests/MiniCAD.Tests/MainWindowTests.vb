@@ -130,6 +130,8 @@ Public Class MainWindowTests
     <Fact>
     Public Sub Save_project_writes_a_dwg_and_export_writes_png_and_pdf()
         LicenseGate.IsDemoMode = False
+        _canvas.Document.Units = DrawingUnits.Meters
+        _canvas.Document.DrawingScale = 50
         Dim dwg = Path.Combine(UserFolder, "pianta.dwg")
         Ui.AnswerFileDialog(dwg, Loc.T("MainForm_Dialog_SaveDwgTitle"))
         Handler("OnSave")
@@ -137,6 +139,8 @@ Public Class MainWindowTests
         Dim reopened As New DrawingDocument()
         Assert.True(New DwgImporter().Import(dwg, reopened, Nothing))
         Assert.Equal(2, reopened.Entities.Count)
+        Assert.Equal(DrawingUnits.Meters, reopened.Units)
+        Assert.Equal(50.0, reopened.DrawingScale)
 
         For Each name In {"pianta.png", "pianta.pdf"}
             Ui.AnswerFileDialog(Path.Combine(UserFolder, name), Loc.T("MainForm_Dialog_ExportAllTitle"))
@@ -179,21 +183,25 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub Print_draws_the_drawing_on_the_page()
-        Dim area As New RectangleF(0, 0, 4000, 3000)
-        Dim scale = PrintRenderer.ComputeFitScale(area, 277, 190)
-        Using page As New Bitmap(1169, 827)
-            Using g = Graphics.FromImage(page)
-                g.Clear(Color.White)
-                PrintRenderer.DrawEntities(g, PrintRenderer.BuildPrintViewport(area, scale * 4, page.Width, page.Height, 40), _canvas.Document)
-            End Using
-            Dim inked = 0
-            For x = 0 To page.Width - 1 Step 4
-                For y = 0 To page.Height - 1 Step 4
-                    If page.GetPixel(x, y).ToArgb() <> Color.White.ToArgb() Then inked += 1
-                Next
-            Next
-            Assert.True(inked > 50)
-        End Using
+        ' tests/run.sh starts a private CUPS server whose queue "minicad" writes each job to MINICAD_PRINT_JOBS.
+        Dim jobs = Environment.GetEnvironmentVariable("MINICAD_PRINT_JOBS")
+        Dim before = Directory.GetFiles(jobs)
+        Ui.WhenShown(Of PrintSetupForm)(Sub(f) Ui.Click(f, Loc.T("PrintSetupForm_Btn_Stampa")))
+        Handler("OnStampa")
+
+        Dim deadline = DateTime.Now.AddSeconds(20)
+        While Directory.GetFiles(jobs).Length = before.Length AndAlso DateTime.Now < deadline
+            Threading.Thread.Sleep(100)
+        End While
+        Dim page = File.ReadAllText(Directory.GetFiles(jobs).Except(before).Single())
+
+        ' Fitted between the 10 mm margins of the A4 page (595 pt wide): the line runs across the
+        ' whole width and the circle is drawn as four curves.
+        Dim line = Text.RegularExpressions.Regex.Match(page, "([\d.]+) [\d.]+ m ([\d.]+) [\d.]+ l S")
+        Assert.True(line.Success)
+        Dim x = Function(i As Integer) Double.Parse(line.Groups(i).Value, Globalization.CultureInfo.InvariantCulture)
+        Assert.InRange(x(2) - x(1), 536, 541)
+        Assert.Equal(4, Text.RegularExpressions.Regex.Matches(page, " c\b").Count)
     End Sub
 
     <Fact>

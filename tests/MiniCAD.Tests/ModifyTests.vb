@@ -103,11 +103,14 @@ Public Class ModifyTests
         Assert.Equal(Localization.Loc.T("MirrorCommand_Caption_Mirror"), keep())
         Assert.Equal({New PointF(0, 0), New PointF(0, 100)}, Lines().Select(Function(l) l.StartPoint))
 
-        _canvas.ActivateCommand(New OffsetCommand(_canvas))
-        Click(50, 0)
-        Mouse(MouseButtons.Right, 50, 0)
-        Click(50, 30)
-        Assert.Contains(Lines(), Function(l) l.StartPoint = New PointF(0, 30) AndAlso l.EndPoint = New PointF(100, 30))
+        ' Offset once to each side of the line: the copy goes to the pointer's side.
+        For Each side In {30, -30}
+            _canvas.ActivateCommand(New OffsetCommand(_canvas))
+            Click(50, 0)
+            Mouse(MouseButtons.Right, 50, 0)
+            Click(50, side)
+            Assert.Contains(Lines(), Function(l) l.StartPoint = New PointF(0, side) AndAlso l.EndPoint = New PointF(100, side))
+        Next
     End Sub
 
     <Fact>

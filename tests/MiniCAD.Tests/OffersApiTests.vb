@@ -146,9 +146,13 @@ Public Class OffersApiTests
     <Fact>
     Public Sub Print_offer_collects_header_and_rows_from_the_api()
         Dim offer = CreateOffer()
+        _canvas.Document.FileName = Path.Combine(UserFolder, "sole.mcd")
+        OffertaLink.Save(_canvas.Document.FileName, offer, "Offerta Sole")
+        Dim preview = Ui.ReportPreviewData()
 
-        Dim data = OffertaReportPrinter.CollectFromDatabase(offer)
+        OffertaReportPrinter.PrintFromDatabase(Nothing, _canvas)
 
+        Dim data = preview()
         Assert.Equal("Ristorante Sole", data.Tables("Offerta").Rows(0)("RagioneSociale"))
         Dim row = data.Tables("Articoli").Rows.Cast(Of DataRow)().Single()
         Assert.Equal({"FRY-40", "Friggitrice 40 l", "2"}, {CStr(row("Modello")), CStr(row("DescBreve")), CStr(row("Quantita"))})

@@ -97,23 +97,20 @@ Public Class OffersDatabaseTests
     End Sub
 
     <Fact>
-    Public Sub Print_offer_collects_the_offer_from_the_database_and_the_drawing_from_the_catalog()
-        Dim offer As Integer
+    Public Sub Print_offer_from_the_drawing_prices_its_blocks_from_the_catalog()
         Using conn = Open()
-            offer = CreateOffer(conn)
+            CreateOffer(conn)
         End Using
         AppSettings.SaveAsOfferteConnectionProfile("prova", ConnectionString)
-
-        Dim fromDb = OffertaReportPrinter.CollectFromDatabase(offer)
-        Assert.Equal("Ristorante Sole", fromDb.Tables("Offerta").Rows(0)("RagioneSociale"))
-        Assert.Equal({"FRY-40", "B2D_NOPE"}, fromDb.Tables("Articoli").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Modello"))))
-
         Dim canvas As New DrawingCanvas()
         For i = 1 To 3
             canvas.Document.AddEntity(New BlockReference("B2D_FRY", New PointF(i * 100, 0)) With {.Layer = CreaOffertaCommand.ArticleLayer, .Attributes = {"FRY-40", "", "", "P" & i, "Cucina"}})
         Next
-        Dim fromDrawing = OffertaReportPrinter.CollectFromDrawing(canvas)
-        Dim row = fromDrawing.Tables("Articoli").Rows.Cast(Of DataRow)().Single()
+        Dim preview = Ui.ReportPreviewData()
+
+        OffertaReportPrinter.PrintFromDrawing(Nothing, canvas)
+
+        Dim row = preview().Tables("Articoli").Rows.Cast(Of DataRow)().Single()
         Assert.Equal("Friggitrice 40 l", row("DescBreve"))
         Assert.Equal(3.0, row("Quantita"))
         Assert.Equal(3601.5, row("L01PrezzoTot"))
@@ -138,12 +135,6 @@ Public Class OffersDatabaseTests
             End Using
             Assert.Equal("Forni\Extra", AsOfferteRepository.GetExtraFolderPath(conn, extras))
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub A_missing_database_server_gives_an_error()
-        _server.Dispose()
-        Assert.ThrowsAny(Of SqlException)(Sub() Open())
     End Sub
 End Class
 

@@ -77,4 +77,22 @@ Public Class SettingsTests
         Assert.Equal(folder, AppSettings.ReportBannersBasePath)
         Assert.Equal({"testata.png", "piede.jpg"}, {AppSettings.ReportBannerTopBanner, AppSettings.ReportBannerBottomBanner})
     End Sub
+
+    <Fact>
+    Public Sub The_UI_language_picks_the_texts()
+        Dim previous = Threading.Thread.CurrentThread.CurrentUICulture
+        Try
+            Dim language = Field(Of ComboBox)("_cboLanguage")
+            Dim menus As New List(Of String)
+            ' Italian is the language the dialog starts on, so it is picked last.
+            For Each index In {1, 2, 3, 0}
+                language.SelectedIndex = index
+                menus.Add(Loc.T("MainForm_Menu_View"))
+            Next
+            Assert.Equal({"View", "Ansicht", "Ver", "Visualizza"}, menus)
+            Assert.Equal("it", AppSettings.UILanguage)
+        Finally
+            Threading.Thread.CurrentThread.CurrentUICulture = previous
+        End Try
+    End Sub
 End Class

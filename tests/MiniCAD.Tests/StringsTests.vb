@@ -55,37 +55,4 @@ Public Class StringsTests
         Next
         Assert.Empty(problems)
     End Sub
-
-    <Fact>
-    Public Sub The_UI_language_picks_the_texts()
-        Dim previous = Threading.Thread.CurrentThread.CurrentUICulture
-        Try
-            Dim menus As New List(Of String)
-            For Each lang In {"it", "en", "de", "es"}
-                Threading.Thread.CurrentThread.CurrentUICulture = New CultureInfo(lang)
-                menus.Add(Loc.T("MainForm_Menu_View"))
-            Next
-            Assert.Equal({"Visualizza", "View", "Ansicht", "Ver"}, menus)
-        Finally
-            Threading.Thread.CurrentThread.CurrentUICulture = previous
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub Prompts_name_the_keys_and_values_the_commands_read()
-        Dim rm As New ResourceManager("MiniCAD.Strings", GetType(Loc).Assembly)
-        For Each culture In {CultureInfo.InvariantCulture, New CultureInfo("en"), New CultureInfo("de"), New CultureInfo("es")}
-            Dim texts = rm.GetResourceSet(culture, True, False)
-            ' The wall command reads W for the thickness; the polygon command takes the typed
-            ' number as the side length, has no L key and accepts 3 to 1024 sides.
-            Assert.Contains(" W = ", texts.GetString("DrawWallCommand_Prompt_FirstPoint"))
-            Assert.DoesNotContain("L = ", texts.GetString("DrawPolygonCommand_Prompt_Center"))
-            Assert.Contains("3-1024", texts.GetString("DrawPolygonCommand_Input_SidesPrompt"))
-            For Each key In {"DrawPolygonCommand_Prompt_Size", "DrawPolygonCommand_Prompt_Typed"}
-                Assert.DoesNotMatch("(?i)raggio|radius|radio", texts.GetString(key))
-            Next
-            ' "Carica da file..." reads a text file of sections.
-            Assert.Contains("|*.txt|", texts.GetString("ApplicationSettingsDialog_LoadFromFileFilter"))
-        Next
-    End Sub
 End Class

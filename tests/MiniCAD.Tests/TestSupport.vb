@@ -126,6 +126,14 @@ Friend Module Ui
         GetType(MiniCAD.Drawing.AppSettings).GetField("_useAsOfferte", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, CType(enabled, Boolean?))
     End Sub
 
+    ''' <summary>Writes the user file appsettings.xml, as a user (or start.sh) does, and has the program read its settings again, as at its next start.</summary>
+    Friend Sub WriteUserSettings(xml As String)
+        Dim folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "MiniCAD")
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "appsettings.xml"), "<MiniCADUserSettings>" & xml & "</MiniCADUserSettings>")
+        GetType(MiniCAD.Drawing.AppSettings).GetField("_loaded", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, False)
+    End Sub
+
     ''' <summary>Presses the named button on the next form of type T, after <paramref name="fill"/> has filled it in.</summary>
     Friend Sub Confirm(Of T As Form)(button As String, Optional fill As Action(Of Form) = Nothing)
         WhenShown(Of T)(Sub(f)
@@ -133,6 +141,16 @@ Friend Module Ui
                             Click(f, MiniCAD.Localization.Loc.T(button))
                         End Sub)
     End Sub
+
+    ''' <summary>Hands back the data bound to the next report preview (the report stand-in's grid) and closes the preview.</summary>
+    Friend Function ReportPreviewData() As Func(Of System.Data.DataSet)
+        Dim data As System.Data.DataSet = Nothing
+        WhenShown(Of Form)(Sub(f)
+                               data = DirectCast(Find(Of DataGridView)(f).DataSource, System.Data.DataSet)
+                               f.Close()
+                           End Sub)
+        Return Function() data
+    End Function
 
     ''' <summary>Writes a drawing file of these entities through the program's own DWG export (its folder is created).</summary>
     Friend Sub WriteDwg(file As String, ParamArray entities As MiniCAD.Entities.EntityBase())

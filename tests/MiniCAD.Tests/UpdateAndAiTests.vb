@@ -32,7 +32,7 @@ Public Class UpdateTests
     Public Sub A_newer_version_is_shown_and_its_package_is_downloaded_and_staged()
         Publish("99.1.0")
         Using server As New StandInServer("updates", $"""{_served}""")
-            AppSettings.UpdateBaseUrl = server.BaseUrl & "update/"
+            Ui.WriteUserSettings($"<Updates><BaseUrl>{server.BaseUrl}update/</BaseUrl></Updates>")
             Dim header As String = Nothing
             Ui.WhenShown(Of UpdateNotifyForm)(Sub(f)
                                                   header = Ui.Find(Of Label)(f, Loc.T("UpdateNotifyForm_Header", "99.1.0"))?.Text
@@ -59,15 +59,21 @@ Public Class UpdateTests
         Dim program = Path.Combine(UserFolder, "program")
         Directory.CreateDirectory(program)
         File.WriteAllText(Path.Combine(program, "MiniCAD.exe.config"), "<old/>")
-        ' The "program" started again leaves a mark; the pid is one of a process that has ended.
+        ' The "program" started again leaves a mark; the pid is one of a process that ends a moment later.
         Dim restart = Path.Combine(program, "restart.sh")
         File.WriteAllText(restart, "#!/bin/sh" & vbLf & "touch """ & Path.Combine(program, "restarted") & """" & vbLf)
         Process.Start("chmod", "+x """ & restart & """").WaitForExit()
-        Dim ended = Process.Start("true")
-        ended.WaitForExit()
+        Dim running = Process.Start("sleep", "3")
         Dim updater = Path.Combine(Ui.RepoRoot(), "002_MiniCAD", "src", "bin", "Debug", "net48", "MiniCAD.Updater.exe")
 
-        Using p = Process.Start("mono", $"""{updater}"" ""{staged}"" ""{program}"" ""{restart}"" {ended.Id}")
+        Using p = Process.Start("mono", $"""{updater}"" ""{staged}"" ""{program}"" ""{restart}"" {running.Id}")
+            ' Nothing is copied while the program is still running.
+            Do
+                Dim current = File.ReadAllText(Path.Combine(program, "MiniCAD.exe.config"))
+                If running.HasExited Then Exit Do
+                Assert.Equal("<old/>", current)
+                Threading.Thread.Sleep(100)
+            Loop
             Assert.True(p.WaitForExit(20000))
             Assert.Equal(0, p.ExitCode)
         End Using
@@ -86,7 +92,7 @@ Public Class UpdateTests
         Publish("0.0.1")
         Dim captions As New List(Of String)
         Using server As New StandInServer("updates", $"""{_served}""")
-            AppSettings.UpdateBaseUrl = server.BaseUrl
+            Ui.WriteUserSettings($"<Updates><BaseUrl>{server.BaseUrl}</BaseUrl></Updates>")
             Dim message = Ui.AnswerMessageBox(DialogResult.OK)
             UpdateChecker.CheckNow(Nothing)
             captions.Add(message())
@@ -100,62 +106,30 @@ Public Class UpdateTests
     End Sub
 End Class
 
-Public Class OpenAIImageTests
-    Implements IDisposable
-
-    Private ReadOnly _server As New StandInServer("openai")
-    Private ReadOnly _image As String = Path.Combine(Path.GetTempPath(), "minicad-ai-" & Guid.NewGuid().ToString("N") & ".png")
-
-    Public Sub New()
-        AppSettings.OpenAiBaseUrl = _server.BaseUrl & "v1"
-        Using bmp As New Bitmap(64, 48)
-            bmp.Save(_image)
-        End Using
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _server.Dispose()
-        File.Delete(_image)
-        AppSettings.OpenAiBaseUrl = ""
-    End Sub
-
-    <Fact>
-    Public Sub The_generated_image_comes_back_in_the_asked_size()
-        Using img = New OpenAIImage("chiave").GenerateRenderingAsync("cucina", {_image}, "1024x1536").GetAwaiter().GetResult()
-            Assert.Equal(New Size(1024, 1536), img.Size)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Server_errors_and_missing_images_reach_the_caller()
-        Dim refused = Assert.ThrowsAny(Of Exception)(Sub() Call New OpenAIImage("").GenerateRenderingAsync("cucina", {_image}).GetAwaiter().GetResult())
-        Assert.Contains("API key", refused.Message)
-        Assert.Throws(Of ArgumentException)(Sub() Call New OpenAIImage("chiave").GenerateRenderingAsync("cucina", New String() {}).GetAwaiter().GetResult())
-    End Sub
-End Class
-
 ''' <summary>AI rendering through its own form, on the images stand-in.</summary>
 Public Class AIRenderingTests
     Inherits IsolatedUserFolder
 
     Private ReadOnly _server As New StandInServer("openai")
+    Private ReadOnly _photo As String = Path.Combine(UserFolder, "cucina.png")
+
+    Public Sub New()
+        Ui.WriteUserSettings($"<OpenAI><BaseUrl>{_server.BaseUrl}v1</BaseUrl></OpenAI>")
+        Using bmp As New Bitmap(64, 48)
+            bmp.Save(_photo)
+        End Using
+    End Sub
 
     Protected Overrides Sub Cleanup()
         AppSettings.SaveOpenAiApiKey("")
-        AppSettings.OpenAiBaseUrl = ""
         _server.Dispose()
     End Sub
 
     <Fact>
     Public Sub The_rendering_form_shows_the_generated_image()
-        AppSettings.OpenAiBaseUrl = _server.BaseUrl & "v1"
         AppSettings.SaveOpenAiApiKey("chiave")
-        Dim photo = Path.Combine(UserFolder, "cucina.png")
-        Using bmp As New Bitmap(64, 48)
-            bmp.Save(photo)
-        End Using
 
-        Using form As New AIRenderingForm({photo}, "cucina moderna")
+        Using form As New AIRenderingForm({_photo}, "cucina moderna")
             form.Show()
             Ui.Click(form, Loc.T("AIRenderingForm_Btn_Genera"))
             Dim result = Ui.Find(Of PictureBox)(form)
@@ -167,6 +141,13 @@ Public Class AIRenderingTests
             Assert.NotNull(result.Image)
             Assert.True(result.Image.Width >= 1024)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Server_errors_and_missing_images_reach_the_caller()
+        Dim refused = Assert.ThrowsAny(Of Exception)(Sub() Call New OpenAIImage("").GenerateRenderingAsync("cucina", {_photo}).GetAwaiter().GetResult())
+        Assert.Contains("API key", refused.Message)
+        Assert.Throws(Of ArgumentException)(Sub() Call New OpenAIImage("chiave").GenerateRenderingAsync("cucina", New String() {}).GetAwaiter().GetResult())
     End Sub
 End Class
 

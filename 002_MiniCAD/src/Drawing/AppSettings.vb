@@ -431,30 +431,22 @@ Namespace MiniCAD.Drawing
         ''' Update server address (Updates/BaseUrl in the user file); empty means the built-in
         ''' address of UpdateChecker.
         ''' </summary>
-        Public Property UpdateBaseUrl As String
+        Public ReadOnly Property UpdateBaseUrl As String
             Get
                 EnsureLoaded()
                 Return _updateBaseUrl
             End Get
-            Set(value As String)
-                EnsureLoaded()
-                _updateBaseUrl = value
-            End Set
         End Property
 
         ''' <summary>
         ''' OpenAI API address (OpenAI/BaseUrl in the user file); empty means the built-in address
         ''' of OpenAIImage.
         ''' </summary>
-        Public Property OpenAiBaseUrl As String
+        Public ReadOnly Property OpenAiBaseUrl As String
             Get
                 EnsureLoaded()
                 Return _openAiBaseUrl
             End Get
-            Set(value As String)
-                EnsureLoaded()
-                _openAiBaseUrl = value
-            End Set
         End Property
 
         Public Property SuppressNoOpenAiKeyWarning As Boolean
