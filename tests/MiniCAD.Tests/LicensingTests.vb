@@ -199,12 +199,10 @@ Public Class LicenceDataTests
         Try
             Using main = MainForm.Instance
                 main.Show()
-                Dim deadline = DateTime.Now.AddSeconds(40)
-                While Pending(cs) > 0 AndAlso DateTime.Now < deadline
-                    If Form.ActiveForm Is Nothing Then main.Activate()
-                    Application.DoEvents()
-                    Threading.Thread.Sleep(100)
-                End While
+                Ui.WaitUntil(Function()
+                                 If Form.ActiveForm Is Nothing Then main.Activate()
+                                 Return Pending(cs) = 0
+                             End Function, 40)
             End Using
         Finally
             wm.Kill()

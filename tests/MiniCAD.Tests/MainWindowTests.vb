@@ -189,10 +189,7 @@ Public Class MainWindowTests
         Ui.WhenShown(Of PrintSetupForm)(Sub(f) Ui.Click(f, Loc.T("PrintSetupForm_Btn_Stampa")))
         Handler("OnStampa")
 
-        Dim deadline = DateTime.Now.AddSeconds(20)
-        While Directory.GetFiles(jobs).Length = before.Length AndAlso DateTime.Now < deadline
-            Threading.Thread.Sleep(100)
-        End While
+        Ui.WaitUntil(Function() Directory.GetFiles(jobs).Length > before.Length, 20)
         Dim page = File.ReadAllText(Directory.GetFiles(jobs).Except(before).Single())
 
         ' Fitted between the 10 mm margins of the A4 page (595 pt wide): the line runs across the

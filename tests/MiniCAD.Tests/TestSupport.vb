@@ -126,6 +126,15 @@ Friend Module Ui
         GetType(MiniCAD.Drawing.AppSettings).GetField("_useAsOfferte", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, CType(enabled, Boolean?))
     End Sub
 
+    ''' <summary>Keeps the UI loop running until <paramref name="done"/> holds or the seconds have passed.</summary>
+    Friend Sub WaitUntil(done As Func(Of Boolean), seconds As Integer)
+        Dim deadline = DateTime.Now.AddSeconds(seconds)
+        While Not done() AndAlso DateTime.Now < deadline
+            Application.DoEvents()
+            Threading.Thread.Sleep(100)
+        End While
+    End Sub
+
     ''' <summary>Writes the user file appsettings.xml, as a user (or start.sh) does, and has the program read its settings again, as at its next start.</summary>
     Friend Sub WriteUserSettings(xml As String)
         Dim folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "MiniCAD")

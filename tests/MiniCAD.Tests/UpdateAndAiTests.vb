@@ -80,10 +80,7 @@ Public Class UpdateTests
 
         Assert.Equal("<configuration/>", File.ReadAllText(Path.Combine(program, "MiniCAD.exe.config")))
         Assert.Equal("Neu", File.ReadAllText(Path.Combine(program, "de", "Leggimi.txt")))
-        Dim deadline = DateTime.Now.AddSeconds(10)
-        While Not File.Exists(Path.Combine(program, "restarted")) AndAlso DateTime.Now < deadline
-            Threading.Thread.Sleep(100)
-        End While
+        Ui.WaitUntil(Function() File.Exists(Path.Combine(program, "restarted")), 10)
         Assert.True(File.Exists(Path.Combine(program, "restarted")))
     End Sub
 
@@ -133,11 +130,7 @@ Public Class AIRenderingTests
             form.Show()
             Ui.Click(form, Loc.T("AIRenderingForm_Btn_Genera"))
             Dim result = Ui.Find(Of PictureBox)(form)
-            Dim deadline = DateTime.Now.AddSeconds(60)
-            While result.Image Is Nothing AndAlso DateTime.Now < deadline
-                Application.DoEvents()
-                Threading.Thread.Sleep(50)
-            End While
+            Ui.WaitUntil(Function() result.Image IsNot Nothing, 60)
             Assert.NotNull(result.Image)
             Assert.True(result.Image.Width >= 1024)
         End Using
