@@ -241,7 +241,7 @@ Public Module OfferteRepository
 
     ''' <summary>
     ''' Keyed by connection string and kept for the life of the process. Entries are never removed,
-    ''' so the first result for a connection string is reused on every later call.
+    ''' so the first cached result for a connection string is reused on every later call.
     ''' </summary>
     Private ReadOnly _hasPrezzoLavColumnsCache As New Dictionary(Of String, Boolean)()
 
@@ -272,7 +272,8 @@ Public Module OfferteRepository
                             conn, tx)
                     alterCmd.ExecuteNonQuery()
                 End Using
-                result = True   ' assume added
+                ' Not cached: the caller's transaction may still roll the ALTER back.
+                Return True   ' assume added
             End If
         Catch
             ' Any failure, whether in the count or in the ALTER, is cached as False. No later call
@@ -712,8 +713,8 @@ Public Module OfferteRepository
 
     ''' <summary>
     ''' This cache is separate from _hasPrezzoLavColumnsCache. This check never runs ALTER: it
-    ''' reports only columns already present on its first call for a connection string, and reading
-    ''' never changes the schema.
+    ''' reports only columns already present, and reading never changes the schema. Only a True
+    ''' result is cached, so a False result is checked again on the next call.
     ''' </summary>
     Private ReadOnly _hasPrezzoLavColumnsReadCache As New Dictionary(Of String, Boolean)()
 
@@ -734,7 +735,7 @@ Public Module OfferteRepository
         Catch
             result = False
         End Try
-        _hasPrezzoLavColumnsReadCache(connKey) = result
+        If result Then _hasPrezzoLavColumnsReadCache(connKey) = result
         Return result
     End Function
 
