@@ -154,9 +154,15 @@ Namespace MiniCAD.Commands
 
                 If dlg.ShowDialog(canvasForm) <> DialogResult.OK Then Return Nothing
 
-                ' The prefix is added after the dialog, so the final path can differ from the name
-                ' the overwrite prompt checked.
+                ' The prefix is added after the dialog. If that gives an existing file, the dialog
+                ' is shown again on the prefixed name so the overwrite prompt checks it.
                 Dim fullPath = EnsureBlk2DPrefix(dlg.FileName)
+                Do While Not String.Equals(fullPath, dlg.FileName, StringComparison.OrdinalIgnoreCase) AndAlso
+                         System.IO.File.Exists(fullPath)
+                    dlg.FileName = fullPath
+                    If dlg.ShowDialog(canvasForm) <> DialogResult.OK Then Return Nothing
+                    fullPath = EnsureBlk2DPrefix(dlg.FileName)
+                Loop
                 Dim toExport As List(Of EntityBase)
                 If hit.Definition IsNot Nothing Then
                     ' A block with a definition exports its exploded contents. Without a
@@ -179,7 +185,9 @@ Namespace MiniCAD.Commands
             ' "EXTRA\b2D_x.dwg". Otherwise the part after "\2D\" is used, and failing that only
             ' the file name.
             Dim baseT = (If(base2D, "")).TrimEnd("\"c, "/"c)
-            If baseT.Length > 0 AndAlso fullPath.StartsWith(baseT, StringComparison.OrdinalIgnoreCase) Then
+            If baseT.Length > 0 AndAlso fullPath.Length > baseT.Length AndAlso
+               (fullPath(baseT.Length) = "\"c OrElse fullPath(baseT.Length) = "/"c) AndAlso
+               fullPath.StartsWith(baseT, StringComparison.OrdinalIgnoreCase) Then
                 Return fullPath.Substring(baseT.Length).TrimStart("\"c, "/"c)
             End If
             Dim i = fullPath.LastIndexOf("\2D\", StringComparison.OrdinalIgnoreCase)
