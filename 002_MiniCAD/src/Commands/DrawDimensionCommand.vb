@@ -101,7 +101,7 @@ Namespace MiniCAD.Commands
         ' OnMouseDown
         '─────────────────────────────────────────────────────────────────────
         Public Overrides Sub OnMouseDown(e As MouseEventArgs, worldPt As PointF)
-            ' A right click steps back one state, and cancels the command at state 0.
+            ' A right click goes back to state 0, and cancels the command at state 0.
             If e.Button = MouseButtons.Right Then
                 OnRightClick()
                 Return
@@ -191,7 +191,7 @@ Namespace MiniCAD.Commands
         ''' </summary>
         Private Sub OnRightClick()
             If _state > 0 Then
-                _state -= 1
+                _state = 0
                 SetFirstPrompt()
             Else
                 Cancel()
@@ -323,10 +323,10 @@ Namespace MiniCAD.Commands
                     ApplyPreviewStyle(prev)
                     prev.Draw(g, vp)
 
-                    ' The prompt is refreshed on every repaint in state 2, so it always names the
-                    ' current orientation.
+                    ' For a linear dimension the prompt is refreshed on every repaint in state 2,
+                    ' so it always names the current orientation.
                     Dim orient As String = If(linearIsH, "ORIZZONTALE", "VERTICALE")
-                    SetPrompt("QUOTA LINEARE: " & orient & " — click per confermare")
+                    If _style.DimType = DimensionType.Lineare Then SetPrompt("QUOTA LINEARE: " & orient & " — click per confermare")
 
                     ' Mostra distanza tra i punti
                     ShowDistanceHint(g, vp, _p1, _p2)
