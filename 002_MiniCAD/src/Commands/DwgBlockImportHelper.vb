@@ -35,7 +35,8 @@ Namespace MiniCAD.Commands
             If rawEntities.Count = 0 Then Return Nothing
 
             For Each kvp In secondaryDoc.Blocks
-                If kvp.Key <> "*Model_Space" AndAlso kvp.Key <> "*Paper_Space" Then
+                If Not kvp.Key.Equals("*Model_Space", StringComparison.OrdinalIgnoreCase) AndAlso
+                   Not kvp.Key.Equals("*Paper_Space", StringComparison.OrdinalIgnoreCase) Then
                     ' A block already in doc keeps doc's definition. The imported one with the
                     ' same name is not added.
                     If Not doc.Blocks.ContainsKey(kvp.Key) Then
@@ -58,12 +59,12 @@ Namespace MiniCAD.Commands
                     Dim brClone = DirectCast(cloned, BlockReference)
                     If brClone.Definition Is Nothing Then
                         Dim brName = brClone.BlockName
-                        ' The imported file's own definition wins over a same-named one already in
-                        ' doc.
-                        If secondaryDoc.Blocks.ContainsKey(brName) Then
-                            brClone.Definition = secondaryDoc.Blocks(brName)
-                        ElseIf doc.Blocks.ContainsKey(brName) Then
+                        ' A same-named definition already in doc wins over the imported file's own
+                        ' one.
+                        If doc.Blocks.ContainsKey(brName) Then
                             brClone.Definition = doc.Blocks(brName)
+                        ElseIf secondaryDoc.Blocks.ContainsKey(brName) Then
+                            brClone.Definition = secondaryDoc.Blocks(brName)
                         End If
                     End If
                 End If
