@@ -134,6 +134,7 @@ Namespace MiniCAD.Commands
             _currentPt = worldPt
             If _state = 2 Then
                 ' L'anteprima (raggio o distanza dal vertice) cambia con il cursore
+                If _typedText.Length = 0 Then ShowStatePrompt()
                 _canvas.Invalidate()
             End If
         End Sub
