@@ -102,7 +102,7 @@ Namespace MiniCAD.Commands
                 For Each kvp In tempDoc.Blocks
                     ' Names already in the document are skipped: the existing definition stays,
                     ' and the imported one is neither moved to the wire layer nor added.
-                    If kvp.Key <> "*Model_Space" AndAlso kvp.Key <> "*Paper_Space" Then
+                    If Not kvp.Key.Equals("*Model_Space", StringComparison.OrdinalIgnoreCase) AndAlso Not kvp.Key.Equals("*Paper_Space", StringComparison.OrdinalIgnoreCase) Then
                         If Not Document.Blocks.ContainsKey(kvp.Key) Then
                             ' Assegna lo strato 3D-WIRE alle entità del sub-block
                             AssignLayer(kvp.Value.Entities)
