@@ -57,6 +57,8 @@ Public Class InsertBlockCommand : Inherits CommandBase
                     _scaleY = dlg.ScaleY
                     _state = 1
                     SetPrompt(Loc.T("InsertBlockCommand_Prompt_SpecifyPoint", _selectedBlock.Name))
+                Else
+                    [Finish]()
                 End If
             Else
                 [Finish]()
