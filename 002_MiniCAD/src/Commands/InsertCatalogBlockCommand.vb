@@ -122,7 +122,8 @@ Namespace MiniCAD.Commands
                     ' Model and paper space are layouts, not symbols. An existing block with the
                     ' same name is kept as is and never overwritten by the catalogue file's
                     ' version.
-                    If kvp.Key = "*Model_Space" OrElse kvp.Key = "*Paper_Space" Then Continue For
+                    If kvp.Key.Equals("*Model_Space", StringComparison.OrdinalIgnoreCase) OrElse
+                       kvp.Key.Equals("*Paper_Space", StringComparison.OrdinalIgnoreCase) Then Continue For
                     If Not Document.Blocks.ContainsKey(kvp.Key) Then
                         Document.AddBlock(kvp.Value)
                     End If
