@@ -183,14 +183,15 @@ Namespace MiniCAD.Commands
 
             Dim basePx = vp.WorldToScreen(_block.BasePoint)
             Dim cursorPx = vp.WorldToScreen(_currentPt)
-            ' This is a screen-pixel offset that moves the block's base point onto the cursor.
-            ' Base at (100,200) px and cursor at (150,180) px give a translation of (50,-20).
-            Dim dx = cursorPx.X - basePx.X
-            Dim dy = cursorPx.Y - basePx.Y
+            ' With a Y-flipping viewport a world rotation turns the opposite way on screen.
+            Dim flipY = vp.WorldToScreen(_block.BasePoint.X, _block.BasePoint.Y + 1.0F).Y < basePx.Y
 
             Dim gs = g.Save()
             Try
-                g.TranslateTransform(dx, dy)
+                g.TranslateTransform(cursorPx.X, cursorPx.Y)
+                g.RotateTransform(CSng(If(flipY, -RotationDeg, RotationDeg)))
+                g.ScaleTransform(CSng(ScaleX), CSng(ScaleY))
+                g.TranslateTransform(-basePx.X, -basePx.Y)
                 For Each ent In _block.Entities
                     ' An entity that throws while drawing is skipped, so it cannot stop the rest
                     ' of the preview.
@@ -198,7 +199,7 @@ Namespace MiniCAD.Commands
                 Next
             Finally
                 ' Restored before the box and crosshair, so those are drawn without the
-                ' translation.
+                ' transform.
                 g.Restore(gs)
             End Try
 
