@@ -30,11 +30,13 @@ Public Class InsertDwgAsBlockCommand
         ' insert do not carry over.
         _state = 0 : _block = Nothing : ScaleX = 1.0 : ScaleY = 1.0 : RotationDeg = 0
         Try
-            Dim ofd As New OpenFileDialog() With {.Filter = Loc.T("InsertDwgAsBlockCommand_FileDialog_Filter"), .Title = Loc.T("InsertDwgAsBlockCommand_FileDialog_Title")}
+            Dim fileName As String
+            Using ofd As New OpenFileDialog() With {.Filter = Loc.T("InsertDwgAsBlockCommand_FileDialog_Filter"), .Title = Loc.T("InsertDwgAsBlockCommand_FileDialog_Title")}
 
-            If ofd.ShowDialog() <> DialogResult.OK Then [Cancel]() : Return
+                If ofd.ShowDialog() <> DialogResult.OK Then [Cancel]() : Return
 
-            Dim fileName As String = ofd.FileName
+                fileName = ofd.FileName
+            End Using
             Dim tempDoc As New DrawingDocument()
             ' 3D öğe atlamasını önlemek için 3D desteğini etkinleştir
             Dim importer As New DwgImporter() With {.Allow3DEntities = True}
@@ -63,7 +65,7 @@ Public Class InsertDwgAsBlockCommand
             ' Nested definitions are added before the new block so that references inside it can
             ' resolve by name. A name already in the document keeps its existing definition.
             For Each kvp As KeyValuePair(Of String, BlockDefinition) In tempDoc.Blocks
-                If kvp.Key <> "*Model_Space" AndAlso kvp.Key <> "*Paper_Space" AndAlso Not Document.Blocks.ContainsKey(kvp.Key) Then Document.AddBlock(kvp.Value) : System.Windows.Forms.Application.DoEvents()
+                If Not kvp.Key.Equals("*Model_Space", StringComparison.OrdinalIgnoreCase) AndAlso Not kvp.Key.Equals("*Paper_Space", StringComparison.OrdinalIgnoreCase) AndAlso Not Document.Blocks.ContainsKey(kvp.Key) Then Document.AddBlock(kvp.Value) : System.Windows.Forms.Application.DoEvents()
             Next
 
             ' The file name is used, with _1, _2 and so on appended on a clash. For example,
