@@ -114,7 +114,7 @@ Namespace MiniCAD.Commands
 
                 ' ── Register named blocks from the temp doc into the active doc ───
                 For Each bKv As KeyValuePair(Of String, BlockDefinition) In tmpDoc.Blocks
-                    If bKv.Key = "*Model_Space" OrElse bKv.Key = "*Paper_Space" Then Continue For
+                    If bKv.Key.Equals("*Model_Space", StringComparison.OrdinalIgnoreCase) OrElse bKv.Key.Equals("*Paper_Space", StringComparison.OrdinalIgnoreCase) Then Continue For
                     ' A name already in the active document keeps its existing definition; the
                     ' imported one with that name is not added.
                     If Not Document.Blocks.ContainsKey(bKv.Key) Then
@@ -164,21 +164,17 @@ Namespace MiniCAD.Commands
                         Dim nestedBr = DirectCast(clone, BlockReference)
                         If nestedBr.Definition Is Nothing Then
                             Dim nestedName = nestedBr.BlockName
-                            ' Nested references look in the temporary document first. An imported
-                            ' definition therefore wins over a same-named block already in the
-                            ' active document, even though the active document kept its own
-                            ' definition above.
-                            If tmpDoc.Blocks.ContainsKey(nestedName) Then
-                                nestedBr.Definition = tmpDoc.Blocks(nestedName)
-                            ElseIf Document.Blocks.ContainsKey(nestedName) Then
+                            ' Nested references look in the active document first, so a name it
+                            ' already held binds to the definition it kept above.
+                            If Document.Blocks.ContainsKey(nestedName) Then
                                 nestedBr.Definition = Document.Blocks(nestedName)
+                            ElseIf tmpDoc.Blocks.ContainsKey(nestedName) Then
+                                nestedBr.Definition = tmpDoc.Blocks(nestedName)
                             End If
                         End If
                     End If
                     _block.AddEntity(clone)
                 Next
-                ' The definition enters the document here, before the user has placed anything.
-                Document.AddBlock(_block)
 
                 ' Until the mouse moves, the placement preview starts at the centre of the canvas.
                 _currentPt = _canvas.Viewport.ScreenToWorld(_canvas.Width / 2, _canvas.Height / 2)
@@ -235,6 +231,7 @@ Namespace MiniCAD.Commands
                 Try
                     ' The layer is created if missing, before the reference is assigned to it.
                     Document.EnsureLayer("2D-WIRE")
+                    Document.AddBlock(_block)
                     Dim br As New BlockReference(_block.Name, _insertPt)
                     br.ScaleX = Me.ScaleX
                     br.ScaleY = Me.ScaleY
@@ -512,6 +509,11 @@ Namespace MiniCAD.Commands
                 ' The prefix is re-applied after the dialog, so the file written may carry a name
                 ' different from the one typed.
                 Dim finalPath = EnsureBlk2DPrefix(dlg.FileName)
+                While Not String.Equals(finalPath, dlg.FileName, StringComparison.OrdinalIgnoreCase) AndAlso File.Exists(finalPath)
+                    dlg.FileName = finalPath
+                    If dlg.ShowDialog(owner) <> DialogResult.OK Then Return Nothing
+                    finalPath = EnsureBlk2DPrefix(dlg.FileName)
+                End While
 
                 ' Explode the single BlockReference into its primitive entities.
                 Dim explodedEnts As List(Of EntityBase)
@@ -559,7 +561,9 @@ Namespace MiniCAD.Commands
         ''' </summary>
         Private Shared Function MakeAcadBlk2DRelative(base2D As String, fullPath As String) As String
             Dim baseTrim = If(base2D, "").TrimEnd("\"c, "/"c)
-            If baseTrim.Length > 0 AndAlso fullPath.StartsWith(baseTrim, StringComparison.OrdinalIgnoreCase) Then
+            If baseTrim.Length > 0 AndAlso fullPath.Length > baseTrim.Length AndAlso
+               (fullPath(baseTrim.Length) = "\"c OrElse fullPath(baseTrim.Length) = "/"c) AndAlso
+               fullPath.StartsWith(baseTrim, StringComparison.OrdinalIgnoreCase) Then
                 Return fullPath.Substring(baseTrim.Length).TrimStart("\"c, "/"c)
             End If
             ' fallback: se il path contiene "\2D\" restituisce quanto segue
