@@ -352,7 +352,9 @@ Namespace MiniCAD.Commands
                 ' The dashed line is extended 2000 units past each point so it reads as an
                 ' infinite line. When both points coincide, only the zero-length segment is drawn.
                 If aLen > 0.000001 Then
-                    Dim ux As Double = aX / aLen, uy As Double = aY / aLen
+                    Dim sdx As Double = sScreenB.X - sScreenA.X, sdy As Double = sScreenB.Y - sScreenA.Y
+                    Dim sLen As Double = Math.Sqrt(sdx * sdx + sdy * sdy)
+                    Dim ux As Double = If(sLen > 0, sdx / sLen, 0.0), uy As Double = If(sLen > 0, sdy / sLen, 0.0)
                     Dim far = 2000.0
                     Dim ea As New PointF(CSng(sScreenA.X - ux * far),
                                          CSng(sScreenA.Y - uy * far))
