@@ -17,31 +17,28 @@ Namespace MiniCAD.Commands
             ' A missing file means no pending edits, returned as an empty case-insensitive
             ' dictionary.
             If String.IsNullOrEmpty(filePath) OrElse Not File.Exists(filePath) Then Return result
-            Try
-                Dim json = File.ReadAllText(filePath)
-                result = JsonConvert.DeserializeObject(Of Dictionary(Of String, Dictionary(Of String, String)))(json)
-                If result Is Nothing Then result = New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
-            Catch
-                result = New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
-            End Try
+            Dim json = File.ReadAllText(filePath)
+            Dim loaded = JsonConvert.DeserializeObject(Of Dictionary(Of String, Dictionary(Of String, String)))(json)
+            If loaded IsNot Nothing Then
+                For Each kv In loaded
+                    result(kv.Key) = kv.Value
+                Next
+            End If
             Return result
         End Function
 
         Private Sub SaveAll(drawingFileName As String, data As Dictionary(Of String, Dictionary(Of String, String)))
             Dim filePath = SidecarPath(drawingFileName)
             If String.IsNullOrEmpty(filePath) Then Return
-            ' Write and delete errors are swallowed, and the caller is not told.
-            Try
-                ' When the last edit is removed, the file is deleted rather than left holding an
-                ' empty object.
-                If data.Count = 0 Then
-                    If File.Exists(filePath) Then File.Delete(filePath)
-                    Return
-                End If
-                Dim json = JsonConvert.SerializeObject(data, Formatting.Indented)
-                File.WriteAllText(filePath, json)
-            Catch
-            End Try
+            ' Write and delete errors are passed on to the caller.
+            ' When the last edit is removed, the file is deleted rather than left holding an
+            ' empty object.
+            If data.Count = 0 Then
+                If File.Exists(filePath) Then File.Delete(filePath)
+                Return
+            End If
+            Dim json = JsonConvert.SerializeObject(data, Formatting.Indented)
+            File.WriteAllText(filePath, json)
         End Sub
 
         Public Sub SetOrUpdate(drawingFileName As String, articleKey As String, values As Dictionary(Of String, String))
