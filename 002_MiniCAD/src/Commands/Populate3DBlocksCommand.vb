@@ -315,12 +315,13 @@ Namespace MiniCAD.Commands
                     Dim br = DirectCast(ent, BlockReference)
                     If br.Definition IsNot Nothing Then
                         Dim vis = If(visited, New HashSet(Of String)(StringComparer.OrdinalIgnoreCase))
-                        ' The name set stops a nested chain from re-entering a definition already
-                        ' visited under the same top-level reference, which also ends reference
-                        ' cycles.
+                        ' The name set holds the definitions on the current nesting path, so
+                        ' reference cycles end while repeated references at other heights are
+                        ' still measured.
                         If vis.Add(br.Definition.Name) Then
                             Dim childZ = insertZ + mz * br.InsertionZ
                             Dim lMinChild = CalcMinZ(br.Definition.Entities, childZ, vis, mirror Xor br.MirrorZ)
+                            vis.Remove(br.Definition.Name)
                             If lMinChild < minV Then minV = lMinChild
                         End If
                     End If
@@ -339,6 +340,7 @@ Namespace MiniCAD.Commands
             ' Under a mirror the local delta is negated, so content still moves the same way in
             ' world Z.
             Dim d = If(mirror, -deltaZ, deltaZ)
+            If shifted Is Nothing Then shifted = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             For Each ent In entities
                 If TypeOf ent Is LineEntity Then
                     Dim le = DirectCast(ent, LineEntity) : le.StartZ += d : le.EndZ += d
@@ -354,8 +356,8 @@ Namespace MiniCAD.Commands
                 ElseIf TypeOf ent Is BlockReference Then
                     Dim br = DirectCast(ent, BlockReference)
                     If br.Definition IsNot Nothing Then
-                        ' The set is created per top-level reference and passed down, so it guards
-                        ' only within that reference's nested chain.
+                        ' The set is created once per top-level call and passed down, so each
+                        ' definition is shifted only once.
                         Dim vis = If(shifted, New HashSet(Of String)(StringComparer.OrdinalIgnoreCase))
                         If vis.Add(br.Definition.Name) Then
                             ShiftZ(br.Definition.Entities, deltaZ, vis, mirror Xor br.MirrorZ)
