@@ -312,8 +312,13 @@ Namespace MiniCAD.Commands
 
                 Case 2 ' Waiting for scale factor
                     If e.Button = MouseButtons.Left Then
-                        ApplyScale(CurrentFactor())
-                        Finish()
+                        Dim factor As Double = CurrentFactor()
+                        If factor > 0 Then
+                            ApplyScale(factor)
+                            Finish()
+                        Else
+                            SetPrompt("SCALA – Fattore non valido: digitare un numero maggiore di zero")
+                        End If
                     End If
             End Select
         End Sub
