@@ -35,7 +35,12 @@ End Namespace
 
 Namespace DevExpress.LookAndFeel
     Public Class UserLookAndFeel
+        Implements IDisposable
+
         Public Sub New(owner As Object)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Public ReadOnly Property SkinName As String = ""

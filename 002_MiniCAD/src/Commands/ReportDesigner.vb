@@ -107,16 +107,17 @@ Namespace MiniCAD.Commands
                 ' throws.
                 Environment.CurrentDirectory = CustomReportsFolder
 
-                Dim userLookAndFeel As New UserLookAndFeel(ownerForm)
-                userLookAndFeel.SetSkinStyle("Office 2019 Black")
+                Using userLookAndFeel As New UserLookAndFeel(ownerForm)
+                    userLookAndFeel.SetSkinStyle("Office 2019 Black")
 
-                Using designerForm As New XRDesignFormEx()
-                    designerForm.SaveState = False
-                    designerForm.OpenReport(report, userLookAndFeel)
-                    CType(designerForm, Form).WindowState = FormWindowState.Maximized
-                    ' The wait cursor is dropped just before the modal designer takes over.
-                    Cursor.Current = Cursors.Default
-                    designerForm.ShowDialog(ownerForm)
+                    Using designerForm As New XRDesignFormEx()
+                        designerForm.SaveState = False
+                        designerForm.OpenReport(report, userLookAndFeel)
+                        CType(designerForm, Form).WindowState = FormWindowState.Maximized
+                        ' The wait cursor is dropped just before the modal designer takes over.
+                        Cursor.Current = Cursors.Default
+                        designerForm.ShowDialog(ownerForm)
+                    End Using
                 End Using
             Finally
                 Cursor.Current = Cursors.Default
