@@ -724,7 +724,7 @@ Namespace MiniCAD.Commands
                 For i = 0 To _groupBlocks.Count - 1
                     Dim bd = _groupBlocks(i)
 
-                    Dim wp As New PointF(CSng(_currentPt.X + _groupOffsetsX(i)), _currentPt.Y)
+                    Dim wp As New PointF(CSng(_currentPt.X + _groupOffsetsX(i) * _scaleX), _currentPt.Y)
                     Dim sp_base = vp.WorldToScreen(bd.BasePoint)
                     Dim sp_preview = vp.WorldToScreen(wp)
                     ' Each block's own geometry is shifted by the screen distance from its base
@@ -734,6 +734,9 @@ Namespace MiniCAD.Commands
                     Dim gstate = g.Save()
                     Try
                         g.TranslateTransform(px, py)
+                        g.TranslateTransform(sp_base.X, sp_base.Y)
+                        g.ScaleTransform(CSng(_scaleX), CSng(_scaleY))
+                        g.TranslateTransform(-sp_base.X, -sp_base.Y)
                         For Each ent In bd.Entities
                             Try
                                 ' A failing entity is skipped so the rest of the preview still
@@ -852,8 +855,13 @@ Namespace MiniCAD.Commands
         ''' <summary>Estrae tutte le cifre della stringa, concatenate (ignorando prefisso/suffisso).</summary>
         Private Shared Function ExtractNumber(s As String) As Integer
             If String.IsNullOrEmpty(s) Then Return 0
-            ' All digits are joined regardless of position: "A1-2" gives 12 and "X" gives 0. A
-            ' digit string beyond the Int32 range fails TryParse and also counts as 0.
+            Dim pre As String = AppSettings.NumberBlockPrefix
+            Dim suf As String = AppSettings.NumberBlockSuffix
+            If Not String.IsNullOrEmpty(pre) AndAlso s.StartsWith(pre, StringComparison.OrdinalIgnoreCase) Then s = s.Substring(pre.Length)
+            If Not String.IsNullOrEmpty(suf) AndAlso s.EndsWith(suf, StringComparison.OrdinalIgnoreCase) Then s = s.Substring(0, s.Length - suf.Length)
+            ' After the configured prefix and suffix are removed, all remaining digits are joined
+            ' regardless of position: "A1-2" gives 12 and "X" gives 0. A digit string beyond the
+            ' Int32 range fails TryParse and also counts as 0.
             Dim sb As New StringBuilder()
             For Each c In s
                 If Char.IsDigit(c) Then sb.Append(c)
