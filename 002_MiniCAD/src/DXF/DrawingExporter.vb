@@ -50,7 +50,11 @@ Namespace MiniCAD.DXF
             ' still owns and must dispose this bitmap.
             If minX = Double.MaxValue Then
                 ' Nothing to draw — return a blank 200×200 canvas
-                Return New Bitmap(200, 200)
+                Dim blank = New Bitmap(200, 200)
+                Using g = Graphics.FromImage(blank)
+                    g.Clear(bgColor)
+                End Using
+                Return blank
             End If
 
             ' A degenerate extent, such as a single vertical line, is clamped to 1 world unit so
@@ -426,7 +430,12 @@ Namespace MiniCAD.DXF
                     Dim stderrTask = Task.Run(Function() proc.StandardError.ReadToEnd())
                     ' The converter gets at most 60 seconds. Success is judged only by whether a
                     ' DWG file appears afterwards, not by the exit code.
-                    proc.WaitForExit(60000)
+                    If Not proc.WaitForExit(60000) Then
+                        Try
+                            proc.Kill()
+                        Catch ex As Exception
+                        End Try
+                    End If
                     stdoutTask.Wait()
                     stderrTask.Wait()
                 End Using
