@@ -1141,7 +1141,7 @@ Public Class DxfReader
         Dim ny As Double = dx / d
         ' Max(0, …) keeps rounding from turning a tiny negative value into a NaN square root.
         Dim dist As Double = Math.Sqrt(Math.Max(0.0, radius * radius - chord * chord))
-        Dim sgn As Double = Math.Sign(bulge)
+        Dim sgn As Double = If(Math.Abs(bulge) < 1.0, -Math.Sign(bulge), Math.Sign(bulge))
         Dim centerX As Double = midX - sgn * nx * dist
         Dim centerY As Double = midY - sgn * ny * dist
         Dim startAngle As Double = Math.Atan2(p1.Y - centerY, p1.X - centerX)
@@ -1194,7 +1194,7 @@ Public Class DxfReader
                 ' which ignores non-zero codes.
                 If value.Equals("SEQEND", StringComparison.OrdinalIgnoreCase) Then Exit While
                 If value.Equals("VERTEX", StringComparison.OrdinalIgnoreCase) Then
-                    Dim pv As PolyVertex
+                    Dim pv As New PolyVertex()
                     While _pos < _lines.Length
                         Dim savedPos As Integer = _pos
                         Dim c2 As Integer = 0
@@ -1401,6 +1401,7 @@ Public Class DxfReader
         Dim hJ As Integer = 0, vJ As Integer = 0, attach As Integer = 1
         Dim cpAx2 As Double = 0, cpAy2 As Double = 0, hasCpA As Boolean = False
         Dim styleName As String = ""
+        Dim mtextPrefix As String = ""
         While _pos < _lines.Length
             Dim savedPos As Integer = _pos
             Dim code As Integer = 0, value As String = ""
@@ -1425,10 +1426,12 @@ Public Class DxfReader
                 Case 21
                     ParseDouble(value, cpAy2)
                     hasCpA = True
+                Case 3 : mtextPrefix &= value
                 Case 1
-                    ' Only the last code 1 value is kept.
+                    ' Only the last code 1 value is kept; for MTEXT the code 3 chunks before it
+                    ' are joined in front of it.
                     content = If(entityType.Equals("MTEXT", StringComparison.OrdinalIgnoreCase),
-                                  CleanMText(value), value)
+                                  CleanMText(mtextPrefix & value), value)
                 Case 1001 : _xdataApp = value.Trim()
                 Case 1000 : _xdataValues.Add(value.Trim())
             End Select
@@ -1731,7 +1734,7 @@ Public Class DxfReader
     End Function
 
     Private Function ReadMesh() As PolylineEntity
-        ' MESH: read the vertex list and the face lists (between codes 92 and 93)
+        ' MESH: read the vertex list (after code 92) and the face lists (after code 93)
         ' and emit one closed polyline per face with at least 3 vertices.
         Dim layerName As String = "0", handleStr As String = ""
         Dim colorIdx As Integer = 256, hideFlag As Integer = 0
@@ -1753,9 +1756,10 @@ Public Class DxfReader
                 Case 62 : Integer.TryParse(value.Trim(), colorIdx)
                 Case 67 : Integer.TryParse(value.Trim(), hideFlag)
                 ' Codes 92 and 93 switch between the two parts. Vertex coordinates are taken only
-                ' outside a 92…93 run, and code 90 values only inside it.
-                Case 92 : inEdgeLoop = True
-                Case 93 : inEdgeLoop = False
+                ' outside the face list, which runs from code 93 to code 94, and code 90 values
+                ' only inside it.
+                Case 92, 94 : inEdgeLoop = False
+                Case 93 : inEdgeLoop = True
                 Case 10
                     If Not inEdgeLoop Then ParseDouble(value, v) : curVX = v
                 Case 20
