@@ -75,7 +75,8 @@ Namespace MiniCAD.DXF
             ' The section order below follows the DXF layout: HEADER, CLASSES, TABLES, BLOCKS,
             ' ENTITIES, OBJECTS, EOF. Handles are also consumed in this order, so moving a call
             ' renumbers everything after it.
-            Using writer As New StreamWriter(filePath, False, Encoding.ASCII)
+            ' From AC1021 (R2007) on, a DXF file is UTF-8; $DWGCODEPAGE no longer sets its encoding.
+            Using writer As New StreamWriter(filePath, False, New UTF8Encoding(False))
                 ' The helpers write through the field, so the field is only valid inside this
                 ' Using block.
                 Me._writer = writer
@@ -671,10 +672,11 @@ Namespace MiniCAD.DXF
             WriteDimLine(lyr, col, e.Point2.X + d2.X * eg, e.Point2.Y + d2.Y * eg, dp2.X + d2.X * eo, dp2.Y + d2.Y * eo)
 
             WriteDimLine(lyr, col, dp1.X, dp1.Y, dp2.X, dp2.Y)
-            ' The tips sit at the ends of the dimension line. Their bases are shifted along +d1
-            ' and -d1, so both arrows point outward from the middle.
-            WriteDimArrow(lyr, col, dp1.X, dp1.Y, d1.X, d1.Y, e.ArrowSize)
-            WriteDimArrow(lyr, col, dp2.X, dp2.Y, -d1.X, -d1.Y, e.ArrowSize)
+            ' The tips sit at the ends of the dimension line. Their bases are shifted toward the
+            ' middle along d1 (oriented from dp1 to dp2), so both arrows point outward.
+            Dim sa As Double = If((dp2.X - dp1.X) * d1.X + (dp2.Y - dp1.Y) * d1.Y < 0, -1.0, 1.0)
+            WriteDimArrow(lyr, col, dp1.X, dp1.Y, d1.X * sa, d1.Y * sa, e.ArrowSize)
+            WriteDimArrow(lyr, col, dp2.X, dp2.Y, -d1.X * sa, -d1.Y * sa, e.ArrowSize)
 
             Dim dist As Double
             If e.DimType = DimensionType.Lineare Then
@@ -692,8 +694,8 @@ Namespace MiniCAD.DXF
             Dim t As New TextEntity(New PointF(CSng(imidX), CSng(imidY)), String.Format("{0:F2}", dist), e.TextHeight)
             t.Layer = lyr
             t.EntityColor = col
-            ' The Y component is negated before Atan2. Example: d1 = (0,1) gives -90 degrees.
-            t.RotationDeg = Math.Atan2(-d1.Y, d1.X) * 180.0 / Math.PI
+            ' The text follows the dimension line direction. Example: d1 = (0,1) gives 90 degrees.
+            t.RotationDeg = Math.Atan2(d1.Y, d1.X) * 180.0 / Math.PI
             WriteTextEntity(t)
         End Sub
 
