@@ -966,8 +966,8 @@ Namespace MiniCAD.Drawing
         ''' <summary>
         ''' Reloads the existing user file and lets populate edit only its own section, so values
         ''' written by other Save methods are kept. Without a file, a new MiniCADUserSettings root
-        ''' is created. Any I/O or XML error is swallowed. The field the caller set beforehand still
-        ''' holds for this session but may be absent after restart.
+        ''' is created. Any I/O or XML error is shown to the user. The field the caller set beforehand
+        ''' still holds for this session but may be absent after restart.
         ''' </summary>
         Private Sub SaveUserXml(populate As Action(Of XmlDocument, XmlElement))
             Try
@@ -985,8 +985,10 @@ Namespace MiniCAD.Drawing
                 ' The whole document is rewritten on every call; each Save method reopens the file
                 ' and rewrites it again.
                 xdoc.Save(settingsFile)
-            Catch
-                ' Silently ignore write errors
+            Catch ex As Exception
+                ' Report write errors so the user knows the setting was not stored
+                MessageBox.Show(Localization.Loc.T("MainForm_Msg_SaveError", ex.Message),
+                                "MiniCAD", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End Try
         End Sub
 
