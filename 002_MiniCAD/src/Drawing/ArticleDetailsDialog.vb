@@ -760,7 +760,7 @@ Friend Class ArticleDetailsDialog
         Dim s As String = GetVal(values, key).Trim()
         If s.Length = 0 Then Return DBNull.Value
         Dim d As Double
-        If Double.TryParse(s, NumberStyles.Any, CultureInfo.InvariantCulture, d) Then Return d
+        If Double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return d
         If Double.TryParse(s, NumberStyles.Any, CultureInfo.CurrentCulture, d) Then Return d
         Return DBNull.Value
     End Function
