@@ -68,6 +68,7 @@ Public Class DrawingCanvas
     Private _rmOrbiting As Boolean = False
     Private _rmLastScreen As Point
     Private _rmMoved As Boolean = False
+    Private _contextMenu As ContextMenuStrip = Nothing
 
     Private ReadOnly _snapCrosshairPen As New Pen(Color.Yellow, 1.0F)
     Private ReadOnly _axisRedPen As New Pen(Color.Red, 2.0F)
@@ -287,20 +288,22 @@ Public Class DrawingCanvas
             _currentCommand.DrawPreview(g, Me.Viewport)
         End If
 
-        Viewport3DContext.Current = Nothing
-
         If _currentCommand Is _selectCmd Then
             Dim hv = _selectCmd.HoverEntity
             If hv IsNot Nothing AndAlso Not hv.IsSelected Then
                 Dim hvLayer As LayerInfo = Nothing
                 If Not Document.Layers.TryGetValue(hv.Layer, hvLayer) OrElse hvLayer.IsVisible Then
                     Try
+                        BlockDefinition.ActiveLayers = Document.Layers
                         hv.Draw(g, Me.Viewport)
                     Catch
                     End Try
+                    BlockDefinition.ActiveLayers = Nothing
                 End If
             End If
         End If
+
+        Viewport3DContext.Current = Nothing
 
         If _showSnapMarker Then
             DrawSnapCrosshair(g, Me.Viewport.WorldToScreen(_snapPt))
@@ -425,6 +428,10 @@ Public Class DrawingCanvas
             _axisFont.Dispose()
             Osnap.Dispose()
             _selectCmd.Dispose()
+            If _contextMenu IsNot Nothing Then
+                _contextMenu.Dispose()
+                _contextMenu = Nothing
+            End If
         End If
         MyBase.Dispose(disposing)
     End Sub
@@ -747,6 +754,7 @@ Public Class DrawingCanvas
                     InvalidateScene() : RaiseEvent DocumentChanged(Me, EventArgs.Empty) : End If : End Using : End Sub
 
         menu.Items.AddRange(New ToolStripItem() {miDelete, miSep, miEditWall, miEditProps})
+        ReplaceContextMenu(menu)
         menu.Show(Me, screenPt)
         Return True
     End Function
@@ -822,6 +830,7 @@ Public Class DrawingCanvas
 
         menu.Items.AddRange(New ToolStripItem() {miDelete, miSepDel, miExplode, miExplodeAll,
                                                  miSepAttr, miAttributes, miProperties, miDetails, miEditProps})
+        ReplaceContextMenu(menu)
         menu.Show(Me, screenPt)
         Return True
     End Function
@@ -862,9 +871,15 @@ Public Class DrawingCanvas
                     InvalidateScene() : RaiseEvent DocumentChanged(Me, EventArgs.Empty) : End If : End Using : End Sub
 
         menu.Items.AddRange(New ToolStripItem() {miDelete, miSep, miEditProps})
+        ReplaceContextMenu(menu)
         menu.Show(Me, screenPt)
         Return True
     End Function
+
+    Private Sub ReplaceContextMenu(menu As ContextMenuStrip)
+        If _contextMenu IsNot Nothing Then _contextMenu.Dispose()
+        _contextMenu = menu
+    End Sub
 
     ''' <summary>
     ''' A reference without a definition yields an empty list. A nested reference without a
