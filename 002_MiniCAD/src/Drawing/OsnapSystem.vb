@@ -102,7 +102,7 @@ Public Class OsnapSystem : Implements IDisposable
                         For b = 0 To c2.Count - 1
                             ' Boxes that do not touch cannot hold an intersection, so the exact
                             ' test is skipped.
-                            If Not b1(a).IntersectsWith(b2(b)) Then Continue For
+                            If b1(a).Left > b2(b).Right OrElse b2(b).Left > b1(a).Right OrElse b1(a).Top > b2(b).Bottom OrElse b2(b).Top > b1(a).Bottom Then Continue For
                             For Each ix In OsnapMath.IntersectCurves(c1(a), c2(b)) : consider(OsnapType.Intersection, ix, Nothing) : Next
                         Next
                     Next
