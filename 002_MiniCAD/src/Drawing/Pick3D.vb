@@ -184,16 +184,23 @@ Namespace MiniCAD.Drawing
             If def Is Nothing OrElse depth >= StretchFence.MaxDepth Then Return Nothing
             Dim cache = _zCache.GetOrCreateValue(def)
             ' Version starts at -1, so a new entry is computed on first use. It is recomputed
-            ' whenever the definition's entity list version changes.
-            If cache.Version = def.EntityListVersion Then Return cache.Range
+            ' whenever the entity list version of the definition or of any nested definition changes.
+            If cache.Version = def.EntityListVersion AndAlso
+               cache.Deps.All(Function(d) d.Item1.EntityListVersion = d.Item2) Then Return cache.Range
 
             Dim mn As Double = Double.MaxValue, mx As Double = Double.MinValue
             Dim got As Boolean = False
+            Dim deps As New List(Of (BlockDefinition, Integer))()
             For Each ent In def.Entities
                 Dim r As (z0 As Double, z1 As Double)?
                 Dim br = TryCast(ent, BlockReference)
                 If br IsNot Nothing Then
                     Dim nr = LocalZRange(br.Definition, depth + 1)
+                    If br.Definition IsNot Nothing AndAlso depth + 1 < StretchFence.MaxDepth Then
+                        Dim nc = _zCache.GetOrCreateValue(br.Definition)
+                        deps.Add((br.Definition, nc.Version))
+                        deps.AddRange(nc.Deps)
+                    End If
                     r = If(nr Is Nothing, Nothing,
                            CType((br.InsertionZ + If(br.MirrorZ, -nr.Value.Item2, nr.Value.Item1),
                                   br.InsertionZ + If(br.MirrorZ, -nr.Value.Item1, nr.Value.Item2)),
@@ -208,6 +215,7 @@ Namespace MiniCAD.Drawing
             Next
             cache.Range = If(got, CType((mn, mx), (Double, Double)?), Nothing)
             cache.Version = def.EntityListVersion
+            cache.Deps = deps
             Return cache.Range
         End Function
 
@@ -216,6 +224,7 @@ Namespace MiniCAD.Drawing
         Private ReadOnly _zCache As New Runtime.CompilerServices.ConditionalWeakTable(Of BlockDefinition, ZCacheEntry)
         Private Class ZCacheEntry
             Public Version As Integer = -1
+            Public Deps As New List(Of (BlockDefinition, Integer))()
             Public Range As (z0 As Double, z1 As Double)?
         End Class
 
