@@ -128,8 +128,8 @@ Friend NotInheritable Class Renderer3D
             Dim py = p0.Y + dy * t
             Dim depth = d0 + (d1 - d0) * t
             pts(i) = New PointF(CSng(px), CSng(py))
-            ' CInt rounds to the nearest integer, while the fill tests pixel centres at +0.5.
-            vis(i) = IsPixelVisible(CInt(px), CInt(py), depth, zbuf, w, h, tol)
+            ' Math.Floor picks the pixel containing the sample, matching the fill's pixel-centre test at +0.5.
+            vis(i) = IsPixelVisible(CInt(Math.Floor(px)), CInt(Math.Floor(py)), depth, zbuf, w, h, tol)
         Next
 
         ' Only gaps that end in a visible sample are bridged, so a hidden stretch at either end of
@@ -137,7 +137,7 @@ Friend NotInheritable Class Renderer3D
         Dim gapStart As Integer = -1
         For i = 0 To steps
             If Not vis(i) Then
-                If gapStart < 0 Then gapStart = i
+                If gapStart < 0 AndAlso i > 0 AndAlso vis(i - 1) Then gapStart = i
             Else
                 If gapStart >= 0 Then
                     If i - gapStart <= MaxBridgedGapSamples Then
