@@ -171,7 +171,7 @@ Namespace MiniCAD.Drawing
                     AzimuthDeg = 315.0 : ElevationDeg = 35.264
                     Is3DViewActive = True
                 Case View3DMode.Bottom
-                    AzimuthDeg = 0.0 : ElevationDeg = -35.264
+                    AzimuthDeg = 0.0 : ElevationDeg = -90.0
                     Is3DViewActive = True
                 Case View3DMode.Left
                     AzimuthDeg = 270.0 : ElevationDeg = 0.0
