@@ -214,6 +214,10 @@ Namespace MiniCAD.Entities
             Center = ScalePoint(Center, pivot, factor)
             ' Abs keeps the radius non-negative when a negative factor is passed.
             Radius *= Math.Abs(factor)
+            If factor < 0 Then
+                StartAngleDeg = NormalizeAngle(StartAngleDeg + 180.0)
+                EndAngleDeg = NormalizeAngle(EndAngleDeg + 180.0)
+            End If
         End Sub
 
         Public Overrides Sub Mirror(lineA As PointF, lineB As PointF)
