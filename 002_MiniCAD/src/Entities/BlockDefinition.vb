@@ -211,7 +211,7 @@ Public Class BlockDefinition
             Case "TEXT"
                 Dim txt = CType(ent, TextEntity)
                 txt.InsertionPoint = TransformPoint(txt.InsertionPoint, insert, sx, sy, cos, sin, base)
-                txt.Height *= sy
+                txt.Height *= Math.Abs(sy)
                 txt.RotationDeg += Math.Atan2(sin, cos) * 180.0 / Math.PI
 
             Case "INSERT"
