@@ -73,7 +73,7 @@ Public Class DynamicBlockState
         Try
             ' The chunks must arrive in their original order. Any decode or parse failure yields
             ' Nothing rather than an exception.
-            Dim b64 = String.Concat(chunks).Trim()
+            Dim b64 = String.Concat(chunks.Select(Function(c) If(c IsNot Nothing AndAlso c.StartsWith(DynamicXDataPrefix, StringComparison.Ordinal), c.Substring(DynamicXDataPrefix.Length), c))).Trim()
             If b64.Length = 0 Then Return Nothing
             Return Deserialize(System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(b64)))
         Catch
