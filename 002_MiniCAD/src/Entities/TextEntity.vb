@@ -104,7 +104,7 @@ Namespace MiniCAD.Entities
             ' The width is estimated at 0.6·Height per character and ignores rotation and
             ' alignment; for example, 10 characters at 2.5 give 15.
             Dim w As Single = CSng(Height * TextContent.Length * 0.6)
-            Return New RectangleF(InsertionPoint.X, InsertionPoint.Y - h, w, h)
+            Return New RectangleF(InsertionPoint.X, InsertionPoint.Y, w, h)
         End Function
 
         Public Overrides Function GetOsnapPoints() As List(Of OsnapPoint)
