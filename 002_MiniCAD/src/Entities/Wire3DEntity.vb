@@ -286,6 +286,9 @@ Namespace MiniCAD.Entities
                 Next
                 Faces(i) = New FaceLoop(nx, ny, nz)
             Next
+            Dim cp = XfPt(CenterX, CenterY, insert, sx, sy, cosR, sinR, basePoint)
+            CenterX = cp.X : CenterY = cp.Y
+            CenterZ *= zScale
         End Sub
         Private Shared Function XfPt(px As Double, py As Double,
                                      insert As PointF, sx As Double, sy As Double,
