@@ -25,6 +25,7 @@ Friend Class AIRenderingForm
     Private ReadOnly _userSettings As UserSettings = UserSettings.Load()
 
     Private _presets As New List(Of AIPromptPreset)
+    Private _presetsLoadError As Exception
     ''' <summary>
     ''' For example, %AppData%\MiniCAD\airenderingprompts.xml.
     ''' </summary>
@@ -192,7 +193,7 @@ Friend Class AIRenderingForm
         _presets.Clear()
         If Not File.Exists(_presetsFile) Then Return
         ' Any read or parse error leaves the list empty, or holding the presets read before the
-        ' error. The next SavePresets then rewrites the whole file from that list.
+        ' error. SavePresets then reports the error instead of rewriting the file from that list.
         Try
             Dim doc As New Xml.XmlDocument()
             doc.Load(_presetsFile)
@@ -206,12 +207,14 @@ Friend Class AIRenderingForm
                 ' shown by name.
                 If Not String.IsNullOrEmpty(p.Name) Then _presets.Add(p)
             Next
-        Catch
+        Catch ex As Exception
+            _presetsLoadError = ex
         End Try
     End Sub
 
     Private Sub SavePresets()
         Try
+            If _presetsLoadError IsNot Nothing Then Throw New IOException(_presetsLoadError.Message, _presetsLoadError)
             Dim dir = Path.GetDirectoryName(_presetsFile)
             ' XmlDocument.Save cannot create a missing folder, so the folder is created on first
             ' use.
@@ -324,7 +327,9 @@ Friend Class AIRenderingForm
             ' The prompt text and size are read when the call starts. Later edits do not affect
             ' the running request.
             Dim img As Bitmap = Await client.GenerateRenderingAsync(_txtPrompt.Text, imagePaths, selectedSize, "high")
+            Dim oldImage = _picResult.Image
             _picResult.Image = img
+            If oldImage IsNot Nothing Then oldImage.Dispose()
             _btnSaveImage.Enabled = True
             _lblStatus.Text = ""
         Catch ex As Exception
@@ -336,6 +341,13 @@ Friend Class AIRenderingForm
             _btnRemoveImage.Enabled = True
             UseWaitCursor = False
         End Try
+    End Sub
+
+    Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
+        Dim oldImage = _picResult.Image
+        _picResult.Image = Nothing
+        If oldImage IsNot Nothing Then oldImage.Dispose()
+        MyBase.OnFormClosed(e)
     End Sub
 
 
