@@ -86,6 +86,8 @@ Friend Class AsOfferteSelectorForm
     ''' </summary>
     Private _allArticoli As List(Of ArticoloInfo)
 
+    Private _nodeMenu As ContextMenuStrip
+
     ' ---------------------------------------------------------------------------
     ' Costruzione
     ' ---------------------------------------------------------------------------
@@ -104,6 +106,7 @@ Friend Class AsOfferteSelectorForm
         BuildUI()
         LoadTree()
         RestoreLastSelection()
+        AddHandler Disposed, Sub(s, ev) _nodeMenu?.Dispose()
     End Sub
 
     ' ---------------------------------------------------------------------------
@@ -619,8 +622,8 @@ Friend Class AsOfferteSelectorForm
 
     Private Shared Function LoadArticoliByFather(father As Integer) As List(Of ArticoloInfo)
         Dim arts As New List(Of ArticoloInfo)
-        ' Any failure, from connecting to reading, is swallowed, and the rows read so far are
-        ' returned, possibly none. No message is shown.
+        ' Any failure, from connecting to reading, is reported in a message, and the rows read so
+        ' far are returned, possibly none.
         Try
             If AppSettings.AsOfferteUsesApi Then
                 Dim lic = LicenseGate.CurrentLicense
@@ -674,7 +677,9 @@ Friend Class AsOfferteSelectorForm
                     End Using
                 End Using
             End Using
-        Catch
+        Catch ex As Exception
+            MessageBox.Show(MiniCAD.Localization.Loc.T("AsOfferteSelectorForm_Err_LoadCatalog", ex.Message),
+                            MiniCAD.Localization.Loc.T("AsOfferteSelectorForm_Title_AcadSelector"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         Return arts
     End Function
@@ -688,10 +693,12 @@ Friend Class AsOfferteSelectorForm
         Dim tag = TryCast(e.Node.Tag, NodeTag)
         If tag Is Nothing OrElse tag.Branch <> BranchKind.Extra Then Return
 
+        _nodeMenu?.Dispose()
         Dim menu As New ContextMenuStrip With {
             .BackColor = Color.FromArgb(40, 40, 58),
             .ForeColor = Color.White
         }
+        _nodeMenu = menu
         Dim mNew As New ToolStripMenuItem(MiniCAD.Localization.Loc.T("AsOfferteSelectorForm_Menu_NewFolder")) With {.ForeColor = Color.White}
         ' The handlers capture this node and tag, which stay valid only until the next LoadTree
         ' rebuilds the tree.
