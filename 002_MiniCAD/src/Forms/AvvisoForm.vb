@@ -8,7 +8,7 @@ Namespace MiniCAD.Forms
     ''' Ha: barra superiore personalizzata (senza bottone massimizza/minimizza),
     '''   cornice blu di 2 px prodotta dal colore di sfondo del form.
     ''' Il bottone Chiudi è abilitato soltanto se la checkbox è spuntata.
-    ''' Non può essere chiusa finché la checkbox non è spuntata.
+    ''' L'utente non può chiuderla finché la checkbox non è spuntata.
     ''' La superficie di avviso contiene una textbox read-only, senza tab stop,
     ''' con il testo del messaggio.
     ''' </summary>
@@ -167,8 +167,8 @@ Namespace MiniCAD.Forms
         End Sub
 
         Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
-            ' Impedisce la chiusura finché la checkbox non è spuntata
-            If Not _chkLetto.Checked Then
+            ' Impedisce la chiusura da parte dell'utente finché la checkbox non è spuntata
+            If Not _chkLetto.Checked AndAlso e.CloseReason = CloseReason.UserClosing Then
                 e.Cancel = True
             Else
                 MyBase.OnFormClosing(e)
