@@ -347,6 +347,7 @@ Namespace MiniCAD.Forms
         ''' </summary>
         Private Sub OnSaveAndClose(sender As Object, e As EventArgs)
             Dim def = _blockRef.Definition
+            If def Is Nothing Then Return
             ' The definition is rebuilt from scratch: whatever the editor holds becomes its
             ' complete content, and an empty editor saves an empty block.
             def.Entities.Clear()
@@ -416,6 +417,17 @@ Namespace MiniCAD.Forms
                         Dim rotDeg = Math.Atan2(sinA, cosA) * 180.0 / Math.PI
                         .StartAngleDeg -= rotDeg
                         .EndAngleDeg -= rotDeg
+                        ' A mirrored axis reflects the angles and reverses the sweep direction.
+                        If sxInv < 0 Then
+                            Dim tmp = .StartAngleDeg
+                            .StartAngleDeg = 180.0 - .EndAngleDeg
+                            .EndAngleDeg = 180.0 - tmp
+                        End If
+                        If syInv < 0 Then
+                            Dim tmp = .StartAngleDeg
+                            .StartAngleDeg = -.EndAngleDeg
+                            .EndAngleDeg = -tmp
+                        End If
                     End With
 
                 Case "LWPOLYLINE"
