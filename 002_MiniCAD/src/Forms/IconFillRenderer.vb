@@ -38,17 +38,17 @@ Namespace MiniCAD.Forms
             If isStyled Then
                 ' Pressed is tested before Selected because a pressed button is usually also
                 ' hovered.
-                If tsb IsNot Nothing AndAlso tsb.Pressed Then
+                If e.Item.Pressed Then
                     c = Lighten(base, 55)
-                ElseIf tsb IsNot Nothing AndAlso tsb.Selected Then
+                ElseIf e.Item.Selected Then
                     c = Lighten(base, 28)
                 Else
                     c = base
                 End If
             Else
-                If tsb IsNot Nothing AndAlso tsb.Pressed Then
+                If e.Item.Pressed Then
                     c = Color.FromArgb(100, 120, 160)
-                ElseIf tsb IsNot Nothing AndAlso tsb.Selected Then
+                ElseIf e.Item.Selected Then
                     c = Color.FromArgb(75, 90, 120)
                 ElseIf tsb IsNot Nothing AndAlso tsb.Checked Then
                     c = Color.FromArgb(55, 85, 135)
