@@ -98,12 +98,13 @@ Partial Public Class MainForm
                     ' GraphicsUnit.Pixel keeps the glyph at 24 px regardless of g's page unit or
                     ' screen DPI, so it fits the 40 px box.
                     Using f As New Font("Arial", 24, FontStyle.Bold, GraphicsUnit.Pixel)
-                        Dim sf As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
-                        ' "A" centrata nel riquadro
-                        Using bt As New SolidBrush(Color.FromArgb(210, 210, 225))
-                            ' The box spans y 2..38, so its centre is at y 20, the middle of the
-                            ' icon.
-                            g.DrawString("A", f, bt, New RectangleF(0, 2, 40, 36), sf)
+                        Using sf As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+                            ' "A" centrata nel riquadro
+                            Using bt As New SolidBrush(Color.FromArgb(210, 210, 225))
+                                ' The box spans y 2..38, so its centre is at y 20, the middle of
+                                ' the icon.
+                                g.DrawString("A", f, bt, New RectangleF(0, 2, 40, 36), sf)
+                            End Using
                         End Using
                     End Using
                     ' Sottolineatura a destra e tick verticale di chiusura del riquadro di testo
@@ -126,9 +127,10 @@ Partial Public Class MainForm
                         g.FillPolygon(b, New PointF() {New PointF(dimX2, dimY), New PointF(dimX2 - 7, dimY - 3), New PointF(dimX2 - 7, dimY + 3)})
                     End Using
                     Using f As New Font("Arial", 7, FontStyle.Regular, GraphicsUnit.Pixel)
-                        Dim sff As New StringFormat() With {.Alignment = StringAlignment.Center}
-                        Using bt As New SolidBrush(Color.FromArgb(210, 210, 225))
-                            g.DrawString("mm", f, bt, New RectangleF(10, 10, 20, 10), sff)
+                        Using sff As New StringFormat() With {.Alignment = StringAlignment.Center}
+                            Using bt As New SolidBrush(Color.FromArgb(210, 210, 225))
+                                g.DrawString("mm", f, bt, New RectangleF(10, 10, 20, 10), sff)
+                            End Using
                         End Using
                     End Using
 
