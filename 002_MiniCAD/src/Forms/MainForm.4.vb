@@ -35,8 +35,9 @@ Namespace MiniCAD.Forms
                 Dim fullPath = IO.Path.Combine(baseDir, "Resources", "AcadSelector", fileName)
                 If IO.File.Exists(fullPath) Then
                     ' Requests the 32x32 size from the .ico file.
-                    Dim icon = New Icon(fullPath, 32, 32)
-                    Return icon.ToBitmap()
+                    Using icon = New Icon(fullPath, 32, 32)
+                        Return icon.ToBitmap()
+                    End Using
                 End If
             Catch
             End Try
