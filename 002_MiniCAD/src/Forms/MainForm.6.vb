@@ -37,8 +37,11 @@ Partial Public Class MainForm
                 MessageBoxButtons.YesNoCancel,
                 MessageBoxIcon.Question)
 
-            If result = DialogResult.Yes Then OnSave(sender, e)
-            ' Only Cancel stops the open; No continues without saving.
+            If result = DialogResult.Yes Then
+                OnSave(sender, e)
+                If _canvas.Document.IsModified Then Return
+            End If
+            ' Cancel, or a save that did not complete, stops the open; No continues without saving.
             If result = DialogResult.Cancel Then Return
         End If
 
