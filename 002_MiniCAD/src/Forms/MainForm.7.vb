@@ -339,8 +339,12 @@ Partial Public Class MainForm
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         If _canvas.Document.IsModified Then
             Dim r = MessageBox.Show(Loc.T("MainForm_Msg_UnsavedChangesClose"), "MiniCAD", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
-            If r = DialogResult.Yes Then OnSave(Me, EventArgs.Empty)
-            ' Cancel stops the close and skips saving settings. Both Yes and No go on to close.
+            If r = DialogResult.Yes Then
+                OnSave(Me, EventArgs.Empty)
+                If _canvas.Document.IsModified Then e.Cancel = True : Return
+            End If
+            ' Cancel stops the close and skips saving settings. No goes on to close, and so does
+            ' Yes once the document has been saved.
             If r = DialogResult.Cancel Then e.Cancel = True : Return
         End If
         ' Settings are saved on every close that goes ahead, including when changes are discarded.
