@@ -92,7 +92,13 @@ Namespace MiniCAD.Forms
                 If Enabled Then
                     g.DrawImage(source, dest)
                 Else
-                    ControlPaint.DrawImageDisabled(g, source, dest.X, dest.Y, fill)
+                    Using scaled As New Bitmap(Math.Max(dw, 1), Math.Max(dh, 1))
+                        Using sg = Graphics.FromImage(scaled)
+                            sg.InterpolationMode = InterpolationMode.HighQualityBicubic
+                            sg.DrawImage(source, 0, 0, scaled.Width, scaled.Height)
+                        End Using
+                        ControlPaint.DrawImageDisabled(g, scaled, dest.X, dest.Y, fill)
+                    End Using
                 End If
             ElseIf Not String.IsNullOrEmpty(Text) Then
                 ' Text is centered in the full face, not the inset content area.
