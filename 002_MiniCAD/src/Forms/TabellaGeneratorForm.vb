@@ -26,6 +26,7 @@ Namespace MiniCAD.Forms
         Private _cboPreset As ComboBox
         Private _nudRowH As NumericUpDown
         Private _nudTxtH As NumericUpDown
+        Private ReadOnly _localeHdrFont As New Font("Segoe UI", 8.5F, FontStyle.Bold)
 
         ''' <summary>
         ''' Loc.T runs once when the class is first used, so headers stay in the language active at
@@ -60,6 +61,7 @@ Namespace MiniCAD.Forms
             ' BuildUI fills the grid and preset combo from _flatRows and _presets, so those two
             ' must be ready first.
             BuildUI()
+            AddHandler Me.Disposed, Sub(s, ev) _localeHdrFont.Dispose()
         End Sub
 
         ' ── Build flat row list: LocaleHeader + its direct items ─────────────────
@@ -390,7 +392,7 @@ Namespace MiniCAD.Forms
             e.CellStyle.SelectionBackColor = Color.FromArgb(30, 110, 130)
             e.CellStyle.ForeColor = LocaleHdrFore
             e.CellStyle.SelectionForeColor = LocaleHdrFore
-            e.CellStyle.Font = New Font("Segoe UI", 8.5F, FontStyle.Bold)
+            e.CellStyle.Font = _localeHdrFont
         End Sub
 
         Private Shared Function GetColValue(row As TabellaRowData, colId As String) As String
