@@ -33,7 +33,7 @@ Partial Friend Class UpdateNotifyForm
         bodyPanel.Controls.Add(lblHeader)
 
         Dim txtNotes As String = If(String.IsNullOrWhiteSpace(info.ReleaseNotes), Localization.Loc.T("UpdateNotifyForm_NoNotes"), info.ReleaseNotes)
-        Dim txtNotesBox As New TextBox With {.Text = txtNotes, .Multiline = True, .ReadOnly = True, .TabStop = False, .BorderStyle = BorderStyle.None, .ScrollBars = ScrollBars.None, .BackColor = BodyColor, .ForeColor = TextColor, .Font = New Font("Segoe UI", 10), .Location = New Point(16, 50), .Size = New Size(408, 168)}
+        Dim txtNotesBox As New TextBox With {.Text = txtNotes, .Multiline = True, .ReadOnly = True, .TabStop = False, .BorderStyle = BorderStyle.None, .ScrollBars = ScrollBars.Vertical, .BackColor = BodyColor, .ForeColor = TextColor, .Font = New Font("Segoe UI", 10), .Location = New Point(16, 50), .Size = New Size(408, 168)}
         bodyPanel.Controls.Add(txtNotesBox)
 
         _lblStatus = New Label With {.Text = "", .ForeColor = TextColor, .AutoSize = True, .Location = New Point(16, 226), .Visible = False}
@@ -68,7 +68,7 @@ Partial Friend Class UpdateNotifyForm
         btnClose.FlatAppearance.MouseOverBackColor = Color.FromArgb(180, 40, 40)
         AddHandler btnClose.MouseEnter, Sub() btnClose.ForeColor = Color.White
         AddHandler btnClose.MouseLeave, Sub() btnClose.ForeColor = BarTextColor
-        AddHandler btnClose.Click, Sub() Close()
+        AddHandler btnClose.Click, Sub() If _btnLater.Enabled Then Close()
         AddHandler bar.MouseDown, AddressOf TopBar_MouseDown
         AddHandler bar.MouseMove, AddressOf TopBar_MouseMove
         AddHandler bar.MouseUp, AddressOf TopBar_MouseUp
@@ -87,9 +87,10 @@ Partial Friend Class UpdateNotifyForm
     Private Sub TopBar_MouseDown(sender As Object, e As MouseEventArgs)
         If e.Button = Windows.Forms.MouseButtons.Left Then
             _dragging = True
-            ' The offset is in the sender's client coordinates. MouseMove converts through the
-            ' same sender.
-            _dragOffset = e.Location
+            ' The offset is from the form's origin to the grab point on screen. MouseMove converts
+            ' through the same sender.
+            Dim grabPos = DirectCast(sender, Control).PointToScreen(e.Location)
+            _dragOffset = New Point(grabPos.X - Location.X, grabPos.Y - Location.Y)
         End If
     End Sub
 
