@@ -74,7 +74,9 @@ Public Class OpenAIImage
                 Dim imgBytes = Convert.FromBase64String(b64)
 
                 Using ms As New IO.MemoryStream(imgBytes)
-                    Return CType(Image.FromStream(ms), Bitmap)
+                    Using img = Image.FromStream(ms)
+                        Return New Bitmap(img)
+                    End Using
                 End Using
             End Using
         End Using
