@@ -50,8 +50,8 @@ Friend Module Ui
         timer.Start()
     End Sub
 
-    ''' <summary>Closes the next message box the program shows and hands back its caption (Mono paints the message itself).</summary>
-    Friend Function AnswerMessageBox(answer As DialogResult) As Func(Of String)
+    ''' <summary>Closes the next message box the program shows and hands back its caption, or the message that Mono paints itself.</summary>
+    Friend Function AnswerMessageBox(answer As DialogResult, Optional message As Boolean = False) As Func(Of String)
         Dim text As String = Nothing
         Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
@@ -59,7 +59,7 @@ Friend Module Ui
                                    If f Is Nothing Then Return
                                    timer.Stop()
                                    timer.Dispose()
-                                   text = f.Text
+                                   text = If(message, CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)), f.Text)
                                    f.DialogResult = answer
                                End Sub
         timer.Start()

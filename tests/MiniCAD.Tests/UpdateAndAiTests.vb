@@ -85,21 +85,23 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub No_newer_version_or_no_server_says_up_to_date()
+    Public Sub No_newer_version_says_up_to_date_and_no_server_says_the_check_failed()
         Publish("0.0.1")
-        Dim captions As New List(Of String)
+        Dim messages As New List(Of String)
         Using server As New StandInServer("updates", $"""{_served}""")
             Ui.WriteUserSettings($"<Updates><BaseUrl>{server.BaseUrl}</BaseUrl></Updates>")
-            Dim message = Ui.AnswerMessageBox(DialogResult.OK)
+            Dim message = Ui.AnswerMessageBox(DialogResult.OK, message:=True)
             UpdateChecker.CheckNow(Nothing)
-            captions.Add(message())
+            messages.Add(message())
         End Using
-        ' The server is gone now: the check fails and the program says the same.
-        Dim again = Ui.AnswerMessageBox(DialogResult.OK)
+        ' The server is gone now: the check fails, and the program does not call that up to date.
+        Dim again = Ui.AnswerMessageBox(DialogResult.OK, message:=True)
         UpdateChecker.CheckNow(Nothing)
-        captions.Add(again())
+        messages.Add(again())
 
-        Assert.Equal({Loc.T("UpdateChecker_Title_CheckUpdates"), Loc.T("UpdateChecker_Title_CheckUpdates")}, captions)
+        Assert.Equal(Loc.T("UpdateChecker_Msg_UpToDate"), messages(0))
+        Assert.NotNull(messages(1))
+        Assert.NotEqual(Loc.T("UpdateChecker_Msg_UpToDate"), messages(1))
     End Sub
 End Class
 

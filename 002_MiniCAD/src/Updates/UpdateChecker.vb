@@ -30,6 +30,7 @@ Namespace MiniCAD.Updates
         Private _pendingUpdate As UpdateInfo
         Private _isShowingPrompt As Boolean
         Private _started As Boolean
+        Private _lastFetchError As String
 
         Friend Sub Start(ownerForm As Form)
             If Not _started Then
@@ -57,6 +58,7 @@ Namespace MiniCAD.Updates
         End Sub
 
         Private Sub FetchLatest()
+            _lastFetchError = Nothing
             Try
                 Using http As New Net.Http.HttpClient With {.Timeout = TimeSpan.FromSeconds(10)}
                     Dim json As JObject = JObject.Parse(http.GetStringAsync(UpdateBaseUrl & "version.json").GetAwaiter().GetResult())
@@ -73,7 +75,8 @@ Namespace MiniCAD.Updates
                     End If
                 End Using
             Catch ex As Exception
-                ' Errori di rete o di formato ignorati.
+                ' Errori di rete o di formato: segnalati solo dal controllo manuale.
+                _lastFetchError = ex.Message
             End Try
         End Sub
 
@@ -104,6 +107,12 @@ Namespace MiniCAD.Updates
 
         Friend Sub CheckNow(ownerForm As Form)
             FetchLatest()
+            If _lastFetchError IsNot Nothing Then
+                MessageBox.Show(ownerForm, _lastFetchError,
+                                Loc.T("UpdateChecker_Title_CheckUpdates"),
+                                MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return
+            End If
             If _pendingUpdate Is Nothing Then
                 MessageBox.Show(ownerForm, Loc.T("UpdateChecker_Msg_UpToDate"),
                                 Loc.T("UpdateChecker_Title_CheckUpdates"),
