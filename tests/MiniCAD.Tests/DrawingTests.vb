@@ -77,6 +77,9 @@ Public Class DrawingTests
         Call New DxfReader().ReadFile(dxf, reopened)
         Dim extensions = reopened.Entities.OfType(Of LineEntity)().Where(Function(l) l.StartPoint.Y = l.EndPoint.Y)
         Assert.Equal({7001.0F, 8001.5F, 7001.0F, 8001.5F}, extensions.SelectMany(Function(l) {l.StartPoint.X, l.EndPoint.X}))
+        ' The label reads along the dimension line, and both arrowheads lie on the line between its ends.
+        Assert.Equal(90.0, reopened.Entities.OfType(Of TextEntity)().Single().RotationDeg, 3)
+        Assert.All(reopened.Entities.OfType(Of PolylineEntity)().SelectMany(Function(p) p.Vertices), Sub(v) Assert.InRange(v.Y, 0.0F, 2000.0F))
     End Sub
 
     <Fact>

@@ -96,6 +96,7 @@ Public Class MainWindowTests
     Public Sub Select_all_then_save_as_dxf_and_open_it_again()
         Handler("OnSelectAll")
         Assert.Equal(2, _canvas.SelectedEntities.Count)
+        _canvas.Document.AddEntity(New TextEntity(New PointF(0, 0), "Altezza 90° è", 100))
 
         ' Saving needs a verified licence: the test begins behind the gate.
         LicenseGate.IsDemoMode = False
@@ -110,6 +111,32 @@ Public Class MainWindowTests
         Assert.Equal(dxf, _canvas.Document.FileName)
         Assert.Equal(500.0, _canvas.Document.Entities.OfType(Of CircleEntity)().Single().Radius, 3)
         Assert.Single(_canvas.Document.Entities.OfType(Of LineEntity)())
+        Assert.Equal("Altezza 90° è", _canvas.Document.Entities.OfType(Of TextEntity)().Single().TextContent)
+
+        ' A DXF from another program: a polyline with a quarter-circle bulge, an MTEXT in two
+        ' chunks, a MESH triangle, and a polyface mesh with a quad face then a triangle face.
+        Dim other = Path.Combine(UserFolder, "altro.dxf")
+        Dim location = Function(x As String, y As String) {"0", "VERTEX", "8", "0", "10", x, "20", y, "30", "0", "70", "192"}
+        File.WriteAllText(other, String.Join(vbLf, {"0", "SECTION", "2", "ENTITIES",
+            "0", "LWPOLYLINE", "8", "0", "90", "2", "70", "0", "10", "0", "20", "0", "42", "0.41421356", "10", "10", "20", "0",
+            "0", "MTEXT", "8", "0", "10", "0", "20", "0", "40", "10", "3", "Prima parte, ", "1", "seconda parte",
+            "0", "MESH", "8", "0", "92", "3", "10", "0", "20", "0", "30", "0", "10", "10", "20", "0", "30", "0", "10", "0", "20", "10", "30", "0",
+            "93", "4", "90", "3", "90", "0", "90", "1", "90", "2",
+            "0", "POLYLINE", "8", "0", "66", "1", "70", "64"}.
+            Concat(location("0", "0")).Concat(location("10", "0")).Concat(location("10", "10")).Concat(location("0", "10")).
+            Concat({"0", "VERTEX", "8", "0", "70", "128", "71", "1", "72", "2", "73", "3", "74", "4",
+                    "0", "VERTEX", "8", "0", "70", "128", "71", "1", "72", "3", "73", "4",
+                    "0", "SEQEND", "0", "ENDSEC", "0", "EOF"})))
+        Ui.AnswerFileDialog(other, Loc.T("MainForm_Dialog_OpenFileTitle"))
+        Handler("OnOpen")
+        Dim polylines = _canvas.Document.Entities.OfType(Of PolylineEntity)().ToList()
+        Dim arc = polylines.Single(Function(p) Not p.IsClosed).Vertices
+        Assert.Equal(10.0, arc.Last().X, 3)
+        Assert.Equal(0.0, arc.Last().Y, 3)
+        Assert.Equal(5.0 - 50.0 ^ 0.5, arc.Min(Function(v) v.Y), 2)
+        Assert.Equal({New PointF(0, 0), New PointF(10, 0), New PointF(0, 10)}, polylines.Single(Function(p) p.IsClosed).Vertices)
+        Assert.Equal("Prima parte, seconda parte", _canvas.Document.Entities.OfType(Of TextEntity)().Single().TextContent)
+        Assert.Equal({4, 3}, _canvas.Document.Entities.OfType(Of Wire3DEntity)().SelectMany(Function(w) w.Faces).Select(Function(f) f.Xs.Length))
     End Sub
 
     <Fact>
@@ -125,6 +152,15 @@ Public Class MainWindowTests
         Ui.AnswerMessageBox(DialogResult.Cancel)
         Handler("OnNew")
         Assert.Single(_canvas.Document.Entities)
+
+        ' Closing: Yes with the save dialog cancelled keeps the window and the unsaved drawing.
+        LicenseGate.IsDemoMode = False
+        _canvas.Document.IsModified = True
+        Ui.AnswerMessageBox(DialogResult.Yes)
+        Ui.WhenShown(Of Form)(Sub(f) Ui.Click(f, "Cancel"), Loc.T("MainForm_Dialog_SaveDwgTitle"))
+        _main.Close()
+        Assert.False(_main.IsDisposed)
+        Assert.True(_canvas.Document.IsModified)
     End Sub
 
     <Fact>

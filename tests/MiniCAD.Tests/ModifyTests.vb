@@ -50,6 +50,13 @@ Public Class ModifyTests
 
         _canvas.ActivateCommand(New EraseCommand(_canvas, _canvas.SelectedEntities.ToList()))
         Assert.Empty(_canvas.Document.Entities)
+
+        ' A text stands above its insertion point, so a window around that band picks it.
+        Dim label As New TextEntity(New PointF(0, 500), "Cucina", 100) With {.Layer = "Layout"}
+        _canvas.Document.AddEntity(label)
+        Mouse(MouseButtons.Left, -10, 490, release:=False)
+        _canvas.CurrentCommand.OnMouseUp(New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0), New PointF(1000, 650))
+        Assert.Equal({label}, _canvas.SelectedEntities)
     End Sub
 
     <Fact>
@@ -70,6 +77,8 @@ Public Class ModifyTests
         _canvas.ActivateCommand(New ScaleCommand(_canvas))
         Click(0, 50)
         Mouse(MouseButtons.Right, 0, 50)
+        Click(0, 0)
+        ' A click on the base point itself (factor 0) is refused; a typed factor still applies.
         Click(0, 0)
         Type("2")
         Assert.Equal(200.0F, _line.EndPoint.Y, 3)
