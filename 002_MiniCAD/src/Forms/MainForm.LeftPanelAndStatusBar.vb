@@ -612,7 +612,7 @@ Partial Public Class MainForm
             Sub(s, isSel)
                 If _btnSeleziona IsNot Nothing Then
                     _btnSeleziona.BackColor = If(isSel,
-                                                 Color.FromArgb(SquareBtnSize, 100, 170),
+                                                 Color.FromArgb(60, 100, 170),
                                                  Color.FromArgb(55, 65, 80))
                     _btnSeleziona.ForeColor = Color.White
                 End If

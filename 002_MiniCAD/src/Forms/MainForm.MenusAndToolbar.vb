@@ -205,7 +205,7 @@ Partial Public Class MainForm
         Dim toolPanel As New Panel() With {
             .Dock = DockStyle.Top,
             .Height = 58,
-            .BackColor = Color.FromArgb(50, 50, SquareBtnSize)
+            .BackColor = Color.FromArgb(50, 50, 60)
         }
         ' AutoSize is off and Dock is None, so the strip's width is set only by the panel Resize
         ' handler below.
@@ -214,7 +214,7 @@ Partial Public Class MainForm
             .AutoSize = False,
             .Height = 58,
             .GripStyle = ToolStripGripStyle.Hidden,
-            .BackColor = Color.FromArgb(50, 50, SquareBtnSize),
+            .BackColor = Color.FromArgb(50, 50, 60),
             .Dock = DockStyle.None,
             .Location = New System.Drawing.Point(0, 0)
         }
@@ -292,7 +292,7 @@ Partial Public Class MainForm
             .Size = New System.Drawing.Size(260, 50),
             .TextAlign = ContentAlignment.MiddleLeft,
             .ForeColor = Color.FromArgb(210, 210, 220),
-            .BackColor = Color.FromArgb(50, 50, SquareBtnSize),
+            .BackColor = Color.FromArgb(50, 50, 60),
             .Font = New Font("Segoe UI", 8.25F, FontStyle.Regular)
         }
         ' These calls need _lblLicense created above. They also need _mnuSave, _mnuSaveAs,
@@ -351,7 +351,7 @@ Partial Public Class MainForm
             .Height = 50,
             .Font = New System.Drawing.Font("Segoe UI", 9.0F, System.Drawing.FontStyle.Regular),
             .ForeColor = System.Drawing.Color.FromArgb(220, 220, 230),
-            .BackColor = If(backColor, System.Drawing.Color.FromArgb(SquareBtnSize, SquareBtnSize, 70)),
+            .BackColor = If(backColor, System.Drawing.Color.FromArgb(60, 60, 70)),
             .Tag = "StyledBtn"
         }
         ' The lambda adapts the parameterless Action to the Click event signature.
