@@ -197,7 +197,7 @@ Namespace MiniCAD.Forms
                 .Location          = New Point(x, 6),
                 .BackColor         = baseColor,
                 .ForeColor         = Color.White,
-                .OuterBorderColor  = Color.FromArgb(ToolBtnSize, ToolBtnSize, ToolBtnSize),
+                .OuterBorderColor  = Color.FromArgb(50, 50, 50),
                 .InnerBorderColor  = Color.FromArgb(95, 95, 95)
             }
             tt.SetToolTip(btn, tipText)
