@@ -113,7 +113,7 @@ Namespace MiniCAD.Commands
                     Using designerForm As New XRDesignFormEx()
                         designerForm.SaveState = False
                         designerForm.OpenReport(report, userLookAndFeel)
-                        CType(designerForm, Form).WindowState = FormWindowState.Maximized
+                        designerForm.WindowState = FormWindowState.Maximized
                         ' The wait cursor is dropped just before the modal designer takes over.
                         Cursor.Current = Cursors.Default
                         designerForm.ShowDialog(ownerForm)
