@@ -428,10 +428,7 @@ Public Class DrawingCanvas
             _axisFont.Dispose()
             Osnap.Dispose()
             _selectCmd.Dispose()
-            If _contextMenu IsNot Nothing Then
-                _contextMenu.Dispose()
-                _contextMenu = Nothing
-            End If
+            ReplaceContextMenu(Nothing)
         End If
         MyBase.Dispose(disposing)
     End Sub
