@@ -241,6 +241,44 @@ Public Class OffersManagerTests
     End Sub
 
     <Fact>
+    Public Sub A_save_that_fails_is_rolled_back_and_the_next_save_writes_its_deletes_and_new_rows()
+        Dim offer = CreateOffer()
+        Ui.UseAsOfferte()
+
+        Using manager As New OfferteManagerForm()
+            manager.Show()
+            Ui.CallPrivate(manager, "LoadOfferIntoTab", offer, "Offerta Sole")
+            Dim state = Ui.CallPrivate(manager, "CurrentTabState")
+            Dim grid = Ui.Find(Of DevExpress.XtraGrid.GridControl)(manager)
+            ' Chapter and article are pasted as a new chapter, then the stored article is deleted.
+            grid.Rows(0).Selected = True
+            grid.Rows(2).Selected = True
+            Ui.CallPrivate(manager, "CopySelectedRows", state)
+            Ui.CallPrivate(manager, "PasteRows", state, -1)
+            Ui.CallPrivate(manager, "DeleteArticleAt", state, 2)
+            ' A quantity too large for an article's count makes the first save fail after the
+            ' delete and the new chapter's insert.
+            grid.Rows(4).Cells(4).Value = 3000000000.0
+            Dim failed = Ui.AnswerMessageBox(DialogResult.OK, message:=True)
+            Ui.CallPrivate(manager, "OnSave", Nothing, EventArgs.Empty)
+            Assert.StartsWith(Localization.Loc.T("OfferteManagerForm_Msg_SaveError", "").Trim(), failed())
+
+            grid.Rows(4).Cells(4).Value = 3
+            Dim saved = Ui.AnswerMessageBox(DialogResult.OK, message:=True)
+            Ui.CallPrivate(manager, "OnSave", Nothing, EventArgs.Empty)
+            Assert.Equal(Localization.Loc.T("OfferteManagerForm_Msg_Saved"), saved())
+        End Using
+
+        Using conn As New SqlConnection(ConnectionString)
+            conn.Open()
+            Dim chapters = OfferteRepository.GetChaptersForOffer(conn, offer)
+            Assert.Equal(2, chapters.Count)
+            Dim article = OfferteRepository.GetArticlesForOfferEdit(conn, offer).Single()
+            Assert.Equal({chapters(1).ChapterIdx, 3}, {article.ChapterIdx, CInt(article.Quantita)})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub A_new_offer_is_stored_under_the_folder_picked_in_the_dialog()
         Dim folder = CreatePart("Ristoranti")
         AppSettings.SaveAsOfferteConnectionProfile("prova", ConnectionString)

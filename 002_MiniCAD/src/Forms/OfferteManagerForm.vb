@@ -1138,7 +1138,6 @@ Namespace MiniCAD.Forms
                         OfferteRepository.DeleteChapter(conn, tx, delVm.ChapterIdx)
                     End If
                 Next
-                state.PendingDeletes.Clear()
             End If
 
             ' 1. Itera le righe e applica i dati.
@@ -1261,6 +1260,19 @@ Namespace MiniCAD.Forms
             If applyDeletes Then state.PendingDeletes.Clear()
         End Sub
 
+        ' SaveTabToDb writes the ids of inserted rows into the rows; a rollback undoes those
+        ' inserts, so the rows get back the ids they had before the save.
+        Private Shared Function SaveIds(state As OfferTabState) As List(Of Integer())
+            Return state.Rows.Select(Function(r) New Integer() {r.ChapterIdx, r.ArticoloIdx}).ToList()
+        End Function
+
+        Private Shared Sub RestoreIds(state As OfferTabState, ids As List(Of Integer()))
+            For i = 0 To ids.Count - 1
+                state.Rows(i).ChapterIdx = ids(i)(0)
+                state.Rows(i).ArticoloIdx = ids(i)(1)
+            Next
+        End Sub
+
         Private Sub SaveState(state As OfferTabState)
             Try
                 Cursor.Current = Cursors.WaitCursor
@@ -1273,12 +1285,16 @@ Namespace MiniCAD.Forms
                         ' All deletes, inserts and updates of one save commit together or are
                         ' rolled back together.
                         Using tx = dbConn.BeginTransaction()
+                            Dim ids = SaveIds(state)
                             Try
                                 SaveTabToDb(dbConn, tx, state.OfferIdx, state,
                                             forceInsertAll:=False, applyDeletes:=True)
                                 tx.Commit()
+                                ' Cleared only once committed, so deletes rolled back are sent again.
+                                state.PendingDeletes.Clear()
                             Catch
                                 tx.Rollback()
+                                RestoreIds(state, ids)
                                 Throw
                             End Try
                         End Using
@@ -1449,6 +1465,7 @@ Namespace MiniCAD.Forms
                         ' Leggi il Capitolo Padre originale per crearla sullo stesso sottosistema.
                         Dim originalFather = OfferteRepository.GetOfferFather(dbConn, state.OfferIdx)
                         Using tx = dbConn.BeginTransaction()
+                            Dim ids = SaveIds(state)
                             Try
                                 ' The copy is created under the same father as the source offer,
                                 ' with no header info.
@@ -1459,6 +1476,7 @@ Namespace MiniCAD.Forms
                                 tx.Commit()
                             Catch
                                 tx.Rollback()
+                                RestoreIds(state, ids)
                                 Throw
                             End Try
                         End Using
