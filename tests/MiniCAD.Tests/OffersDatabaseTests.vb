@@ -279,6 +279,44 @@ Public Class OffersManagerTests
     End Sub
 
     <Fact>
+    Public Sub An_article_form_keeps_the_decimals_it_shows_and_refuses_a_mistyped_number()
+        Dim offer = CreateOffer()
+        Ui.UseAsOfferte()
+        Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand("UPDATE [Offerte\Articoli] SET Peso = @p", conn)
+            conn.Open()
+            cmd.Parameters.AddWithValue("@p", 1.256)
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim saved As Func(Of String) = Nothing, refused As Func(Of String) = Nothing
+
+        Using manager As New OfferteManagerForm()
+            manager.Show()
+            Ui.CallPrivate(manager, "LoadOfferIntoTab", offer, "Offerta Sole")
+            Dim grid = Ui.Find(Of DevExpress.XtraGrid.GridControl)(manager)
+            grid.CurrentCell = grid.Rows(2).Cells(0)
+            Ui.WhenShown(Of OfferArticleEditForm)(
+                Sub(f)
+                    ' Saved untouched, then with a weight typed wrongly.
+                    saved = Ui.AnswerMessageBox(DialogResult.OK, message:=True)
+                    Ui.Click(f, Localization.Loc.T("OfferArticleEditForm_Btn_Save"))
+                    Ui.PrivateField(Of TextBox)(f, "_txtPeso").Text = "1.5 kg"
+                    refused = Ui.AnswerMessageBox(DialogResult.OK, message:=True)
+                    Ui.Click(f, Localization.Loc.T("OfferArticleEditForm_Btn_SaveClose"))
+                    Ui.AnswerMessageBox(DialogResult.Yes)
+                    f.Close()
+                End Sub)
+            Ui.CallPrivate(manager, "OnGridDoubleClick", Ui.CallPrivate(manager, "CurrentTabState"))
+        End Using
+
+        Assert.Equal(Localization.Loc.T("OfferArticleEditForm_Msg_Saved"), saved())
+        Assert.Contains("1.5 kg", refused())
+        Using conn As New SqlConnection(ConnectionString)
+            conn.Open()
+            Assert.Equal(1.256, OfferteRepository.GetArticleFullRow(conn, OfferteRepository.GetArticlesForOfferEdit(conn, offer).Single().ArticoloIdx).Peso, 6)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub A_new_offer_is_stored_under_the_folder_picked_in_the_dialog()
         Dim folder = CreatePart("Ristoranti")
         AppSettings.SaveAsOfferteConnectionProfile("prova", ConnectionString)

@@ -381,32 +381,34 @@ Namespace MiniCAD.Forms
             _txtLarghezza.Text = _row.Larghezza.ToString(CultureInfo.CurrentCulture)
             _txtProfondita.Text = _row.Profondita.ToString(CultureInfo.CurrentCulture)
             _txtAltezza.Text = _row.Altezza.ToString(CultureInfo.CurrentCulture)
-            ' "0.##" rounds the display to two decimals, and saving parses the text again. A
-            ' stored 1.256 is therefore written back as 1.26 even if the field was never touched.
-            _txtPeso.Text = _row.Peso.ToString("0.##", CultureInfo.CurrentCulture)
-            _txtVolume.Text = _row.Volume.ToString("0.##", CultureInfo.CurrentCulture)
-            _txtKCal.Text = _row.KCal.ToString("0.##", CultureInfo.CurrentCulture)
-            _txtKWatt.Text = _row.KWatt.ToString("0.##", CultureInfo.CurrentCulture)
+            ' Saving parses the text again, so the numbers are shown unrounded: a stored 1.256 is
+            ' written back as 1.256 when the field was never touched.
+            _txtPeso.Text = _row.Peso.ToString(CultureInfo.CurrentCulture)
+            _txtVolume.Text = _row.Volume.ToString(CultureInfo.CurrentCulture)
+            _txtKCal.Text = _row.KCal.ToString(CultureInfo.CurrentCulture)
+            _txtKWatt.Text = _row.KWatt.ToString(CultureInfo.CurrentCulture)
             _txtSequenza.Text = _row.Sequenza.ToString(CultureInfo.CurrentCulture)
-            _txtSubTotale.Text = _row.SubTotale.ToString("0.##", CultureInfo.CurrentCulture)
+            _txtSubTotale.Text = _row.SubTotale.ToString(CultureInfo.CurrentCulture)
             _chkArticoloUfficiale.Checked = _row.ArticoloUfficiale
         End Sub
 
         Private Shared Function ParseInt(s As String) As Integer
             Dim v As Integer
-            ' Text that is empty, fails to parse, overflows Integer or has a non-zero fractional
-            ' part returns 0, and that 0 is saved.
+            ' Empty text returns 0. Text that fails to parse, overflows Integer or has a non-zero
+            ' fractional part stops the save, whose error message names it.
             If Integer.TryParse(s, System.Globalization.NumberStyles.Any, CultureInfo.CurrentCulture, v) Then Return v
-            Return 0
+            If String.IsNullOrWhiteSpace(s) Then Return 0
+            Throw New FormatException(Loc.T("ArticleDetailsDialog_Msg_InvalidNumber", s))
         End Function
 
         Private Shared Function ParseDouble(s As String) As Double
             Dim v As Double
             ' NumberStyles.Any accepts group separators, so where the current culture groups with
-            ' "." (as it-IT does), "1.5" parses as 15. Empty or unparseable text becomes 0 with no
-            ' warning.
+            ' "." (as it-IT does), "1.5" parses as 15. Empty text becomes 0; unparseable text stops
+            ' the save, whose error message names it.
             If Double.TryParse(s, System.Globalization.NumberStyles.Any, CultureInfo.CurrentCulture, v) Then Return v
-            Return 0
+            If String.IsNullOrWhiteSpace(s) Then Return 0
+            Throw New FormatException(Loc.T("ArticleDetailsDialog_Msg_InvalidNumber", s))
         End Function
 
         ' ============================================================
