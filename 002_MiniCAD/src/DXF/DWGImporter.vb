@@ -141,7 +141,8 @@ Namespace MiniCAD.DXF
                         Task.Run(Sub() HideProcessWindows(proc.Id, ct.Token))
                         Dim outTask = Task.Run(Function() proc.StandardOutput.ReadToEnd())
                         Dim errTask As Object = Task.Run(Function() proc.StandardError.ReadToEnd())
-                        proc.WaitForExit(90000)
+                        ' A converter still running after 90 s is stopped, which also ends its output.
+                        If Not proc.WaitForExit(90000) Then proc.Kill()
                         ct.Cancel()
                         odaOutput = CStr((outTask.Result & Environment.NewLine & errTask.Result).Trim())
                     End Using
