@@ -206,15 +206,34 @@ Public Class MainWindowTests
     <Fact>
     Public Sub Import_dwg_as_block_places_the_file_as_one_block()
         Dim dwg = Path.Combine(UserFolder, "tavolo.dwg")
-        Ui.WriteDwg(dwg, New LineEntity(New PointF(0, 0), New PointF(600, 0)), New LineEntity(New PointF(600, 0), New PointF(600, 600)))
+        Ui.WriteDwg(dwg, New LineEntity(New PointF(0, 0), New PointF(600, 0)) With {.Layer = "Layout"}, New LineEntity(New PointF(600, 0), New PointF(600, 600)) With {.Layer = "Layout"})
 
         Ui.AnswerFileDialog(dwg, Loc.T("InsertDwgAsBlockCommand_FileDialog_Title"))
         Handler("OnImportDwgAsBlock")
+        ' Six presses of R turn it by 90 degrees: the preview shows the first line going up from
+        ' the cursor and the second going left from its end, as the placed reference will.
+        For i = 1 To 6
+            _canvas.CurrentCommand.OnKeyDown(New KeyEventArgs(Keys.R))
+        Next
+        _canvas.Viewport.Scale = 0.1
+        Dim at = _canvas.Viewport.ScreenToWorld(_canvas.Width / 2, _canvas.Height / 2)
+        _canvas.CurrentCommand.OnMouseMove(Nothing, at)
+        Using bmp As New Bitmap(_canvas.Width, _canvas.Height), g = Graphics.FromImage(bmp)
+            ' Smoothed, as the canvas paints: Mono draws the entities' hairline pens only so.
+            g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+            _canvas.CurrentCommand.DrawPreview(g, _canvas.Viewport)
+            Dim drawn = Function(x As Single, y As Single)
+                            Dim p = _canvas.Viewport.WorldToScreen(New PointF(at.X + x, at.Y + y))
+                            Return bmp.GetPixel(CInt(p.X), CInt(p.Y)).A > 0
+                        End Function
+            Assert.True(drawn(0, 300) AndAlso drawn(-300, 600))
+            Assert.False(drawn(300, 0))
+        End Using
         _canvas.InjectPoint(New PointF(8000, 8000))
 
         Dim block = _canvas.Document.Entities.OfType(Of BlockReference)().Single()
         Assert.Equal(New PointF(8000, 8000), block.InsertionPoint)
-        Assert.Equal(2, block.Definition.Entities.Count)
+        Assert.Equal({2, 90}, {block.Definition.Entities.Count, CInt(block.RotationDeg)})
     End Sub
 
     <Fact>

@@ -154,13 +154,12 @@ Public Class InsertDwgAsBlockCommand
         If _state <> 1 OrElse _block Is Nothing Then Return
         Dim basePt As PointF = vp.WorldToScreen(_block.BasePoint)
         Dim targetPt As PointF = vp.WorldToScreen(_currentPt)
-        ' A screen offset from the base point to the cursor puts the block's base point under the
-        ' cursor.
-        Dim dx As Single = targetPt.X - basePt.X, dy As Single = targetPt.Y - basePt.Y
         Dim state As GraphicsState = g.Save()
 
         Try
-            g.TranslateTransform(dx, dy)
+            ' The block's base point goes under the cursor, turned and scaled as the placed
+            ' reference will be (screen Y grows downward, so the turn is negated).
+            g.TranslateTransform(targetPt.X, targetPt.Y) : g.RotateTransform(CSng(-RotationDeg)) : g.ScaleTransform(CSng(ScaleX), CSng(ScaleY)) : g.TranslateTransform(-basePt.X, -basePt.Y)
             For Each ent As EntityBase In _block.Entities
                 ' An entity that throws while drawing is skipped, so the rest of the preview still
                 ' draws.
@@ -175,12 +174,13 @@ Public Class InsertDwgAsBlockCommand
             g.Restore(state)
         End Try
 
-        Dim bbox As RectangleF? = _block.GetBoundingBox()
+        ' The box of a reference placed here now, with its rotation and scale.
+        Dim bbox As RectangleF? = New BlockReference(_block.Name, _currentPt) With {.ScaleX = ScaleX, .ScaleY = ScaleY, .RotationDeg = RotationDeg, .Definition = _block}.GetBoundingBox()
 
         If bbox.HasValue Then
             Dim b As RectangleF = bbox.Value
-            Dim p1 As PointF = vp.WorldToScreen(_currentPt.X + b.Left - _block.BasePoint.X, _currentPt.Y + b.Top - _block.BasePoint.Y)
-            Dim p2 As PointF = vp.WorldToScreen(_currentPt.X + b.Right - _block.BasePoint.X, _currentPt.Y + b.Bottom - _block.BasePoint.Y)
+            Dim p1 As PointF = vp.WorldToScreen(b.Left, b.Top)
+            Dim p2 As PointF = vp.WorldToScreen(b.Right, b.Bottom)
             ' Min and Abs keep the rectangle's size positive whichever way the viewport orients Y.
             Dim r As New RectangleF(Math.Min(p1.X, p2.X), Math.Min(p1.Y, p2.Y), Math.Abs(p2.X - p1.X), Math.Abs(p2.Y - p1.Y))
 
