@@ -320,11 +320,12 @@ Namespace MiniCAD.DXF
             Dim t As Integer = CInt(recordType)
             _seenTypes.Add(t)
 
-            ' Records without payload are still listed in LastRecordTypes.
-            If data = IntPtr.Zero OrElse dataSize < 1 Then Return True
+            ' Records without payload, such as BeginPath, EndPath and CloseFigure, go on with no
+            ' bytes; every record that reads bytes checks dataSize first.
+            If data = IntPtr.Zero Then dataSize = 0
 
-            Dim bytes(dataSize - 1) As Byte
-            Marshal.Copy(data, bytes, 0, dataSize)
+            Dim bytes(Math.Max(dataSize, 0) - 1) As Byte
+            If dataSize > 0 Then Marshal.Copy(data, bytes, 0, dataSize)
 
             Select Case t
                 ' cy is read as a signed Int32 so a negative window height stays negative, and cx
@@ -527,6 +528,9 @@ Namespace MiniCAD.DXF
                 Dim off = 20 + i * 4
                 ctrl.Add(ToWorld(CDbl(BitConverter.ToInt16(bytes, off)), CDbl(BitConverter.ToInt16(bytes, off + 2))))
             Next
+            If pts > 0 Then
+                Dim lo = 20 + (pts - 1) * 4 : _currentX = BitConverter.ToInt16(bytes, lo) : _currentY = BitConverter.ToInt16(bytes, lo + 2)
+            End If
             Dim poly As New List(Of PointF)
             If ctrl.Count > 0 Then poly.Add(ctrl(0))
             For k = 3 To ctrl.Count - 1 Step 3
@@ -568,8 +572,8 @@ Namespace MiniCAD.DXF
             Dim exR = CDbl(BitConverter.ToInt32(bytes, 24)), eyR = CDbl(BitConverter.ToInt32(bytes, 28))
             ' An elliptical arc keeps the mean of both radii.
             Dim radius = (rx + ry) / 2.0
-            ' Angoli con Y invertita, salvo quando SetWindowExtEx indica un'altezza negativa
-            Dim flipY = Not _transformKnown OrElse Not (_winExtCy < 0.0)
+            ' Angoli con Y invertita solo quando lo sono anche i punti (vedi ToWorld)
+            Dim flipY = _transformKnown AndAlso _winExtCy > 0
             Dim startAngle = Math.Atan2(If(flipY, -(syR - cy), syR - cy), sxR - cx) * 180.0 / Math.PI
             Dim endAngle = Math.Atan2(If(flipY, -(eyR - cy), eyR - cy), exR - cx) * 180.0 / Math.PI
             _entities.Add(New ArcEntity(ToWorld(cx, cy), radius, startAngle, endAngle))
