@@ -67,6 +67,8 @@ Namespace MiniCAD.Commands
                     Dim entity As New ArcEntity(_center, _radius, stA, endA)
                     entity.Layer = Document.CurrentLayer
                     entity.EntityColor = Document.CurrentColor
+                    entity.LineType = Document.CurrentLineType
+                    entity.LineWeight = Document.CurrentLineWeight
                     Document.AddEntity(entity)
                     _canvas.Invalidate()
                     ' Returning to state 0 keeps the command active for the next arc.

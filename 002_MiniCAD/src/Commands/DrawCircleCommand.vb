@@ -44,6 +44,8 @@ Public Class DrawCircleCommand
                     Dim c As New CircleEntity(_center, r)
                     c.Layer = Document.CurrentLayer
                     c.EntityColor = Document.CurrentColor
+                    c.LineType = Document.CurrentLineType
+                    c.LineWeight = Document.CurrentLineWeight
                     Document.AddEntity(c)
                     _canvas.Invalidate()
                 End If

@@ -43,6 +43,8 @@ Public Class DrawLineCommand
                 Dim ln As New LineEntity(_startPt, worldPt)
                 ln.Layer = Document.CurrentLayer
                 ln.EntityColor = Document.CurrentColor
+                ln.LineType = Document.CurrentLineType
+                ln.LineWeight = Document.CurrentLineWeight
                 Document.AddEntity(ln)
                 _canvas.Invalidate()
                 ' Chain: next segment starts from this endpoint.

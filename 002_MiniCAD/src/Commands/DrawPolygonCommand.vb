@@ -211,6 +211,8 @@ Namespace MiniCAD.Commands
             Dim entity As New PolylineEntity(ComputeVertices(radius, angleRad), True)
             entity.Layer = Document.CurrentLayer
             entity.EntityColor = Document.CurrentColor
+            entity.LineType = Document.CurrentLineType
+            entity.LineWeight = Document.CurrentLineWeight
             Document.AddEntity(entity)
             _canvas.InvalidateScene()
         End Sub

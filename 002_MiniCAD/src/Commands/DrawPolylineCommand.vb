@@ -85,6 +85,8 @@ Namespace MiniCAD.Commands
                 Dim entity As New PolylineEntity(_vertices, close)
                 entity.Layer = Document.CurrentLayer
                 entity.EntityColor = Document.CurrentColor
+                entity.LineType = Document.CurrentLineType
+                entity.LineWeight = Document.CurrentLineWeight
                 Document.AddEntity(entity)
                 _canvas.Invalidate()
             End If
