@@ -324,7 +324,7 @@ Namespace MiniCAD.DXF
             ' bytes; every record that reads bytes checks dataSize first.
             If data = IntPtr.Zero Then dataSize = 0
 
-            Dim bytes(Math.Max(dataSize, 0) - 1) As Byte
+            Dim bytes(dataSize - 1) As Byte
             If dataSize > 0 Then Marshal.Copy(data, bytes, 0, dataSize)
 
             Select Case t
